@@ -1,5 +1,18 @@
 Public Enum StimulusType
+    None = -1
     LowPassStep = 0
+    Frequency = 1
+    ConversionOrPlacement = 2
+End Enum
+
+Public Enum Velocity
+    Feet = 1
+    Inches = 2
+End Enum
+
+Public Enum DistanceToTimeUnits
+    Feet = 1
+    Inches = 2
 End Enum
 
 Public Enum TimeReturnType
