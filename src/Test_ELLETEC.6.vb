@@ -16,7 +16,7 @@ Partial Public Class Test_ELLETEC
     Inherits System.Windows.Forms.Form
 
 
-    Private Sub Open_Folder_Click(sender As Object, e As EventArgs)
+    Private Sub Open_Folder_Click(sender As Object, e As EventArgs) Handles Open_Folder.Click
 
         ' Adds a trailing backslash so the folder opened below is given as a directory path.
         If Not saveDirectory_TestData.Substring(saveDirectory_TestData.Length - 1) = "\" Then
@@ -45,7 +45,7 @@ Partial Public Class Test_ELLETEC
     ''' Saves the last clicked chart to the datapath folder and confirms with a message box. The
     ''' path produced is placed in FilePathOfTestFigure but is not used afterwards.
     ''' </summary>
-    Private Sub Label_Save_Figure_Click(sender As Object, e As EventArgs)
+    Private Sub Label_Save_Figure_Click(sender As Object, e As EventArgs) Handles Label_Save_Figure.Click
         Dim FilePathOfTestFigure As Object = ""
         SaveFigure(Chart_X, True, "", FilePathOfTestFigure)
     End Sub

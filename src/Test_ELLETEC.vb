@@ -66,17 +66,6 @@ Partial Public Class Test_ELLETEC
     Friend WithEvents Menu_Select_VNA As ComboBox
 
 
-    Dim Xmax_1 As Double
-    Dim Xrange_1 As Double
-    Dim Ymax_1 As Double
-    Dim Yinterval_1 As Double
-
-    Dim Xmax_2 As Double
-    Dim Xrange_2 As Double
-    Dim Ymax_2 As Double
-    Dim Yinterval_2 As Double
-
-
     ''' <summary>
     ''' These are independent fields, and nothing here ties NumberOfPoints to the start, stop and
     ''' step values. Code that changes one of them must update the others itself.
