@@ -228,7 +228,7 @@ Partial Class Test_ELLETEC
         For i As Integer = 0 To 17
             charts(i).Name = "Chart" & (i + 1)
             charts(i).Dock = DockStyle.Fill
-            charts(i).ChartAreas.Add("ChartArea1")
+            charts(i).ChartAreas.Add(New DataVisualization.Charting.ChartArea())
             charts(i).Series.Add("Series1")
             pages(i).Text = pageNames(i)
             pages(i).Controls.Add(charts(i))
