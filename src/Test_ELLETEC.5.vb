@@ -93,10 +93,10 @@ Partial Public Class Test_ELLETEC
         ' A non-empty path means import from file; an empty path means sParameter already
         ' holds data put there elsewhere, and that data is used as it is.
         If FilePath.Text <> "" Then
-            ' Finds the last backslash by searching the reversed path. For "C:\d\a.s4p" the
+            ' Finds the last backslash or slash by searching the reversed path. For "C:\d\a.s4p" the
             ' reversed text has "\" at position 6, so Mid starts at 10 - 6 + 2 = 6, takes 5
             ' characters and gives "a.s4p".
-            lastSlash = InStr(StrReverse(FilePath.Text), "\")
+            lastSlash = InStr(StrReverse(FilePath.Text.Replace("/", "\")), "\")
             fileName = Mid(FilePath.Text, Len(FilePath.Text) - lastSlash + 2, lastSlash - 1)
             ' Clearing before the import means a failed import leaves sParameter empty rather
             ' than holding an earlier data set.
