@@ -175,7 +175,7 @@ Public Class C3672
             ' Contains is tested against each "name,parameter" entry, so a name that is only a
             ' substring of another entry also counts as found.
             If (tempString(i).Contains(singleTrace.MeasurementName)) Then
-                Write("CALC:PAR:DEL '" & singleTrace.MeasurementName & " \n'")
+                Write("CALC:PAR:DEL '" & singleTrace.MeasurementName & "'")
                 Return VNAErrors.NoError
             End If
         Next

@@ -957,7 +957,7 @@ Public Class N522X
         ' The split also breaks each "name,parameter" pair apart, so a single trace already gives
         ' more than one element; only an empty or single-item reply defines the S_21 and S_43
         ' traces.
-        Dim catalogArray As String() = catalog.Split(",", System.StringSplitOptions.RemoveEmptyEntries)
+        Dim catalogArray As String() = catalog.Split({","c}, System.StringSplitOptions.RemoveEmptyEntries)
 
         'Select the first trace in the catalog (needed to DO A SWEEP!!!!)
         If catalogArray.Length > 1 Then

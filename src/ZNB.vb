@@ -558,10 +558,8 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
     ''' <param name="IFBW">IF Bandwidth (Hz)</param>
     ''' <param name="SweepType">Linear OR Logrithimic Sweep</param>
     ''' <param name="Z0">System impedance (Ohm)</param>
-    Public ReadOnly Property Sweep(ByRef Fstart As Double, ByRef Fstop As Double, ByRef NumPoints As Integer, _
+    Public Function get_Sweep(ByRef Fstart As Double, ByRef Fstop As Double, ByRef NumPoints As Integer, _
                                     ByRef IFBW As Integer, ByRef SweepType As String, ByRef Z0 As Double) As VNAErrors
-
-        Get
 
             'Return sweep settings
             Fstart = Me.StartFrequency
@@ -580,9 +578,7 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
             'Return error code
             Return VNAErrors.NoError
 
-        End Get
-
-    End Property
+    End Function
     ''' <summary>
     ''' If desired measurement is not the active trace, activate it
     ''' </summary>
@@ -629,14 +625,13 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
     ''' <param name="ID_info">manufacturerName, model, serial number (or options) and the firmwareVersion as a string array</param>
     ''' <returns>String of the VNA Identification string</returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property ID(ByRef ID_info As String()) As String
-        Get
+    Public Function get_ID(ByRef ID_info As String()) As String
 
             'Weird error condition with the ZNB where querystring returns empty string
             'so write the query and read the response separately
 
             Me.Write("*IDN?")
-            ' A fixed 3000 ms pause separates the *IDN? write from the read, so every use of ID
+            ' A fixed 3000 ms pause separates the *IDN? write from the read, so every call of get_ID
             ' blocks the calling thread for at least three seconds.
             System.Threading.Thread.Sleep(3000)
             Dim Id_string As String = Me.ReadString
@@ -645,8 +640,7 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
             ID_info = Id_string.Split(","c)
 
             Return Id_string
-        End Get
-    End Property
+    End Function
     ''' <summary>
     ''' Delete all trace defintions from the VNA
     ''' </summary>
@@ -1013,7 +1007,7 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
 
         ' The catalog reply lists name and parameter as separate comma fields, so one trace gives
         ' two entries and empty fields are dropped.
-        Dim catString As String() = catInfo.Split(","c, StringSplitOptions.RemoveEmptyEntries)
+        Dim catString As String() = catInfo.Split({","c}, StringSplitOptions.RemoveEmptyEntries)
 
         'If one or more measurements are present, select the first one
         If catString.Length > 1 Then
