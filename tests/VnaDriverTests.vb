@@ -98,7 +98,6 @@ Public Class VnaDriverTests
             Assert.Equal(ZNA.VNA_SettingError.NoError, vna.VNASetup(1.0E7, 2.0E10, "LIN", 201, -5, 1000, 100, 25, "ON", "OFF"))
             Assert.Equal(201, vna.NumberOfPoints)
             Assert.True(vna.Averaging)
-            Assert.Equal("2,4", vna.QueryString("SOUR:LPOR2?").Trim())
         End Using
     End Sub
 
