@@ -723,7 +723,7 @@ Public Class E5071
         End If
 
 
-        Dim pointNum As Integer = CInt((DataArray.Length - 1) / 2)
+        Dim pointNum As Integer = DataArray.Length \ 2
         Dim resultArray0(pointNum - 1) As Double
         Dim resultArray1(0) As Double
         Dim doublewaveform As Boolean = True

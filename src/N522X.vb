@@ -910,7 +910,7 @@ Public Class N522X
         End If
 
         ' Create and populate x-axis and y-axis values
-        Dim singlePoint As Integer = CInt((rawData.Length - 1) / 2)
+        Dim singlePoint As Integer = rawData.Length \ 2
 
         Dim frequencyNumber() As Double = New Double(singlePoint - 1) {}
         Dim imagData() As Double = New Double(0) {}

@@ -822,9 +822,8 @@ exit_row:
         Else
             fData = QueryBinary("CALCulate:Data:Trace? '" & singleTrace.MeasurementName & "', SDATa", readBinaryType)
         End If
-        ' The flat array holds value pairs, so the number of points is derived from half its
-        ' length, with CInt rounding the division.
-        Dim len As Integer = CInt((fData.Length - 1) / 2)
+        ' The flat array holds value pairs, so the number of points is half its length.
+        Dim len As Integer = fData.Length \ 2
 
 
         ' ReSharper disable PossibleLossOfFraction

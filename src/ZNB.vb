@@ -935,7 +935,7 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
 
         ' The point count is half of one less than the array length, rounded by CInt, so an
         ' 11-element array gives 5 points.
-        Dim outputDataPoints As Integer = CInt((singleTraceData.Length - 1) / 2)
+        Dim outputDataPoints As Integer = singleTraceData.Length \ 2
 
         Dim realData(outputDataPoints - 1) As Double
         Dim imaginaryData(0) As Double

@@ -272,7 +272,7 @@ Public Class VnaDriverTests
             For Each transfer In {TransferFormat.Real32, TransferFormat.ASCII}
                 Dim wf As Waveform = Nothing
                 Assert.Equal(VNAErrors.NoError, CType(vna.GetTraceData(s21, "Run", wf, transfer), VNAErrors))
-                If transfer = TransferFormat.Real32 Then Assert.Equal(201, wf.NumberPoints)
+                Assert.Equal(201, wf.NumberPoints)
                 Assert.Equal(1.0E7, wf.X.Start)
                 AssertNear(Expected(2, 1, 5.0075), wf, 50)
             Next
