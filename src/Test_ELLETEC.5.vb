@@ -985,10 +985,10 @@ Partial Public Class Test_ELLETEC
 
         ' test report
         figureList = ""
-        ' The report goes into the test data folder. A trailing backslash is added so file
+        ' The report goes into the test data folder. A trailing separator is added so file
         ' names can be appended directly.
         saveDirectory_TestReport = saveDirectory_TestData
-        If saveDirectory_TestReport.Substring(saveDirectory_TestReport.Length - 1) <> "\" Then saveDirectory_TestReport += "\"
+        If saveDirectory_TestReport.Substring(saveDirectory_TestReport.Length - 1) <> IO.Path.DirectorySeparatorChar Then saveDirectory_TestReport += IO.Path.DirectorySeparatorChar
         ' If the folder cannot be created, the run ends here with the button re-enabled and
         ' the charts already drawn left in place.
         If Not System.IO.Directory.Exists(saveDirectory_TestReport) Then

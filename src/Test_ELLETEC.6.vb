@@ -18,9 +18,9 @@ Partial Public Class Test_ELLETEC
 
     Private Sub Open_Folder_Click(sender As Object, e As EventArgs) Handles Open_Folder.Click
 
-        ' Adds a trailing backslash so the folder opened below is given as a directory path.
-        If Not saveDirectory_TestData.Substring(saveDirectory_TestData.Length - 1) = "\" Then
-            saveDirectory_TestData = saveDirectory_TestData & "\"
+        ' Adds a trailing separator so the folder opened below is given as a directory path.
+        If Not saveDirectory_TestData.Substring(saveDirectory_TestData.Length - 1) = Path.DirectorySeparatorChar Then
+            saveDirectory_TestData = saveDirectory_TestData & Path.DirectorySeparatorChar
         End If
 
         ' Creates the folder on first use. If creation fails, the error is only shown, and
@@ -125,8 +125,8 @@ Partial Public Class Test_ELLETEC
             ' shown, whatever was stored earlier.
             saveDirectory_TestData = datapath.Text
 
-            If Not saveDirectory_TestData.Substring(saveDirectory_TestData.Length - 1) = "\" Then
-                saveDirectory_TestData = saveDirectory_TestData & "\"
+            If Not saveDirectory_TestData.Substring(saveDirectory_TestData.Length - 1) = Path.DirectorySeparatorChar Then
+                saveDirectory_TestData = saveDirectory_TestData & Path.DirectorySeparatorChar
             End If
 
             ' A failed CreateDirectory is only reported. SaveImage then fails, and its
@@ -147,8 +147,8 @@ Partial Public Class Test_ELLETEC
             Else
                 ' A caller-supplied folder gets the same normalisation and creation steps as
                 ' the default folder.
-                If Not SaveFigurePath.Substring(SaveFigurePath.Length - 1) = "\" Then
-                    SaveFigurePath = SaveFigurePath & "\"
+                If Not SaveFigurePath.Substring(SaveFigurePath.Length - 1) = Path.DirectorySeparatorChar Then
+                    SaveFigurePath = SaveFigurePath & Path.DirectorySeparatorChar
                 End If
 
                 If Not (Directory.Exists(SaveFigurePath)) Then
