@@ -2,8 +2,8 @@ Imports System.Net
 Imports System.Net.Sockets
 
 ''' <summary>
-''' Runs the stand-in VNA (built beside the tests) under mono as one model on a free loopback port,
-''' until disposed.
+''' Runs the stand-in VNA (built beside the tests) under mono as one model on a loopback port (a free
+''' one unless given), until disposed.
 ''' </summary>
 Public Class VnaStandInProcess
     Implements IDisposable
@@ -15,8 +15,8 @@ Public Class VnaStandInProcess
     ''' </summary>
     Public ReadOnly Resource As String
 
-    Sub New(model As String)
-        Dim port = FreePort()
+    Sub New(model As String, Optional port As Integer = 0)
+        If port = 0 Then port = FreePort()
         Dim exe = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "VnaStandIn.exe")
         standIn = Process.Start(New ProcessStartInfo("mono", """" & exe & """ " & model & " " & port) With {
             .UseShellExecute = False, .RedirectStandardOutput = True})
