@@ -933,8 +933,8 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
 
         End If
 
-        ' The point count is half of one less than the array length, rounded by CInt, so an
-        ' 11-element array gives 5 points.
+        ' The point count is half the array length, rounded down, so an 11-element array gives 5
+        ' points.
         Dim outputDataPoints As Integer = singleTraceData.Length \ 2
 
         Dim realData(outputDataPoints - 1) As Double
