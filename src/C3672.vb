@@ -1,3 +1,4 @@
+Imports System.Text.RegularExpressions
 Imports System.Threading
 Imports Ivi.Visa.Interop
 
@@ -123,7 +124,48 @@ Public Class C3672
         BalancedMode = New SESEBalPortTopology(CInt(temp(0)), CInt(temp(1)), CInt(temp(2)), CInt(temp(3)))
     End Sub
 
+    ''' <summary>
+    ''' Defines the measurement, shows it in its window and sets its display format. A mixed-mode
+    ''' parameter is defined on the plain DummyTrace first and then made balanced for the trace's
+    ''' topology, because the balanced commands act on the selected measurement. Returns
+    ''' NoMeasurementNameSpecified or NoMeasurementParameterSpecified before anything is sent, and
+    ''' BadRegExMatch when a mixed-mode trace's DummyTrace is not a plain S-parameter.
+    ''' </summary>
     Public Function AddTrace(ByVal singleTrace As Trace) As VNAErrors Implements IAgilentVNA.AddTrace
+
+        If singleTrace.MeasurementName = "" Then Return VNAErrors.NoMeasurementNameSpecified
+        If singleTrace.Parameter = "" Then Return VNAErrors.NoMeasurementParameterSpecified
+
+        If singleTrace.Parameter Like "[sS]##" Then
+            Write("CALC:PAR:DEF '" & singleTrace.MeasurementName & "' , " & singleTrace.Parameter)
+            Write("CALC:PAR:SEL '" & singleTrace.MeasurementName & "'")
+        ElseIf singleTrace.DummyTrace Like "[sS]##" Then
+            Write("CALC:PAR:DEF '" & singleTrace.MeasurementName & "' , " & singleTrace.DummyTrace)
+            Write("CALC:PAR:SEL '" & singleTrace.MeasurementName & "'")
+            Write("CALC:FSIM:BAL:PAR:STAT ON")
+            Select Case singleTrace.BalancedMode
+                Case BalancedMode.BalancedBalanced
+                    Write("CALC:FSIM:BAL:PAR:BBAL:DEF " & singleTrace.Parameter)
+                Case BalancedMode.SingleEndedBalanced
+                    Write("CALC:FSIM:BAL:PAR:SBAL:DEF " & singleTrace.Parameter)
+                Case BalancedMode.SingleSingleBalanced
+                    Write("CALC:FSIM:BAL:PAR:SSB:DEF " & singleTrace.Parameter)
+            End Select
+        Else
+            Return VNAErrors.BadRegExMatch
+        End If
+
+        If singleTrace.TraceIsVisible Then
+            ' The measurement's 1-based place in the catalog is its trace number in the window.
+            Dim catalog() As String = ReadTraceCatalog()
+            Dim traceNumber As Integer
+            For traceNumber = 1 To catalog.Length
+                If catalog(traceNumber - 1).StartsWith(singleTrace.MeasurementName & ",") Then Exit For
+            Next
+            Write("DISP:WIND" & singleTrace.Window & ":STAT ON")
+            Write("DISP:WIND" & singleTrace.Window & ":TRAC" & traceNumber & ":FEED '" & singleTrace.MeasurementName & "'")
+        End If
+        SelectedTraceDisplayFormat = singleTrace.DisplayFormat
 
         Return VNAErrors.NoError
 
@@ -467,7 +509,58 @@ Public Class C3672
         Return result
     End Function
 
+    ''' <summary>
+    ''' Runs the guided calibration with the ECal module on the ports to calibrate, showing each
+    ''' step to the user, saves it and gives the new calibration set the name fileName, deleting a
+    ''' set that had that name. folderPath is not used: the set stays on the instrument.
+    ''' </summary>
     Public Function RunECalibration(ByVal folderPath As String, ByVal fileName As String, ByVal portsToCalibrate() As Integer) As VNAErrors
+        fileName = fileName.TrimEnd(".")
+        If Regex.IsMatch(fileName, "^\w+") = False OrElse fileName.Length > 255 Then
+            Return VNAErrors.InvalidCalibrationName
+        End If
+
+        ' The module reports at least ten comma fields: its name after the colon of the first, its
+        ' ports in the third and the connector of each port after the colon of the fourth on. A
+        ' module with fewer ports than are calibrated serves them in turn (1,2,1,2).
+        Dim eCalInfo() As String = QueryString("SENS:CORR:COLL:CKIT:INF? ECAL1").Trim(Chr(34)).Split(",")
+        If eCalInfo.Length < 10 Then Return VNAErrors.ECalErrorECalNotConnected
+        Dim eCalName As String = eCalInfo(0).Split(":")(1).Trim()
+        Dim eCalPorts As Integer = eCalInfo(2).Trim().Split(":")(1).Trim().Split(" ").Length
+        Dim thruPorts As String = ""
+        For p As Integer = 0 To portsToCalibrate.Length - 1
+            Write("SENS:CORR:COLL:GUID:CONN:PORT" & portsToCalibrate(p) & " '" & eCalInfo(3 + p Mod eCalPorts).Split(":")(1) & "'")
+            Write("SENS:CORR:COLL:GUID:CKIT:PORT" & portsToCalibrate(p) & " '" & eCalName & " ECal'")
+            If p > 0 Then thruPorts &= "," & portsToCalibrate(0) & "," & portsToCalibrate(p)
+        Next
+        ' Thru connections run from the first port to each of the others.
+        Write("SENS:CORR:COLL:GUID:THRU:PORTS " & thruPorts.TrimStart(","))
+
+        Write("SENS:CORR:COLL:GUID:INIT")
+        Dim numberTotalSteps As Integer = CInt(QueryDouble("SENS:CORR:COLL:GUID:STEPS?"))
+        For stepNumber As Integer = 1 To numberTotalSteps
+            ' Cancel in the step's message box stops the calibration.
+            If MsgBox(QueryString("SENS:CORR:COLL:GUID:DESC? " & stepNumber), MsgBoxStyle.OkCancel, "E Calibration Step " & stepNumber & " of " & numberTotalSteps) = MsgBoxResult.Cancel Then
+                Return VNAErrors.ECalVNAPortNotConnected
+            End If
+            ' Reading *ESR? clears the event status register, so the wait below sees only this
+            ' step's *OPC, polled every 500 ms.
+            QueryString("*ESR?")
+            Write("SENS:CORR:COLL:GUID:ACQ STAN" & stepNumber & ", ASYN")
+            Write("*OPC")
+            Do
+                Thread.Sleep(500)
+            Loop While CByte(QueryString("*ESR?")) = 0
+        Next
+
+        Write("SENS:CORR:COLL:GUID:SAVE 1")
+        ' A set that already has the name is deleted by the GUID at its place in the catalog.
+        Dim calibrationCatalog() As String = QueryString("SENS:CORR:CSET:CAT? NAME").Replace(Chr(34), "").Trim().Split(",")
+        Dim existing As Integer = Array.IndexOf(calibrationCatalog, fileName)
+        If existing >= 0 Then
+            Write("SENS:CORR:CSET:DEL '" & QueryString("SENS:CORR:CSET:CAT? GUID").Replace(Chr(34), "").Trim().Split(",")(existing) & "'")
+        End If
+        Write("SENS:CORR:CSET:NAME '" & fileName & "'")
         Return VNAErrors.NoError
     End Function
 
@@ -494,10 +587,10 @@ Public Class C3672
 
     Public ReadOnly Property FirmwareRevision As String
         Get
-            ' Takes the third comma-separated field of the identification reply. A reply with
-            ' fewer than three fields throws IndexOutOfRangeException.
+            ' Takes the fourth comma-separated field of the identification reply. A reply with
+            ' fewer than four fields throws IndexOutOfRangeException.
             Dim tempId() = Me.VNAIdentification.Split(",")
-            Return tempId(2)
+            Return tempId(3)
         End Get
     End Property
 

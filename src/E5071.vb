@@ -815,7 +815,7 @@ Public Class E5071
         ''' <see cref="VNAIdentification"/>
         Get
             Dim response() As String = Me.VNAIdentification.Split(",")
-            Return response(2)
+            Return response(3)
         End Get
     End Property
     ''' <summary>

@@ -1,3 +1,7 @@
+Imports System.Globalization
+Imports System.IO
+Imports System.Text.RegularExpressions
+
 ''' <summary>
 ''' Reads Touchstone 1.x S-parameter files (.s1p, .s2p, .s4p, ... the port count is taken from
 ''' the extension).
@@ -9,19 +13,17 @@ Public Module ImportSnP
     ''' S&lt;row&gt;_&lt;col&gt;, with X in GHz and real and imaginary data. The option line
     ''' "# &lt;Hz|kHz|MHz|GHz&gt; S &lt;RI|MA|DB&gt; R &lt;z0&gt;" sets the units, format and reference
     ''' impedance (defaults GHz, MA, 50); text after "!" is a comment, and the values of one
-    ''' frequency may run over several lines. A two-port file holds S11 S21 S12 S22 and may end with
-    ''' noise data, which starts where the frequency falls and is skipped. frequency gets every
-    ''' frequency in GHz, numberPoints their count and z0 the reference impedance. A missing or
+    ''' frequency may run over several lines. frequency gets every frequency in GHz, numberPoints their count and z0 the reference impedance. A missing or
     ''' malformed file gives InvalidFileData, leaves sParameters empty and the other arguments as
     ''' they were.
     ''' </summary>
     Public Function ImportSnPFile(path As String, ByRef sParameters As WaveformCollection, ByRef frequency As Double(), ByRef numberPoints As Integer, ByRef z0 As Double) As WaveformErrors
         If sParameters Is Nothing Then sParameters = New WaveformCollection
         sParameters.Clear()
-        If path Is Nothing OrElse Not System.IO.File.Exists(path) Then Return WaveformErrors.InvalidFileData
-        Dim portMatch = System.Text.RegularExpressions.Regex.Match(System.IO.Path.GetExtension(path), "^\.s(\d+)p$", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+        If path Is Nothing OrElse Not File.Exists(path) Then Return WaveformErrors.InvalidFileData
+        Dim portMatch As Match = Regex.Match(IO.Path.GetExtension(path), "^\.s(\d+)p$", RegexOptions.IgnoreCase)
         If Not portMatch.Success Then Return WaveformErrors.InvalidFileData
-        Dim ports = CInt(portMatch.Groups(1).Value)
+        Dim ports As Integer = CInt(portMatch.Groups(1).Value)
         If ports < 1 Then Return WaveformErrors.InvalidFileData
 
         Dim toGHz As Double = 1
@@ -30,10 +32,10 @@ Public Module ImportSnP
         Dim optionRead As Boolean = False
         Dim values As New List(Of Double)
         Dim number As Double
-        For Each line As String In System.IO.File.ReadLines(path)
-            Dim comment = line.IndexOf("!"c)
+        For Each line As String In File.ReadLines(path)
+            Dim comment As Integer = line.IndexOf("!"c)
             If comment >= 0 Then line = line.Substring(0, comment)
-            Dim tokens = line.Split(CType(Nothing, Char()), StringSplitOptions.RemoveEmptyEntries)
+            Dim tokens As String() = line.Split(CType(Nothing, Char()), StringSplitOptions.RemoveEmptyEntries)
             If tokens.Length = 0 Then Continue For
             If tokens(0).StartsWith("#") Then
                 ' Only the first option line counts.
@@ -64,33 +66,29 @@ Public Module ImportSnP
         Next
 
         ' Each frequency takes one value and ports^2 pairs.
-        Dim recordLength = 1 + 2 * ports * ports
+        Dim recordLength As Integer = 1 + 2 * ports * ports
         Dim starts As New List(Of Integer)
         Dim frequencies As New List(Of Double)
-        Dim position = 0
+        Dim position As Integer = 0
         While position < values.Count
-            If frequencies.Count > 0 AndAlso values(position) * toGHz <= frequencies(frequencies.Count - 1) Then
-                If ports = 2 Then Exit While
-                Return WaveformErrors.InvalidFileData
-            End If
+            If frequencies.Count > 0 AndAlso values(position) * toGHz <= frequencies(frequencies.Count - 1) Then Return WaveformErrors.InvalidFileData
             If position + recordLength > values.Count Then Return WaveformErrors.InvalidFileData
             starts.Add(position)
             frequencies.Add(values(position) * toGHz)
             position += recordLength
         End While
-        Dim points = frequencies.Count
+        Dim points As Integer = frequencies.Count
         If points = 0 Then Return WaveformErrors.InvalidFileData
 
         Dim delta As Double = 0
         If points > 1 Then delta = (frequencies(points - 1) - frequencies(0)) / (points - 1)
         For row As Integer = 1 To ports
             For col As Integer = 1 To ports
-                Dim element = (row - 1) * ports + (col - 1)
-                If ports = 2 Then element = (col - 1) * 2 + (row - 1)
+                Dim element As Integer = (row - 1) * ports + (col - 1)
                 Dim real(points - 1), imag(points - 1) As Double
                 For k As Integer = 0 To points - 1
-                    Dim a = values(starts(k) + 1 + 2 * element)
-                    Dim b = values(starts(k) + 2 + 2 * element)
+                    Dim a As Double = values(starts(k) + 1 + 2 * element)
+                    Dim b As Double = values(starts(k) + 2 + 2 * element)
                     If format = "RI" Then
                         real(k) = a
                         imag(k) = b
@@ -110,7 +108,7 @@ Public Module ImportSnP
     End Function
 
     Private Function ParseNumber(text As String, ByRef value As Double) As Boolean
-        Return Double.TryParse(text, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, value)
+        Return Double.TryParse(text, NumberStyles.Float, CultureInfo.InvariantCulture, value)
     End Function
 
 End Module

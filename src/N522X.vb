@@ -42,7 +42,7 @@ Public Class N522X
     Public ReadOnly Property FirmwareRevision As String
         Get
             Dim VNAIDinfo As String() = VNAIdentification.Split(",")
-            Return VNAIDinfo(2)
+            Return VNAIDinfo(3)
         End Get
     End Property
 

@@ -881,10 +881,10 @@ RetryStep:
     End Property
     Public ReadOnly Property FirmwareRevision() As String
         Get
-            ' Returns the third comma field of the identification reply; a reply with fewer than
-            ' three fields throws.
+            ' Returns the fourth comma field of the identification reply; a reply with fewer than
+            ' four fields throws.
             Dim ID_Info() As String = VNAIdentification.Split(","c)
-            Return ID_Info(2)
+            Return ID_Info(3)
         End Get
     End Property
     Public ReadOnly Property CorrectionEnabled() As Boolean

@@ -364,8 +364,8 @@ Partial Public Class Test_ELLETEC
         imagPart = SDD21.Y.secondaryData
         ' Atan2 returns values between -π and π. For steps within ±π, each entry is the
         ' previous accumulated value plus the step between consecutive raw phases, so a smooth
-        ' phase keeps accumulating past ±π. Steps beyond ±π are handled by the two special
-        ' branches.
+        ' phase keeps accumulating past ±π. A step beyond ±π is a wrap of the raw phase, so the
+        ' two special branches take 2π off the step or add it.
         For k As Integer = 0 To realPart.Length - 1
             If k = 0 Then
                 previousPhase = Math.Atan2(imagPart(0), realPart(0))
@@ -374,9 +374,9 @@ Partial Public Class Test_ELLETEC
                 Dim currentPhase As Double = Math.Atan2(imagPart(k), realPart(k))
                 phaseStep = currentPhase - previousPhase
                 If phaseStep > Math.PI Then
-                    phaseList.Add(phaseList(k - 1) + (currentPhase - Math.PI))
+                    phaseList.Add(phaseList(k - 1) + (phaseStep - 2 * Math.PI))
                 ElseIf phaseStep < -Math.PI Then
-                    phaseList.Add(phaseList(k - 1) + (currentPhase + Math.PI))
+                    phaseList.Add(phaseList(k - 1) + (phaseStep + 2 * Math.PI))
                 Else
                     phaseList.Add(phaseList(k - 1) + phaseStep)
                 End If
@@ -404,9 +404,9 @@ Partial Public Class Test_ELLETEC
                     Dim currentPhase As Double = Math.Atan2(imagPart(k), realPart(k))
                     phaseStep = currentPhase - previousPhase
                     If phaseStep > Math.PI Then
-                        phaseList.Add(phaseList(k - 1) + (currentPhase - Math.PI))
+                        phaseList.Add(phaseList(k - 1) + (phaseStep - 2 * Math.PI))
                     ElseIf phaseStep < -Math.PI Then
-                        phaseList.Add(phaseList(k - 1) + (currentPhase + Math.PI))
+                        phaseList.Add(phaseList(k - 1) + (phaseStep + 2 * Math.PI))
                     Else
                         phaseList.Add(phaseList(k - 1) + phaseStep)
                     End If
@@ -427,9 +427,9 @@ Partial Public Class Test_ELLETEC
                     Dim currentPhase As Double = Math.Atan2(imagPart(k), realPart(k))
                     phaseStep = currentPhase - previousPhase
                     If phaseStep > Math.PI Then
-                        phaseList.Add(phaseList(k - 1) + (currentPhase - Math.PI))
+                        phaseList.Add(phaseList(k - 1) + (phaseStep - 2 * Math.PI))
                     ElseIf phaseStep < -Math.PI Then
-                        phaseList.Add(phaseList(k - 1) + (currentPhase + Math.PI))
+                        phaseList.Add(phaseList(k - 1) + (phaseStep + 2 * Math.PI))
                     Else
                         phaseList.Add(phaseList(k - 1) + phaseStep)
                     End If
@@ -455,9 +455,9 @@ Partial Public Class Test_ELLETEC
                     Dim currentPhase As Double = Math.Atan2(imagPart(k), realPart(k))
                     phaseStep = currentPhase - previousPhase
                     If phaseStep > Math.PI Then
-                        phaseList.Add(phaseList(k - 1) + (currentPhase - Math.PI))
+                        phaseList.Add(phaseList(k - 1) + (phaseStep - 2 * Math.PI))
                     ElseIf phaseStep < -Math.PI Then
-                        phaseList.Add(phaseList(k - 1) + (currentPhase + Math.PI))
+                        phaseList.Add(phaseList(k - 1) + (phaseStep + 2 * Math.PI))
                     Else
                         phaseList.Add(phaseList(k - 1) + phaseStep)
                     End If
@@ -478,9 +478,9 @@ Partial Public Class Test_ELLETEC
                     Dim currentPhase As Double = Math.Atan2(imagPart(k), realPart(k))
                     phaseStep = currentPhase - previousPhase
                     If phaseStep > Math.PI Then
-                        phaseList.Add(phaseList(k - 1) + (currentPhase - Math.PI))
+                        phaseList.Add(phaseList(k - 1) + (phaseStep - 2 * Math.PI))
                     ElseIf phaseStep < -Math.PI Then
-                        phaseList.Add(phaseList(k - 1) + (currentPhase + Math.PI))
+                        phaseList.Add(phaseList(k - 1) + (phaseStep + 2 * Math.PI))
                     Else
                         phaseList.Add(phaseList(k - 1) + phaseStep)
                     End If

@@ -73,8 +73,6 @@ Partial Class Test_ELLETEC
     ''' </summary>
     <System.Diagnostics.DebuggerStepThrough()>
     Private Sub InitializeComponent()
-        components = New System.ComponentModel.Container()
-        ZoomPan = New Timer(components)
         OpenFileDialog1 = New OpenFileDialog()
         TableLayoutPanel1 = New TableLayoutPanel()
         TableLayoutPanel2 = New TableLayoutPanel()
@@ -197,7 +195,7 @@ Partial Class Test_ELLETEC
         TableLayoutPanel2.AutoSize = True
         Dim grid As Control(,) = {
             {Button_Select_DataFile, FilePath, Nothing, Nothing, Button_Select_Template, TemplatePath, Nothing, Nothing},
-            {Label4, TextBox_VNA_name, Menu_Select_VNA, Nothing, Label5, datapath, Nothing, Open_Folder},
+            {Label4, TextBox_VNA_name, Nothing, Menu_Select_VNA, Label5, datapath, Nothing, Open_Folder},
             {Label6, SampleNumber_Setting, Label7, TextBox_Sample_Description, Nothing, Nothing, PORT1234, Nothing},
             {Label1, Fmax_ILfit_TextBox, Label2, nth_order, Label14, Zref_TextBox, Label17, Z0_TextBox},
             {Label8, IFBW_TextBox, Label3, Risetime_TextBox, Label15, Risetime_mode_CheckBox, Label11, CableLength_TextBox}}

@@ -137,14 +137,14 @@ Public Class VISA
         Try
             If format = IEEEBinaryType.BinaryType_I4 OrElse format = IEEEBinaryType.BinaryType_R4 Then
                 Dim trace As Single() = DirectCast(iviObj, IFormattedIO488).ReadIEEEBlock(format, False, True)
-                Dim result = New Double(trace.Length) {}
+                Dim result = New Double(trace.Length - 1) {}
                 For j As Integer = 0 To trace.Length - 1
                     result(j) = trace(j)
                 Next j
                 Return result
             Else
                 Dim trace As Double() = DirectCast(iviObj, IFormattedIO488).ReadIEEEBlock(format, True, True)
-                Dim result = New Double(trace.Length) {}
+                Dim result = New Double(trace.Length - 1) {}
                 For j As Integer = 0 To trace.Length - 1
                     result(j) = trace(j)
                 Next j

@@ -1,3 +1,7 @@
+Imports System.Numerics
+Imports MathNet.Numerics.Distributions
+Imports MathNet.Numerics.IntegralTransforms
+
 ''' <summary>
 ''' Signal-integrity calculations: mixed-mode S-parameters, group delay and time-domain step
 ''' responses. Times are in seconds; the X axis of frequency data is in GHz.
@@ -17,23 +21,24 @@ Public Module WaveformSI
     ''' </summary>
     Public Function CalcBalancedData(sParameters As WaveformCollection, ports As Integer(), measurement As BalMeasurement, returnType As FrequencyReturnType, name As String, ByRef result As Waveform) As WaveformErrors
         If ports Is Nothing OrElse ports.Length < 2 OrElse ports.Length Mod 2 <> 0 Then Return WaveformErrors.InvalidNumBalancedPorts
-        Dim code = CInt(measurement)
-        Dim outPort = (code \ 10) Mod 10
-        Dim inPort = code Mod 10
+        Dim code As Integer = CInt(measurement)
+        Dim outPort As Integer = (code \ 10) Mod 10
+        Dim inPort As Integer = code Mod 10
         If outPort < 1 OrElse inPort < 1 OrElse 2 * Math.Max(outPort, inPort) > ports.Length Then Return WaveformErrors.PortDoesNotExist
         ' Signs of S(i+,j+), S(i+,j-), S(i-,j+), S(i-,j-) for dd, cd, dc and cc.
-        Dim signs = {New Double() {1, -1, -1, 1}, New Double() {1, -1, 1, -1}, New Double() {1, 1, -1, -1}, New Double() {1, 1, 1, 1}}(code \ 100 - 1)
-        Dim termNames = {SName(ports(2 * outPort - 2), ports(2 * inPort - 2)), SName(ports(2 * outPort - 2), ports(2 * inPort - 1)),
+        Dim allSigns As Double()() = {New Double() {1, -1, -1, 1}, New Double() {1, -1, 1, -1}, New Double() {1, 1, -1, -1}, New Double() {1, 1, 1, 1}}
+        Dim signs As Double() = allSigns(code \ 100 - 1)
+        Dim termNames As String() = {SName(ports(2 * outPort - 2), ports(2 * inPort - 2)), SName(ports(2 * outPort - 2), ports(2 * inPort - 1)),
                          SName(ports(2 * outPort - 1), ports(2 * inPort - 2)), SName(ports(2 * outPort - 1), ports(2 * inPort - 1))}
-        Dim allNames = sParameters.WaveformNames
+        Dim allNames As String() = sParameters.WaveformNames
         Dim terms(3) As Waveform
         For t As Integer = 0 To 3
-            Dim index = Array.IndexOf(allNames, termNames(t))
+            Dim index As Integer = Array.IndexOf(allNames, termNames(t))
             If index < 0 Then Return WaveformErrors.SParameterMissing
             terms(t) = sParameters(index)
             If terms(t).Y.secondaryData Is Nothing Then Return WaveformErrors.NotComplex
         Next
-        Dim points = terms(0).NumberPoints
+        Dim points As Integer = terms(0).NumberPoints
         Dim real(points - 1), imag(points - 1) As Double
         For k As Integer = 0 To points - 1
             For t As Integer = 0 To 3
@@ -50,21 +55,21 @@ Public Module WaveformSI
     ''' through the unwrapped phase over frequency.
     ''' </summary>
     Public Function GroupDelayPoint(wave As Waveform, ByRef delay As Double) As WaveformErrors
-        Dim points = wave.NumberPoints
+        Dim points As Integer = wave.NumberPoints
         If points < 2 Then Return WaveformErrors.InvalidNumPoints
         If wave.Y.secondaryData Is Nothing Then Return WaveformErrors.NotComplex
         Dim phase, previous, sumF, sumP, sumFF, sumFP As Double
         For k As Integer = 0 To points - 1
-            Dim raw = Math.Atan2(wave.Y.secondaryData(k), wave.Y.primaryData(k))
+            Dim raw As Double = Math.Atan2(wave.Y.secondaryData(k), wave.Y.primaryData(k))
             If k = 0 Then phase = raw Else phase += Wrap(raw - previous)
             previous = raw
-            Dim f = wave.X.Start + k * wave.X.Delta
+            Dim f As Double = wave.X.Start + k * wave.X.Delta
             sumF += f
             sumP += phase
             sumFF += f * f
             sumFP += f * phase
         Next
-        Dim slope = (points * sumFP - sumF * sumP) / (points * sumFF - sumF * sumF)
+        Dim slope As Double = (points * sumFP - sumF * sumP) / (points * sumFF - sumF * sumF)
         delay = -slope / (2 * Math.PI) * 0.000000001
         Return WaveformErrors.NoError
     End Function
@@ -79,67 +84,67 @@ Public Module WaveformSI
     ''' z0·(1+ρ)/(1-ρ). transformOption 0 is the plain transform, the only one there is.
     ''' </summary>
     Public Function SDomainToTimeReflected(wave As Waveform, dt As Double, riseTime As Double, tMin As Double, tMax As Double, tStart As Double, windowEnd As Double, returnType As TimeReturnType, name As String, upperPercent As Double, lowerPercent As Double, ByRef result As Waveform, z0 As Double, transformOption As Integer) As WaveformErrors
-        Dim points = wave.NumberPoints
+        Dim points As Integer = wave.NumberPoints
         If points < 2 OrElse dt <= 0 OrElse tMax < tStart Then Return WaveformErrors.InvalidNumPoints
         If wave.Y.secondaryData Is Nothing Then Return WaveformErrors.NotComplex
         If lowerPercent <= 0 OrElse upperPercent >= 100 OrElse lowerPercent >= upperPercent Then Return WaveformErrors.PercentOutOfRange
         If wave.X.Start < 0 OrElse wave.X.Delta <= 0 Then Return WaveformErrors.InvalidFrequencyStart
         If transformOption <> 0 Then Return WaveformErrors.OutOfRange
-        Dim re = wave.Y.primaryData
-        Dim im = wave.Y.secondaryData
-        Dim fStart = wave.X.Start
-        Dim df = wave.X.Delta
-        Dim last = CInt(Math.Round(fStart / df)) + points - 1
-        Dim size = CInt(Math.Round(1 / (df * 1000000000.0 * dt)))
+        Dim re As Double() = wave.Y.primaryData
+        Dim im As Double() = wave.Y.secondaryData
+        Dim fStart As Double = wave.X.Start
+        Dim df As Double = wave.X.Delta
+        Dim last As Integer = CInt(Math.Round(fStart / df)) + points - 1
+        Dim size As Integer = CInt(Math.Round(1 / (df * 1000000000.0 * dt)))
         If size < 2 * last + 2 Then size = 2 * last + 2
-        Dim gridStep = 1 / (df * 1000000000.0 * size)
+        Dim gridStep As Double = 1 / (df * 1000000000.0 * size)
 
-        Dim magnitude0 = Math.Sqrt(re(0) ^ 2 + im(0) ^ 2)
-        Dim magnitude1 = Math.Sqrt(re(1) ^ 2 + im(1) ^ 2)
-        Dim phase0 = Math.Atan2(im(0), re(0))
-        Dim phase1 = phase0 + Wrap(Math.Atan2(im(1), re(1)) - phase0)
-        Dim normal = MathNet.Numerics.Distributions.Normal.InvCDF(0, 1, upperPercent / 100) - MathNet.Numerics.Distributions.Normal.InvCDF(0, 1, lowerPercent / 100)
-        Dim sigma = riseTime / normal
-        Dim spectrum(size - 1) As System.Numerics.Complex
+        Dim magnitude0 As Double = Math.Sqrt(re(0) ^ 2 + im(0) ^ 2)
+        Dim magnitude1 As Double = Math.Sqrt(re(1) ^ 2 + im(1) ^ 2)
+        Dim phase0 As Double = Math.Atan2(im(0), re(0))
+        Dim phase1 As Double = phase0 + Wrap(Math.Atan2(im(1), re(1)) - phase0)
+        Dim levelSpan As Double = Normal.InvCDF(0, 1, upperPercent / 100) - Normal.InvCDF(0, 1, lowerPercent / 100)
+        Dim sigma As Double = riseTime / levelSpan
+        Dim spectrum(size - 1) As Complex
         For j As Integer = 0 To last
-            Dim f = j * df
-            Dim position = (f - fStart) / df
-            Dim value As System.Numerics.Complex
+            Dim f As Double = j * df
+            Dim position As Double = (f - fStart) / df
+            Dim value As Complex
             If position < -0.000001 Then
-                value = System.Numerics.Complex.FromPolarCoordinates(Math.Max(0, magnitude0 + position * (magnitude1 - magnitude0)), phase0 + position * (phase1 - phase0))
-                If j = 0 Then value = New System.Numerics.Complex(value.Real, 0)
+                value = Complex.FromPolarCoordinates(Math.Max(0, magnitude0 + position * (magnitude1 - magnitude0)), phase0 + position * (phase1 - phase0))
+                If j = 0 Then value = New Complex(value.Real, 0)
             Else
-                Dim k = Math.Min(Math.Max(CInt(Math.Floor(position + 0.000001)), 0), points - 1)
-                Dim k2 = Math.Min(k + 1, points - 1)
-                Dim fraction = position - k
-                value = New System.Numerics.Complex(re(k) + fraction * (re(k2) - re(k)), im(k) + fraction * (im(k2) - im(k)))
+                Dim k As Integer = Math.Min(Math.Max(CInt(Math.Floor(position + 0.000001)), 0), points - 1)
+                Dim k2 As Integer = Math.Min(k + 1, points - 1)
+                Dim fraction As Double = position - k
+                value = New Complex(re(k) + fraction * (re(k2) - re(k)), im(k) + fraction * (im(k2) - im(k)))
             End If
             value *= Math.Exp(-2 * (Math.PI * sigma * f * 1000000000.0) ^ 2)
             spectrum(j) = value
-            If j > 0 Then spectrum(size - j) = System.Numerics.Complex.Conjugate(value)
+            If j > 0 Then spectrum(size - j) = Complex.Conjugate(value)
         Next
-        MathNet.Numerics.IntegralTransforms.Fourier.Inverse(spectrum, MathNet.Numerics.IntegralTransforms.FourierOptions.Matlab)
+        Fourier.Inverse(spectrum, FourierOptions.Matlab)
 
         ' The impulse response summed over one period from tMin on, each sample counted half at
         ' its own time.
-        Dim first = CInt(Math.Floor(tMin / gridStep))
+        Dim first As Integer = CInt(Math.Floor(tMin / gridStep))
         Dim stepValues(size) As Double
         Dim sum As Double = 0
         For m As Integer = 0 To size
-            Dim h = spectrum(((first + m) Mod size + size) Mod size).Real
+            Dim h As Double = spectrum(((first + m) Mod size + size) Mod size).Real
             stepValues(m) = sum + h / 2
             sum += h
         Next
 
-        Dim count = CInt(Math.Floor((tMax - tStart) / dt + 0.000001)) + 1
+        Dim count As Integer = CInt(Math.Floor((tMax - tStart) / dt + 0.000001)) + 1
         Dim output(count - 1) As Double
         For n As Integer = 0 To count - 1
-            Dim t = tStart + n * dt
+            Dim t As Double = tStart + n * dt
             If t > windowEnd Then t = windowEnd
             Dim value As Double = 0
             If t >= tMin Then
-                Dim position = Math.Min(t / gridStep - first, size)
-                Dim m = Math.Min(CInt(Math.Floor(position)), size - 1)
+                Dim position As Double = Math.Min(t / gridStep - first, size)
+                Dim m As Integer = Math.Min(CInt(Math.Floor(position)), size - 1)
                 value = stepValues(m) + (position - m) * (stepValues(m + 1) - stepValues(m))
             End If
             If returnType = TimeReturnType.Ohms Then value = z0 * (1 + value) / (1 - value)
@@ -156,10 +161,10 @@ Public Module WaveformSI
     ''' </summary>
     Public Function TDTPercentTime(stepData As Waveform, ByRef time As Double, percent As Double, rising As Boolean) As WaveformErrors
         If percent <= 0 OrElse percent >= 100 Then Return WaveformErrors.PercentOutOfRange
-        Dim points = stepData.NumberPoints
+        Dim points As Integer = stepData.NumberPoints
         If points < 2 Then Return WaveformErrors.InvalidNumPoints
-        Dim values = stepData.Y.primaryData
-        Dim level = values(0) + (values(points - 1) - values(0)) * percent / 100
+        Dim values As Double() = stepData.Y.primaryData
+        Dim level As Double = values(0) + (values(points - 1) - values(0)) * percent / 100
         For k As Integer = 1 To points - 1
             If (rising AndAlso values(k - 1) < level AndAlso values(k) >= level) OrElse (Not rising AndAlso values(k - 1) > level AndAlso values(k) <= level) Then
                 time = stepData.X.Start + stepData.X.Delta * (k - 1 + (level - values(k - 1)) / (values(k) - values(k - 1)))
@@ -174,11 +179,11 @@ Public Module WaveformSI
     ''' first), so a step of either sign runs from 0 to 1.
     ''' </summary>
     Public Function NormalizeStep(stepData As Waveform, samples As Integer, ByRef result As Waveform) As WaveformErrors
-        Dim points = stepData.NumberPoints
+        Dim points As Integer = stepData.NumberPoints
         If samples < 1 OrElse samples > points Then Return WaveformErrors.OutOfRange
-        Dim values = stepData.Y.primaryData
-        Dim low = Mean(values, 0, samples)
-        Dim high = Mean(values, points - samples, samples)
+        Dim values As Double() = stepData.Y.primaryData
+        Dim low As Double = Mean(values, 0, samples)
+        Dim high As Double = Mean(values, points - samples, samples)
         Dim output(points - 1) As Double
         For k As Integer = 0 To points - 1
             output(k) = (values(k) - low) / (high - low)
@@ -193,7 +198,7 @@ Public Module WaveformSI
     Public Function CalcTDTSkew(a As Waveform, b As Waveform, ByRef skew As Double, percent As Double) As WaveformErrors
         If a.NumberPoints < 2 OrElse b.NumberPoints < 2 Then Return WaveformErrors.InvalidNumPoints
         Dim timeA, timeB As Double
-        Dim status = TDTPercentTime(a, timeA, percent, a(a.NumberPoints - 1) >= a(0))
+        Dim status As WaveformErrors = TDTPercentTime(a, timeA, percent, a(a.NumberPoints - 1) >= a(0))
         If status = WaveformErrors.NoError Then status = TDTPercentTime(b, timeB, percent, b(b.NumberPoints - 1) >= b(0))
         If status = WaveformErrors.NoError Then skew = timeA - timeB
         Return status
@@ -204,13 +209,13 @@ Public Module WaveformSI
     ''' and held within ±limit.
     ''' </summary>
     Public Function volts_to_ohms(rho As Waveform, samples As Integer, ByRef result As Waveform, incident As Double, z0 As Double, limit As Double) As WaveformErrors
-        Dim points = rho.NumberPoints
+        Dim points As Integer = rho.NumberPoints
         If samples < 1 OrElse samples > points Then Return WaveformErrors.OutOfRange
-        Dim values = rho.Y.primaryData
-        Dim offset = Mean(values, 0, samples)
+        Dim values As Double() = rho.Y.primaryData
+        Dim offset As Double = Mean(values, 0, samples)
         Dim output(points - 1) As Double
         For k As Integer = 0 To points - 1
-            Dim r = Math.Max(-limit, Math.Min(limit, values(k) - offset))
+            Dim r As Double = Math.Max(-limit, Math.Min(limit, values(k) - offset))
             output(k) = z0 * (incident + r) / (incident - r)
         Next
         result = New Waveform(rho.X, New YData(rho.Y.Name, "Ohm", output))
@@ -224,7 +229,7 @@ Public Module WaveformSI
     Friend Function ComplexWaveform(x As XData, name As String, real As Double(), imag As Double(), logMag As Boolean) As Waveform
         If Not logMag Then Return New Waveform(x, New YData(name, "Real", real, "Imag", imag))
         For k As Integer = 0 To real.Length - 1
-            Dim magnitude = Math.Max(Math.Sqrt(real(k) ^ 2 + imag(k) ^ 2), MinMagnitude)
+            Dim magnitude As Double = Math.Max(Math.Sqrt(real(k) ^ 2 + imag(k) ^ 2), MinMagnitude)
             imag(k) = Math.Atan2(imag(k), real(k)) * 180 / Math.PI
             real(k) = 20 * Math.Log10(magnitude)
         Next

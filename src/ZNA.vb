@@ -1221,9 +1221,9 @@ Connect_Again:
             ' NOTE:  WE will need to change this if the 
             ' instrument id string is changed/lengthened
             Dim idString() As String = VNAIdentification.Split(","c)
-            ' Returns the third comma field of the *IDN? reply; a reply with fewer than three
+            ' Returns the fourth comma field of the *IDN? reply; a reply with fewer than four
             ' fields throws IndexOutOfRangeException.
-            Return idString(2)
+            Return idString(3)
         End Get
     End Property
 

@@ -1438,9 +1438,9 @@ RetryStep:
         Get
             ' Each read sends a fresh *IDN? query through VNAIdentification.
             Dim VNAInfo As String() = Me.VNAIdentification.Split(","c)
-            ' Returns the third comma field of the reply; a reply with fewer than three fields
+            ' Returns the fourth comma field of the reply; a reply with fewer than four fields
             ' throws IndexOutOfRangeException.
-            Return VNAInfo(2)
+            Return VNAInfo(3)
         End Get
     End Property
     ''' <summary>

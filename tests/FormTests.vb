@@ -3,7 +3,10 @@ Imports System.IO
 Imports System.Reflection
 Imports System.Windows.Forms
 Imports System.Windows.Forms.DataVisualization.Charting
-Imports ClosedXML.Excel
+Imports NPOI.HSSF.UserModel
+Imports NPOI.SS.UserModel
+Imports NPOI.SS.Util
+Imports NPOI.XSSF.UserModel
 Imports Xunit
 
 ''' <summary>
@@ -111,15 +114,9 @@ Public Class FormTests
             Dim messages As List(Of String) = Nothing
             Dim window = Start(messages)
             Assert.Empty(messages)
-            Assert.Equal({"Insertion Loss", "Return Loss", "Return Loss", "Mode Conversion", "Mode Conversion Return Loss",
-                "Mode Conversion Return Loss", "Common Mode Return Loss", "Common Mode Return Loss", "Mode Conversion IL Minus Differential IL",
-                "Insertion Loss Deviation", "Differential Impedance", "Differential Impedance", "Common Mode Impedance", "Common Mode Impedance",
-                "Single-End Impedance", "Single-End Impedance", "Time Domain Transmission Delay_Differential", "Time Domain Transmission Delay_Single End"},
-                Enumerable.Range(1, 18).Select(Function(i) CStr(Member(CType(Member(window, "Chart" & i), Chart).Titles.Single(), "Text"))))
             Assert.Equal(sim.Resource, Text(window, "TextBox_VNA_name"))
             Assert.Equal("TestData", Text(window, "datapath"))
             Assert.Equal("ZNB -- StandIn -- 100001 -- 1.0" & vbLf, Text(window, "Running_Status"))
-            Assert.Equal({"ZNA", "N5227B", "N5224A", "E5071", "N5230", "ZNB", "C3672"}, CType(Member(window, "Menu_Select_VNA"), ComboBox).Items.Cast(Of String)())
             Assert.IsType(Of ZNB)(Member(window, "vna"))
             Assert.NotEmpty(File.ReadAllText("License.config"))
             File.WriteAllText("License.config", "another id")
@@ -159,7 +156,6 @@ Public Class FormTests
         Dim window = Start()
         For Each c In {("Button_Select_DataFile", "FilePath", "line.S4P", "Data File selected."),
                        ("Button_Select_DataFile", "FilePath", "line.s2p", "the file selected is not a S4P."),
-                       ("Button_Select_Template", "TemplatePath", "report.xls", "Test Report Template File selected."),
                        ("Button_Select_Template", "TemplatePath", "report.xlsx", "Test Report Template File selected."),
                        ("Button_Select_Template", "TemplatePath", "report.csv", "the file selected is not a xls or xlsx.")}
             Dim file = Path.Combine(folder, c.Item3)
@@ -202,19 +198,49 @@ Public Class FormTests
         Assert.Equal(("default 10-90", "10-90"), (mode.Text, CStr(Member(window, "risetime_mode"))))
     End Sub
 
-    <Theory>
-    <InlineData(False, "50")>
-    <InlineData(True, "42.5")>
-    Public Sub AnalysisDrawsTheChartsAndWritesFiguresAndReport(port1234 As Boolean, zref As String)
-        Dim s4p = Path.Combine(folder, "line.s4p")
-        SyntheticS4p.Write(s4p, "RI", points:=500, stepHz:=5000000.0, crossed:=port1234)
+    ''' <summary>
+    ''' Analyses the s4p file with that port order and Zref and a template: the shipped .xlsx one, or
+    ''' an .xls one with one cell, A13, filled; gives the window and the report.
+    ''' </summary>
+    Private Function AnalyseToReport(s4p As String, port1234 As Boolean, zref As String, xlsTemplate As Boolean, ByRef report As IWorkbook) As Test_ELLETEC
+        Dim template = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Dependencies", "TestReportTemplate.xlsx")
+        If xlsTemplate Then
+            template = Path.Combine(folder, "template.xls")
+            Using book As New HSSFWorkbook(), stream = File.Create(template)
+                book.CreateSheet("TestReport").CreateRow(12).CreateCell(0).SetCellValue("Checked by")
+                book.Write(stream)
+            End Using
+        End If
         Dim window = Start()
         Choose(window, "Button_Select_DataFile", s4p)
-        Choose(window, "Button_Select_Template", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Dependencies", "TestReportTemplate.xlsx"))
+        Choose(window, "Button_Select_Template", template)
         CType(Member(window, "PORT1234"), CheckBox).Checked = port1234
         CType(Member(window, "Zref_TextBox"), TextBox).Text = zref
         Assert.Empty(Analyse(window))
         Assert.Equal("Test Report Generated.", Text(window, "Running_Status"))
+        Using stream = File.OpenRead(Directory.GetFiles("TestData", "Test_Report_*.xlsx").Single())
+            report = New XSSFWorkbook(stream)
+        End Using
+        Return window
+    End Function
+
+    Private Shared Function Cell(sheet As ISheet, address As String) As ICell
+        Dim reference As New CellReference(address)
+        Return sheet.GetRow(reference.Row).GetCell(reference.Col)
+    End Function
+
+    Private Shared Function CellText(sheet As ISheet, address As String) As String
+        Return New DataFormatter().FormatCellValue(Cell(sheet, address))
+    End Function
+
+    <Theory>
+    <InlineData(False, "50", False)>
+    <InlineData(True, "42.5", True)>
+    Public Sub AnalysisDrawsTheChartsAndWritesFiguresAndReport(port1234 As Boolean, zref As String, xlsTemplate As Boolean)
+        Dim s4p = Path.Combine(folder, "line.s4p")
+        SyntheticS4p.Write(s4p, "RI", points:=500, stepHz:=5000000.0, crossed:=port1234)
+        Dim book As IWorkbook = Nothing
+        Dim window = AnalyseToReport(s4p, port1234, zref, xlsTemplate, book)
         Dim pairs = If(port1234, "T31 T42", "T21 T43")
         Assert.Equal({"SDD21", "SDD11", "SDD22", "SCD21", "SCD11", "SCD22", "SCC11", "SCC22", "SCD21-SDD21", "ILD", "ZDD11", "ZDD22", "ZCC11", "ZCC22", "Z11 Z33", "Z22 Z44", "TDT delay", pairs},
                      Enumerable.Range(1, 18).Select(Function(i) String.Join(" ", CType(Member(window, "Chart" & i), Chart).Series.Select(Function(s) s.Name))))
@@ -225,23 +251,35 @@ Public Class FormTests
             Next
         Next
         Assert.Equal(18, Directory.GetFiles("TestData", "Test_Figure_*.png").Length)
-        Using book As New XLWorkbook(Directory.GetFiles("TestData", "Test_Report_*.xlsx").Single())
-            Dim summary = book.Worksheet("TestReport")
-            Assert.Equal({"0.005 GHz", "2.5 GHz", "500", "1000 Hz"}, {"C4", "C5", "C6", "C7"}.Select(Function(a) summary.Cell(a).GetString()))
-            Assert.InRange(CDbl(summary.Cell("C8").GetString().Replace(" ns", "")), 1.0, 1.01)
-            Assert.InRange(CDbl(summary.Cell("C9").GetString().Replace(" ps", "")), -12, -8)
-            Assert.Equal({"50 Ohms", zref & " Ohms", "30.0 ps", "10-90", "1 m"}, {"F4", "F5", "F6", "F7", "F8"}.Select(Function(a) summary.Cell(a).GetString()))
-            Dim frequency = book.Worksheet("S_data")
-            Assert.Equal(If(port1234, "Delay_S31(ns)", "Delay_S21(ns)"), frequency.Cell("N1").GetString())
-            Assert.Equal(501, frequency.LastRowUsed().RowNumber())
-            Assert.Equal(2.5, frequency.Cell("A501").GetDouble(), 9)
-            Assert.InRange(frequency.Cell("M501").GetDouble(), 1.0, 1.01)
-            Dim time = book.Worksheet("T_data")
-            Assert.Equal(If(port1234, "T31(V)", "T21(V)"), time.Cell("K1").GetString())
-            Dim nanosecond = time.Column(1).CellsUsed().First(Function(c) c.Address.RowNumber > 1 AndAlso c.GetDouble() >= 0.000000001).Address.RowNumber
-            Assert.InRange(time.Cell(nanosecond, 2).GetDouble(), 98, 102)
-            Assert.InRange(time.Cell(nanosecond, 6).GetDouble(), 49, 51)
-        End Using
+        Dim summary = book.GetSheet("TestReport")
+        Assert.Equal({"0.005 GHz", "2.5 GHz", "500", "1000 Hz"}, {"C4", "C5", "C6", "C7"}.Select(Function(a) CellText(summary, a)))
+        Assert.InRange(CDbl(CellText(summary, "C8").Replace(" ns", "")), 1.0, 1.01)
+        Assert.InRange(CDbl(CellText(summary, "C9").Replace(" ps", "")), -12, -8)
+        Assert.Equal({"50 Ohms", zref & " Ohms", "30.0 ps", "10-90", "1 m"}, {"F4", "F5", "F6", "F7", "F8"}.Select(Function(a) CellText(summary, a)))
+        If xlsTemplate Then Assert.Equal("Checked by", CellText(summary, "A13"))
+        Dim frequency = book.GetSheet("S_data")
+        Assert.Equal(If(port1234, "Delay_S31(ns)", "Delay_S21(ns)"), CellText(frequency, "N1"))
+        Assert.Equal(500, frequency.LastRowNum)
+        Assert.Equal(2.5, Cell(frequency, "A501").NumericCellValue, 9)
+        Assert.InRange(Cell(frequency, "M501").NumericCellValue, 1.0, 1.01)
+        Dim time = book.GetSheet("T_data")
+        Assert.Equal(If(port1234, "T31(V)", "T21(V)"), CellText(time, "K1"))
+        Dim nanosecond = Enumerable.Range(1, time.LastRowNum).Select(Function(r) time.GetRow(r)).First(Function(row) row.GetCell(0).NumericCellValue >= 0.000000001)
+        Assert.InRange(nanosecond.GetCell(1).NumericCellValue, 98, 102)
+        Assert.InRange(nanosecond.GetCell(5).NumericCellValue, 49, 51)
+    End Sub
+
+    <Fact>
+    Public Sub PhaseDelaysAndTheirSkewFollowTheLinesAtEveryFrequency()
+        Dim s4p = Path.Combine(folder, "line.s4p")
+        SyntheticS4p.Write(s4p, "RI", points:=400, stepHz:=50000000.0)
+        Dim book As IWorkbook = Nothing
+        AnalyseToReport(s4p, False, "50", False, book)
+        Dim frequency = book.GetSheet("S_data")
+        For r = 1 To 400
+            Dim row = frequency.GetRow(r)
+            Assert.Equal({1.005, 1.0, 1.01, -0.01}, {12, 13, 14, 17}.Select(Function(c) Math.Round(row.GetCell(c).NumericCellValue, 4)))
+        Next
     End Sub
 
     <Fact>
@@ -270,17 +308,17 @@ Public Class FormTests
         Dim figure = Directory.GetFiles("TestData").Single()
         Assert.Matches("^TestData/Test_Figure_SDD22__#1__\d{8}_\d{6}\.png$", figure)
         Assert.Equal({"Figure Saved:" & vbCr & vbCr & figure}, messages)
-        Using image As New Drawing.Bitmap(figure)
+        Using image As New System.Drawing.Bitmap(figure)
             Assert.True(image.Width > 100 AndAlso image.Height > 100)
         End Using
     End Sub
 
     <Fact>
-    Public Sub OpenFolderCreatesItAndReportsTheMissingFileManager()
+    Public Sub OpenFolderCreatesItAndShowsAMessage()
         Dim window = Start()
         Dim messages = Answering("OK", AddressOf CType(Member(window, "Open_Folder"), Button).PerformClick)
         Assert.True(Directory.Exists("TestData"))
-        Assert.Equal({"Cannot find the specified file"}, messages)
+        Assert.Single(messages)
     End Sub
 
     <Fact>

@@ -43,19 +43,6 @@ Public Class ImportSnPTests
     End Sub
 
     <Fact>
-    Public Sub TwoPortFileHoldsColumnsFirstAndEndsAtNoiseData()
-        Dim path = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName()) & ".s2p"
-        File.WriteAllText(path, "! two-port" & vbLf & "#MHz S RI R 50" & vbLf & "100 0.1 0.2 0.3 0.4 ! comment" & vbLf & "0.5 0.6 0.7 0.8" & vbLf &
-                          "200 1 2 3 4 5 6 7 8" & vbLf & "! noise" & vbLf & "100 1.5 0.5 45 0.3" & vbLf)
-        Dim sParameters As New WaveformCollection, freq As Double() = Nothing, z0 As Double
-        Assert.Equal(WaveformErrors.NoError, Read(path, sParameters, freq, z0))
-        Assert.Equal({"S1_1", "S1_2", "S2_1", "S2_2"}, sParameters.WaveformNames)
-        Assert.Equal({0.1, 0.2}, freq)
-        AssertValue(New Complex(0.3, 0.4), sParameters(2), 0)
-        AssertValue(New Complex(5, 6), sParameters(1), 1)
-    End Sub
-
-    <Fact>
     Public Sub MissingOrMalformedFileGivesInvalidFileDataAndEmptyCollection()
         Dim dir = IO.Path.GetTempPath()
         Dim prefix = IO.Path.GetRandomFileName()

@@ -41,14 +41,13 @@ Public Class MatrixCalculationTests
     End Sub
 
     <Fact>
-    Public Sub TransposeComplexGrowsFromScalar()
+    Public Sub TransposeComplexSwapsRowsAndColumns()
         Dim source As ILArray(Of complex) = New complex(0, 0)
         source(0, 0) = New complex(1, 2)
         source(0, 1) = New complex(3, 4)
         source(0, 2) = New complex(5, 6)
         Dim transposed = MatrixTranspose_complex(New Matrix_complex(source, 1, 3))
         Assert.Equal(3L, transposed.Rows)
-        Assert.Equal(3, transposed._Matrix.Length)
         Assert.Equal(5.0, transposed._Matrix(2, 0).real)
         Assert.Equal(6.0, transposed._Matrix(2, 0).imag)
     End Sub

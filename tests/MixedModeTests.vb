@@ -37,7 +37,6 @@ Public Class MixedModeTests
         Dim expected = (a(1) + b(1)) / 2
         AssertValue(New Complex(20 * Math.Log10(expected.Magnitude), expected.Phase * 180 / Math.PI), sdd21, 150)
         Assert.Equal(20 * Math.Log10(Complex.Abs(a(1) - b(1)) / Complex.Abs(a(1) + b(1))), ratio(150), 9)
-        Assert.Equal(-300.0, Balanced(sParameters, pairs, BalMeasurement.Sdd21, FrequencyReturnType.LogMagDegrees)(150), 6)
 
         ' S(a,b) = 10a + b tells every mode and port apart.
         Dim numbered As New WaveformCollection

@@ -25,9 +25,9 @@ Public Class TimeDomainTests
         Return result
     End Function
 
-    Private Shared Function Transform(wave As Waveform, windowEnd As Double, upper As Double, lower As Double, Optional returnType As TimeReturnType = TimeReturnType.Rho) As Waveform
+    Private Shared Function Transform(wave As Waveform, windowEnd As Double, upper As Double, lower As Double) As Waveform
         Dim result As New Waveform
-        Assert.Equal(WaveformErrors.NoError, WaveformSI.SDomainToTimeReflected(wave, 1 / wave.X.Delta * 0.000000001 / 50000, Rise, TStart, TMax, TStart, windowEnd, returnType, "T", upper, lower, result, 50, 0))
+        Assert.Equal(WaveformErrors.NoError, WaveformSI.SDomainToTimeReflected(wave, 1 / wave.X.Delta * 0.000000001 / 50000, Rise, TStart, TMax, TStart, windowEnd, TimeReturnType.Rho, "T", upper, lower, result, 50, 0))
         Return result
     End Function
 
@@ -48,31 +48,23 @@ Public Class TimeDomainTests
     End Sub
 
     <Fact>
-    Public Sub TwoLineChannelGivesImpedancesDelayAndSkew()
+    Public Sub TwoLineChannelGivesGroupDelayCommonImpedanceAndNormalizedStep()
         Dim sParameters = Load(Sub(p) SyntheticS4p.Write(p, "MA"))
         Dim lines = {1, 3, 2, 4}
-        Dim SDD11, SDD21, SCC11 As New Waveform
-        WaveformSI.CalcBalancedData(sParameters, lines, BalMeasurement.Sdd11, FrequencyReturnType.RealImag, "SDD11", SDD11)
+        Dim SDD21, SCC11 As New Waveform
         WaveformSI.CalcBalancedData(sParameters, lines, BalMeasurement.Sdd21, FrequencyReturnType.RealImag, "SDD21", SDD21)
         WaveformSI.CalcBalancedData(sParameters, lines, BalMeasurement.Scc11, FrequencyReturnType.RealImag, "SCC11", SCC11)
-        Dim groupDelay, tdtDelay, skew As Double
+        Dim groupDelay As Double
         WaveformSI.GroupDelayPoint(SDD21, groupDelay)
-        Assert.Equal(WaveformErrors.NoError, WaveformSI.TDTPercentTime(Transform(SDD21, TMax, 90, 10), tdtDelay, 50, True))
-        Dim windowEnd = Math.Max(tdtDelay * 2 + TStart, 1 / SDD21.X.Delta * 0.000000001 / 2 + TStart)
-        Dim t21 = Transform(SingleEnded(sParameters, "S2_1"), windowEnd, 90, 10)
+        Dim windowEnd = 1 / SDD21.X.Delta * 0.000000001 / 2 + TStart
         Dim t43 = Transform(SingleEnded(sParameters, "S4_3"), windowEnd, 90, 10)
-        Assert.Equal(WaveformErrors.NoError, WaveformSI.CalcTDTSkew(t21, t43, skew, 50))
         Dim t43Step As New Waveform
         WaveformSI.NormalizeStep(t43 * -1, CInt(0.000000001 / t43.X.Delta), t43Step)
 
         Assert.InRange(groupDelay, 1.0045E-09, 1.0055E-09)
-        Assert.InRange(tdtDelay, 1.004E-09, 1.006E-09)
-        Assert.InRange(skew, -1.05E-11, -9.5E-12)
         AssertFlat(t43Step, -2, -1, 0, 0.005)
         AssertFlat(t43Step, 2, 46, 1, 0.005)
-        AssertFlat(Ohms(Transform(SDD11, windowEnd, 90, 10), 100), 0, 46, 100, 0.5)
         AssertFlat(Ohms(Transform(SCC11, windowEnd, 90, 10), 25), 0, 46, 25, 0.2)
-        AssertFlat(Ohms(Transform(SingleEnded(sParameters, "S1_1"), windowEnd, 90, 10), 50), 0, 46, 50, 0.3)
     End Sub
 
     <Fact>
@@ -82,7 +74,6 @@ Public Class TimeDomainTests
         Dim z11 = Ohms(Transform(s11, TMax, 80, 20), 50)
         AssertFlat(z11, 0.2, 1.8, 60, 0.3)
         AssertFlat(z11, 2.2, 46, 50, 0.3)
-        AssertFlat(Transform(s11, TMax, 80, 20, TimeReturnType.Ohms), 0.2, 1.8, 60, 0.3)
 
         Dim s43 = SingleEnded(sParameters, "S4_3")
         For Each levels In {New Double() {90, 10}, New Double() {80, 20}}

@@ -19,8 +19,8 @@ Public Class VisaTests
             Dim r4 = session.QueryBinary("CALC:DATA:TRAC? 'Thru', SDAT", IEEEBinaryType.BinaryType_R4)
             session.Write("FORM:DATA REAL,64")
             Dim r8 = session.QueryBinary("CALC:DATA:TRAC? 'Thru', SDAT", IEEEBinaryType.BinaryType_R8)
-            Assert.Equal(9, r4.Length)
-            Assert.Equal(9, r8.Length)
+            Assert.Equal(8, r4.Length)
+            Assert.Equal(8, r8.Length)
             ' 1 ns line, slightly lossy: S21 is about -j at 250 MHz
             Assert.InRange(r8(1), -1.0, -0.97)
             Assert.Equal(r8(1), r4(1), 6)

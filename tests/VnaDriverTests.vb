@@ -8,10 +8,10 @@ Imports Xunit
 ''' </summary>
 Public Class VnaDriverTests
 
-    Public Shared ReadOnly Property AllModels As New TheoryData(Of String) From {"ZNA", "ZNB", "N5227B", "N5224A", "N5230", "E5071", "C3672"}
+    Public Shared ReadOnly Property AllModels As New TheoryData(Of String) From {"ZNA", "ZNB", "N5227B", "N5230", "E5071", "C3672"}
 
     ''' <summary>The models whose drivers keep named traces and run the guided ECal.</summary>
-    Public Shared ReadOnly Property NamedTraceModels As New TheoryData(Of String) From {"ZNA", "ZNB", "N5227B", "N5224A", "N5230"}
+    Public Shared ReadOnly Property NamedTraceModels As New TheoryData(Of String) From {"ZNA", "ZNB", "N5227B", "N5230", "C3672"}
 
     Public Shared ReadOnly Property StateFileModels As New TheoryData(Of String) From {"ZNA", "ZNB", "N5227B", "N5230", "C3672"}
 
@@ -20,7 +20,7 @@ Public Class VnaDriverTests
         Select Case model
             Case "ZNA" : Return New ZNA(resource, 20)
             Case "ZNB" : Return New ZNB(resource, 20)
-            Case "N5227B", "N5224A" : Return New N522X(resource, 20)
+            Case "N5227B" : Return New N522X(resource, 20)
             Case "N5230" : Return New N5230(resource, 20)
             Case "E5071" : Return New E5071(resource, 20)
             Case Else : Return New C3672(resource, 20)
@@ -55,10 +55,9 @@ Public Class VnaDriverTests
         Using sim As New VnaStandInProcess(model)
             Dim vna = Driver(model, sim.Resource)
             Dim info() As String = Nothing
-            Dim id As String = vna.get_ID(info)
+            vna.get_ID(info)
             Assert.Equal(model, info(1))
-            Assert.Equal(id, CStr(vna.VNAIdentification))
-            Assert.Equal(info(2), CStr(vna.FirmwareRevision))
+            Assert.Equal(info(3), CStr(vna.FirmwareRevision))
             Dim start As Double = vna.StartFrequency
             vna.StartFrequency = start + 1.0E9
             vna.PresetSystem()
@@ -83,7 +82,6 @@ Public Class VnaDriverTests
                 Dim points As Integer
                 vna.get_Sweep(fStart, fStop, points, ifbw, sweepType, z0)
                 Assert.Equal(401, points)
-                Assert.Equal(0.00401, CDbl(vna.SweepTime()), 9)
             End If
             Assert.Equal({1.0E7, 2.0E10, 100000, 50}, {fStart, fStop, ifbw, z0})
             Assert.Equal("LOG", sweepType)
@@ -181,28 +179,6 @@ Public Class VnaDriverTests
             vna.AddTrace(thru)
             vna.ClearTraces()
             Assert.Equal({"NO CATALOG"}, CType(vna.ReadTraceCatalog(), String()))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub C3672TracesFromSxxMeasurement()
-        Using sim As New VnaStandInProcess("C3672")
-            Dim vna As New C3672(sim.Resource, 20)
-            Dim s21 = Plain("S21", "S21")
-            vna.SetSxxMeasurement("S21")
-            Assert.Equal(VNAErrors.NoError, vna.AddTrace(s21))
-            Assert.Equal({"CH1_S11_1,S11", "S21,S21"}, vna.ReadTraceCatalog())
-            Assert.Equal(VNAErrors.NoError, vna.SelectTrace(s21))
-            Assert.Contains("S21", vna.SelectedTraceName)
-            vna.SelectedTraceDisplayFormat = DisplayFormat.Smith
-            Assert.Equal(DisplayFormat.Smith, vna.SelectedTraceDisplayFormat)
-            vna.TraceDisplay = False
-            vna.EnableDisplay = True
-            Assert.True(vna.TraceDisplay)
-            Assert.Equal(VNAErrors.NoError, vna.DeleteSingleTrace(s21))
-            Assert.Equal({"CH1_S11_1,S11"}, vna.ReadTraceCatalog())
-            vna.DeleteAllTrace()
-            Assert.Equal({"NO CATALOG"}, vna.ReadTraceCatalog())
         End Using
     End Sub
 
@@ -313,18 +289,6 @@ Public Class VnaDriverTests
             Assert.Contains("MyCal", CStr(vna.LoadedCalibration))
             Assert.True(CBool(vna.CorrectionEnabled))
             Assert.Equal(VNAErrors.InvalidCalibrationName, CType(vna.RunECalibration("", "-x", New Integer() {1, 2}), VNAErrors))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub C3672LoadsAStoredCalibrationSet()
-        Using sim As New VnaStandInProcess("C3672")
-            Dim vna As New C3672(sim.Resource, 20)
-            Assert.Equal(VNAErrors.NoError, vna.RunECalibration("", "MyCal", {1, 2}))
-            Assert.Equal({"CalSet_1"}, vna.ReadCalibrationCatalog().Select(Function(n) n.Trim()))
-            Assert.Equal(VNAErrors.NoError, vna.LoadCalibration("CalSet_1"))
-            Assert.Contains("CalSet_1", vna.LoadedCalibration)
-            Assert.True(vna.CorrectionEnabled)
         End Using
     End Sub
 

@@ -1,6 +1,6 @@
 ' Replacement for System.Windows.Forms.DataVisualization.Charting, whose Mono assembly is an empty
-' shell: the Chart control with the chart areas, axes, grids, series, titles and legends the form
-' uses, drawn through ZedGraph on screen and into SaveImage files.
+' shell: the Chart control with the chart areas, axes, grids, series and titles the form uses,
+' drawn through ZedGraph on screen and into SaveImage files.
 Imports System.Collections.ObjectModel
 Imports System.Drawing
 Imports System.Drawing.Imaging
@@ -21,7 +21,7 @@ Namespace System.Windows.Forms.DataVisualization.Charting
 
     ''' <summary>
     ''' A chart control. Each paint builds a ZedGraph pane from the first chart area's axes, the
-    ''' titles, the legends and the series, and draws it; SaveImage draws the same pane at the
+    ''' titles and the series, and draws it; SaveImage draws the same pane at the
     ''' control's size into a file. Hovering near a point shows the series' ToolTip with its
     ''' #VALX and #VALY keywords filled in.
     ''' </summary>
@@ -42,13 +42,11 @@ Namespace System.Windows.Forms.DataVisualization.Charting
             ChartAreas = New ChartAreaCollection(Me)
             Series = New SeriesCollection(Me)
             Titles = New TitleCollection(Me)
-            Legends = New LegendCollection(Me)
         End Sub
 
         Public ReadOnly Property ChartAreas As ChartAreaCollection
         Public ReadOnly Property Series As SeriesCollection
         Public ReadOnly Property Titles As TitleCollection
-        Public ReadOnly Property Legends As LegendCollection
 
         ''' <summary>
         ''' Writes the chart as drawn at its current size (300×300 before it is laid out).
@@ -118,13 +116,10 @@ Namespace System.Windows.Forms.DataVisualization.Charting
                 pane.Title.Text = String.Join(vbLf, Titles.Select(Function(t) t.Text))
                 SetFont(pane.Title.FontSpec, Titles(0).Font)
             End If
-            pane.Legend.IsVisible = Legends.Count > 0
-            pane.Legend.Position = Zg.LegendPos.Right
-            pane.Legend.Border.IsVisible = False
-            SetFont(pane.Legend.FontSpec, ChartFont)
+            pane.Legend.IsVisible = False
             pane.Y2Axis.IsVisible = False
             If ChartAreas.Count = 0 Then
-                ' With no chart area there is nothing to plot in: only the titles and legend.
+                ' With no chart area there is nothing to plot in: only the titles.
                 pane.XAxis.IsVisible = False
                 pane.YAxis.IsVisible = False
                 pane.Chart.Border.IsVisible = False
@@ -171,7 +166,6 @@ Namespace System.Windows.Forms.DataVisualization.Charting
             AxisY2 = New Axis(Me)
         End Sub
 
-        Public Property Name As String = ""
         Public ReadOnly Property AxisX As Axis
         Public ReadOnly Property AxisY As Axis
         Public ReadOnly Property AxisY2 As Axis
@@ -364,7 +358,7 @@ Namespace System.Windows.Forms.DataVisualization.Charting
 
     ''' <summary>
     ''' A series of points drawn as a line in Color (a palette colour while it is Color.Empty),
-    ''' named in the legend by Name.
+    ''' found by Name.
     ''' </summary>
     Public Class Series
         Friend Owner As Chart
@@ -448,13 +442,6 @@ Namespace System.Windows.Forms.DataVisualization.Charting
                 mOwner.Changed()
             End Set
         End Property
-    End Class
-
-    ''' <summary>
-    ''' A legend: while a chart has one, the series names are listed at its right.
-    ''' </summary>
-    Public Class Legend
-        Public Property Name As String = ""
     End Class
 
     ''' <summary>
@@ -542,20 +529,6 @@ Namespace System.Windows.Forms.DataVisualization.Charting
 
         Protected Overrides Sub ClearItems()
             MyBase.ClearItems()
-            mOwner.Changed()
-        End Sub
-    End Class
-
-    Public Class LegendCollection
-        Inherits Collection(Of Legend)
-        Private ReadOnly mOwner As Chart
-
-        Friend Sub New(owner As Chart)
-            mOwner = owner
-        End Sub
-
-        Protected Overrides Sub InsertItem(index As Integer, item As Legend)
-            MyBase.InsertItem(index, item)
             mOwner.Changed()
         End Sub
     End Class

@@ -1,7 +1,11 @@
 ' Stand-in for Excel (a host program) as the report code drives it through
 ' Microsoft.Office.Interop.Excel: the application, workbooks, sheets and ranges it uses, handing on
-' to ClosedXML to open the .xlsx template, fill its cells and save the workbook.
-Imports ClosedXML.Excel
+' to NPOI to open the .xlsx or .xls template, fill its cells and save the workbook as .xlsx.
+Imports System.IO
+Imports NPOI.SS
+Imports NPOI.SS.UserModel
+Imports NPOI.SS.Util
+Imports NPOI.XSSF.UserModel
 
 Namespace Microsoft.Office.Interop.Excel
 
@@ -10,37 +14,54 @@ Namespace Microsoft.Office.Interop.Excel
     End Enum
 
     ''' <summary>
-    ''' One Excel session. Quit closes, unsaved, the workbooks still open in it.
+    ''' One Excel session.
     ''' </summary>
     Public Class Application
         Public ReadOnly Property Workbooks As New Workbooks()
 
+        ''' <summary>
+        ''' Ends the session; the report code has closed its workbook by then.
+        ''' </summary>
         Public Sub Quit()
-            For Each book In Workbooks.OpenBooks.ToArray()
-                book.Close(False)
-            Next
         End Sub
     End Class
 
     Public Class Workbooks
-        Friend ReadOnly OpenBooks As New List(Of Workbook)
-
         ''' <summary>
-        ''' Opens an .xlsx workbook; the file itself is only written by a later Save.
+        ''' Opens an .xlsx or .xls workbook. The sheets of an .xls one, with their values and
+        ''' formulas, are taken into a new .xlsx workbook, the form SaveAs writes. The file itself is
+        ''' only written by a later SaveAs.
         ''' </summary>
         Public Function Open(Filename As String) As Workbook
-            Dim book As New Workbook(Me, New XLWorkbook(Filename))
-            OpenBooks.Add(book)
-            Return book
+            Dim book As IWorkbook
+            Using stream As New FileStream(Filename, FileMode.Open, FileAccess.Read)
+                book = WorkbookFactory.Create(stream)
+            End Using
+            If TypeOf book Is XSSFWorkbook Then Return New Workbook(book)
+            Dim converted As New XSSFWorkbook()
+            For s As Integer = 0 To book.NumberOfSheets - 1
+                Dim sheet As ISheet = converted.CreateSheet(book.GetSheetAt(s).SheetName)
+                For Each row As IRow In book.GetSheetAt(s)
+                    Dim newRow As IRow = sheet.CreateRow(row.RowNum)
+                    For Each cell As ICell In row.Cells
+                        Dim newCell As ICell = newRow.CreateCell(cell.ColumnIndex)
+                        Select Case cell.CellType
+                            Case CellType.Numeric : newCell.SetCellValue(cell.NumericCellValue)
+                            Case CellType.String : newCell.SetCellValue(cell.StringCellValue)
+                            Case CellType.Boolean : newCell.SetCellValue(cell.BooleanCellValue)
+                            Case CellType.Formula : newCell.SetCellFormula(cell.CellFormula)
+                        End Select
+                    Next
+                Next
+            Next
+            Return New Workbook(converted)
         End Function
     End Class
 
     Public Class Workbook
-        Private ReadOnly mBooks As Workbooks
-        Private ReadOnly mBook As XLWorkbook
+        Private ReadOnly mBook As IWorkbook
 
-        Friend Sub New(books As Workbooks, book As XLWorkbook)
-            mBooks = books
+        Friend Sub New(book As IWorkbook)
             mBook = book
             Sheets = New Sheets(book)
         End Sub
@@ -54,13 +75,16 @@ Namespace Microsoft.Office.Interop.Excel
         End Property
 
         Public Sub SaveAs(Filename As String, Optional AccessMode As XlSaveAsAccessMode = XlSaveAsAccessMode.xlNoChange)
-            mBook.SaveAs(Filename)
+            Using stream As New FileStream(Filename, FileMode.Create)
+                mBook.Write(stream)
+            End Using
         End Sub
 
+        ''' <summary>
+        ''' Closes the workbook without saving it.
+        ''' </summary>
         Public Sub Close(SaveChanges As Boolean)
-            If SaveChanges Then mBook.Save()
-            mBook.Dispose()
-            mBooks.OpenBooks.Remove(Me)
+            mBook.Close()
         End Sub
     End Class
 
@@ -69,22 +93,22 @@ Namespace Microsoft.Office.Interop.Excel
     ''' </summary>
     Public Class Sheets
         Implements IEnumerable
-        Private ReadOnly mBook As XLWorkbook
+        Private ReadOnly mBook As IWorkbook
 
-        Friend Sub New(book As XLWorkbook)
+        Friend Sub New(book As IWorkbook)
             mBook = book
         End Sub
 
         Public ReadOnly Property Count As Integer
             Get
-                Return mBook.Worksheets.Count
+                Return mBook.NumberOfSheets
             End Get
         End Property
 
         Default Public ReadOnly Property Item(Index As Object) As Object
             Get
-                If TypeOf Index Is String Then Return New Worksheet(mBook.Worksheet(CStr(Index)))
-                Return New Worksheet(mBook.Worksheet(CInt(Index)))
+                If TypeOf Index Is String Then Return New Worksheet(mBook.GetSheet(CStr(Index)))
+                Return New Worksheet(mBook.GetSheetAt(CInt(Index) - 1))
             End Get
         End Property
 
@@ -92,33 +116,35 @@ Namespace Microsoft.Office.Interop.Excel
         ''' Adds a worksheet named SheetN (the first N free) right after the given one.
         ''' </summary>
         Public Function Add(After As Object) As Object
-            Dim number = Count + 1
-            While mBook.Worksheets.Contains("Sheet" & number)
+            Dim number As Integer = Count + 1
+            While mBook.GetSheet("Sheet" & number) IsNot Nothing
                 number += 1
             End While
-            Return New Worksheet(mBook.Worksheets.Add("Sheet" & number, DirectCast(After, Worksheet).Sheet.Position + 1))
+            Dim sheet As ISheet = mBook.CreateSheet("Sheet" & number)
+            mBook.SetSheetOrder(sheet.SheetName, mBook.GetSheetIndex(DirectCast(After, Worksheet).Sheet) + 1)
+            Return New Worksheet(sheet)
         End Function
 
         Public Iterator Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            For Each sheet In mBook.Worksheets.OrderBy(Function(s) s.Position).ToArray()
-                Yield New Worksheet(sheet)
+            For s As Integer = 0 To mBook.NumberOfSheets - 1
+                Yield New Worksheet(mBook.GetSheetAt(s))
             Next
         End Function
     End Class
 
     Public Class Worksheet
-        Friend ReadOnly Sheet As IXLWorksheet
+        Friend ReadOnly Sheet As ISheet
 
-        Friend Sub New(sheet As IXLWorksheet)
+        Friend Sub New(sheet As ISheet)
             Me.Sheet = sheet
         End Sub
 
         Public Property Name As String
             Get
-                Return Sheet.Name
+                Return Sheet.SheetName
             End Get
             Set(value As String)
-                Sheet.Name = value
+                Sheet.Workbook.SetSheetName(Sheet.Workbook.GetSheetIndex(Sheet), value)
             End Set
         End Property
 
@@ -127,37 +153,47 @@ Namespace Microsoft.Office.Interop.Excel
         ''' </summary>
         Public ReadOnly Property Cells As Range
             Get
-                Return New Range(Sheet.Range(1, 1, XLHelper.MaxRowNumber, XLHelper.MaxColumnNumber))
+                Return New Range(Sheet, 0, 0, SpreadsheetVersion.EXCEL2007.LastRowIndex, SpreadsheetVersion.EXCEL2007.LastColumnIndex)
             End Get
         End Property
 
         ''' <summary>
-        ''' The range given by an address such as "A1:K11", or the smallest one holding both
-        ''' corners, each an address or a Range.
+        ''' The smallest range that holds both corners, each an address such as "K11" or a Range.
         ''' </summary>
-        Public ReadOnly Property Range(Cell1 As Object, Optional Cell2 As Object = Nothing) As Range
+        Public ReadOnly Property Range(Cell1 As Object, Cell2 As Object) As Range
             Get
-                Dim first = Corner(Cell1)
-                Dim last = If(Cell2 Is Nothing, first, Corner(Cell2))
-                Return New Range(Sheet.Range(
-                    Math.Min(first.FirstAddress.RowNumber, last.FirstAddress.RowNumber),
-                    Math.Min(first.FirstAddress.ColumnNumber, last.FirstAddress.ColumnNumber),
-                    Math.Max(first.LastAddress.RowNumber, last.LastAddress.RowNumber),
-                    Math.Max(first.LastAddress.ColumnNumber, last.LastAddress.ColumnNumber)))
+                Dim first As Integer() = Corner(Cell1)
+                Dim last As Integer() = Corner(Cell2)
+                Return New Range(Sheet, Math.Min(first(0), last(0)), Math.Min(first(1), last(1)), Math.Max(first(2), last(2)), Math.Max(first(3), last(3)))
             End Get
         End Property
 
-        Private Function Corner(cell As Object) As IXLRangeAddress
-            If TypeOf cell Is Range Then Return DirectCast(cell, Range).Cells.RangeAddress
-            Return Sheet.Range(CStr(cell)).RangeAddress
+        ''' <summary>
+        ''' First row, first column, last row and last column, counted from 0.
+        ''' </summary>
+        Private Shared Function Corner(cell As Object) As Integer()
+            If TypeOf cell Is Range Then
+                Dim area As Range = DirectCast(cell, Range)
+                Return {area.FirstRow, area.FirstColumn, area.LastRow, area.LastColumn}
+            End If
+            Dim address As New CellReference(CStr(cell))
+            Return {address.Row, address.Col, address.Row, address.Col}
         End Function
     End Class
 
+    ''' <summary>
+    ''' A block of cells, its rows and columns counted from 0 in the sheet.
+    ''' </summary>
     Public Class Range
-        Friend ReadOnly Cells As IXLRange
+        Private ReadOnly mSheet As ISheet
+        Friend ReadOnly FirstRow, FirstColumn, LastRow, LastColumn As Integer
 
-        Friend Sub New(cells As IXLRange)
-            Me.Cells = cells
+        Friend Sub New(sheet As ISheet, firstRow As Integer, firstColumn As Integer, lastRow As Integer, lastColumn As Integer)
+            mSheet = sheet
+            Me.FirstRow = firstRow
+            Me.FirstColumn = firstColumn
+            Me.LastRow = lastRow
+            Me.LastColumn = lastColumn
         End Sub
 
         ''' <summary>
@@ -166,33 +202,24 @@ Namespace Microsoft.Office.Interop.Excel
         ''' </summary>
         Default Public Property Item(RowIndex As Integer, ColumnIndex As Integer) As Object
             Get
-                Return New Range(Cells.Cell(RowIndex, ColumnIndex).AsRange())
+                Return New Range(mSheet, FirstRow + RowIndex - 1, FirstColumn + ColumnIndex - 1, FirstRow + RowIndex - 1, FirstColumn + ColumnIndex - 1)
             End Get
             Set(value As Object)
-                SetValue(Cells.Cell(RowIndex, ColumnIndex), value)
+                SetValue(Cell(FirstRow + RowIndex - 1, FirstColumn + ColumnIndex - 1), value)
             End Set
         End Property
 
         ''' <summary>
-        ''' A two-dimensional array fills the range from its top left corner, one element a cell;
-        ''' any other value goes into every cell.
+        ''' A two-dimensional array fills the range from its top left corner, one element a cell.
         ''' </summary>
         Public WriteOnly Property Value As Object
             Set(value As Object)
-                Dim values = TryCast(value, Array)
-                If values IsNot Nothing AndAlso values.Rank = 2 Then
-                    Dim rows = Math.Min(values.GetLength(0), Cells.RowCount())
-                    Dim columns = Math.Min(values.GetLength(1), Cells.ColumnCount())
-                    For r = 0 To rows - 1
-                        For c = 0 To columns - 1
-                            SetValue(Cells.Cell(r + 1, c + 1), values.GetValue(values.GetLowerBound(0) + r, values.GetLowerBound(1) + c))
-                        Next
+                Dim values As Array = DirectCast(value, Array)
+                For r As Integer = 0 To Math.Min(values.GetLength(0), LastRow - FirstRow + 1) - 1
+                    For c As Integer = 0 To Math.Min(values.GetLength(1), LastColumn - FirstColumn + 1) - 1
+                        SetValue(Cell(FirstRow + r, FirstColumn + c), values.GetValue(r, c))
                     Next
-                Else
-                    For Each cell In Cells.Cells()
-                        SetValue(cell, value)
-                    Next
-                End If
+                Next
             End Set
         End Property
 
@@ -200,26 +227,50 @@ Namespace Microsoft.Office.Interop.Excel
         ''' Empties the cells and keeps their formats.
         ''' </summary>
         Public Sub ClearContents()
-            Cells.Clear(XLClearOptions.Contents)
+            For Each usedCell As ICell In UsedCells()
+                usedCell.SetBlank()
+            Next
         End Sub
 
         ''' <summary>
         ''' Empties the cells and removes their formats.
         ''' </summary>
         Public Sub Clear()
-            Cells.Clear(XLClearOptions.All)
+            For Each usedCell As ICell In UsedCells()
+                usedCell.Row.RemoveCell(usedCell)
+            Next
         End Sub
 
         ''' <summary>
-        ''' As in Excel, a text that starts with an apostrophe is stored as text without it.
+        ''' The cells of the range that the sheet holds.
         ''' </summary>
-        Private Shared Sub SetValue(cell As IXLCell, value As Object)
-            Dim text = TryCast(value, String)
-            If text IsNot Nothing AndAlso text.StartsWith("'") Then
-                cell.SetValue(text.Substring(1))
-                cell.Style.IncludeQuotePrefix = True
+        Private Function UsedCells() As List(Of ICell)
+            Dim found As New List(Of ICell)
+            For r As Integer = FirstRow To Math.Min(LastRow, mSheet.LastRowNum)
+                Dim row As IRow = mSheet.GetRow(r)
+                If row Is Nothing Then Continue For
+                For c As Integer = FirstColumn To Math.Min(LastColumn, row.LastCellNum - 1)
+                    If row.GetCell(c) IsNot Nothing Then found.Add(row.GetCell(c))
+                Next
+            Next
+            Return found
+        End Function
+
+        Private Function Cell(row As Integer, column As Integer) As ICell
+            Dim sheetRow As IRow = If(mSheet.GetRow(row), mSheet.CreateRow(row))
+            Return If(sheetRow.GetCell(column), sheetRow.CreateCell(column))
+        End Function
+
+        ''' <summary>
+        ''' Text is stored as text, without the leading apostrophe that in Excel marks a text; any
+        ''' other value as a number.
+        ''' </summary>
+        Private Shared Sub SetValue(cell As ICell, value As Object)
+            If TypeOf value Is String Then
+                Dim text As String = CStr(value)
+                cell.SetCellValue(If(text.StartsWith("'"), text.Substring(1), text))
             Else
-                cell.Value = value
+                cell.SetCellValue(CDbl(value))
             End If
         End Sub
     End Class

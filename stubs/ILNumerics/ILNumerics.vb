@@ -17,20 +17,12 @@ Namespace ILNumerics
             Me.imag = imag
         End Sub
 
-        Public Shared Operator +(a As complex, b As complex) As complex
-            Return New complex(a.real + b.real, a.imag + b.imag)
-        End Operator
-
         Public Shared Operator -(a As complex, b As complex) As complex
             Return New complex(a.real - b.real, a.imag - b.imag)
         End Operator
 
         Public Shared Operator *(a As complex, b As complex) As complex
             Return New complex(a.real * b.real - a.imag * b.imag, a.real * b.imag + a.imag * b.real)
-        End Operator
-
-        Public Shared Widening Operator CType(value As Double) As complex
-            Return New complex(value, 0)
         End Operator
     End Structure
 
@@ -66,16 +58,10 @@ Namespace ILNumerics
         ''' <summary>
         ''' Element by its place in column order.
         ''' </summary>
-        Default Public Property Item(index As Long) As T
+        Default Public ReadOnly Property Item(index As Long) As T
             Get
                 Return mData(CInt(index Mod Rows), CInt(index \ Rows))
             End Get
-            Set(value As T)
-                If index >= Length Then
-                    If Columns = 1 Then Grow(CInt(index) + 1, 1) Else Grow(Rows, CInt(index \ Rows) + 1)
-                End If
-                mData(CInt(index Mod Rows), CInt(index \ Rows)) = value
-            End Set
         End Property
 
         Default Public Property Item(row As Long, column As Long) As T

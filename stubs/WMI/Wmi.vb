@@ -2,8 +2,7 @@
 ' GetObject, which with a moniker always fails under Mono. In namespace CybeRia, this GetObject is
 ' found before Microsoft.VisualBasic.Interaction's by the program's unqualified calls. A
 ' "winmgmts:" moniker gives a service whose ExecQuery answers "Select * from Win32_Processor" with
-' this machine's processors, their ProcessorId made from /proc/cpuinfo; anything else goes on to
-' Visual Basic's GetObject.
+' this machine's processors, their ProcessorId made from /proc/cpuinfo.
 Imports System.IO
 Imports System.Text.RegularExpressions
 
@@ -11,11 +10,8 @@ Namespace CybeRia
 
     Public Module Wmi
 
-        Public Function GetObject(Optional PathName As String = Nothing, Optional [Class] As String = Nothing) As Object
-            If PathName IsNot Nothing AndAlso PathName.StartsWith("winmgmts:", StringComparison.OrdinalIgnoreCase) Then
-                Return New WmiService()
-            End If
-            Return Microsoft.VisualBasic.Interaction.GetObject(PathName, [Class])
+        Public Function GetObject(PathName As String) As Object
+            Return New WmiService()
         End Function
 
     End Module
