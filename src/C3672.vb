@@ -136,12 +136,11 @@ Public Class C3672
         If singleTrace.MeasurementName = "" Then Return VNAErrors.NoMeasurementNameSpecified
         If singleTrace.Parameter = "" Then Return VNAErrors.NoMeasurementParameterSpecified
 
-        If singleTrace.Parameter Like "[sS]##" Then
-            Write("CALC:PAR:DEF '" & singleTrace.MeasurementName & "' , " & singleTrace.Parameter)
-            Write("CALC:PAR:SEL '" & singleTrace.MeasurementName & "'")
-        ElseIf singleTrace.DummyTrace Like "[sS]##" Then
-            Write("CALC:PAR:DEF '" & singleTrace.MeasurementName & "' , " & singleTrace.DummyTrace)
-            Write("CALC:PAR:SEL '" & singleTrace.MeasurementName & "'")
+        Dim definedParameter As String = If(singleTrace.Parameter Like "[sS]##", singleTrace.Parameter, singleTrace.DummyTrace)
+        If Not definedParameter Like "[sS]##" Then Return VNAErrors.BadRegExMatch
+        Write("CALC:PAR:DEF '" & singleTrace.MeasurementName & "' , " & definedParameter)
+        Write("CALC:PAR:SEL '" & singleTrace.MeasurementName & "'")
+        If definedParameter <> singleTrace.Parameter Then
             Write("CALC:FSIM:BAL:PAR:STAT ON")
             Select Case singleTrace.BalancedMode
                 Case BalancedMode.BalancedBalanced
@@ -151,8 +150,6 @@ Public Class C3672
                 Case BalancedMode.SingleSingleBalanced
                     Write("CALC:FSIM:BAL:PAR:SSB:DEF " & singleTrace.Parameter)
             End Select
-        Else
-            Return VNAErrors.BadRegExMatch
         End If
 
         If singleTrace.TraceIsVisible Then
