@@ -793,8 +793,7 @@ Public Class C3672
             Return CBool(t)
         End Get
         Set(value As Boolean)
-            ' The Boolean is concatenated as text, so the command carries True or False.
-            Write("SENS:AVER:STAT " & value)
+            Write("SENS:AVER:STAT " & If(value, "ON", "OFF"))
 
         End Set
     End Property
@@ -833,9 +832,7 @@ Public Class C3672
 
         Set(ByVal value As Boolean)
 
-            ' As in the Averaging setter, the Boolean is written in its text form. EnableDisplay
-            ' below sends ON or OFF for the same command.
-            Write("DISP:ENAB " & value)
+            Write("DISP:ENAB " & If(value, "ON", "OFF"))
 
         End Set
     End Property

@@ -241,15 +241,14 @@ Public Class N522X
     End Property
 
     ''' <summary>
-    ''' Concatenating a Boolean writes the text True or False after the command, unlike
-    ''' EnableDisplay, which sends ON or OFF.
+    ''' Turns averaging on or off; the state is sent as ON or OFF, as EnableDisplay sends it.
     ''' </summary>
     Public Property Averaging As Boolean
         Get
             Return CBool(QueryString("SENS:AVER:STATE?"))
         End Get
         Set(ByVal value As Boolean)
-            Write("SENS:AVER:STAT " & value)
+            Write("SENS:AVER:STAT " & If(value, "ON", "OFF"))
         End Set
     End Property
 
@@ -276,15 +275,15 @@ Public Class N522X
     End Property
 
     ''' <summary>
-    ''' Same Boolean-to-text behaviour as Averaging; EnableDisplay and its two helper methods write
-    ''' the same setting with ON or OFF instead.
+    ''' Turns the trace display on or off with ON or OFF, the setting EnableDisplay and its two
+    ''' helper methods also write.
     ''' </summary>
     Public Property TraceDisplay As Boolean
         Get
             Return CBool(QueryString("DISP:ENAB?"))
         End Get
         Set(ByVal value As Boolean)
-            Write("DISP:ENAB " & value)
+            Write("DISP:ENAB " & If(value, "ON", "OFF"))
         End Set
     End Property
 

@@ -1075,9 +1075,7 @@ RetryStep:
             Return QueryString("SENS:AVER:STATE?")
         End Get
         Set(ByVal value As Boolean)
-            ' Concatenating a Boolean produces "True" or "False", so the command sent is
-            ' "SENS:AVER:STAT True".
-            Write("SENS:AVER:STAT " & value)
+            Write("SENS:AVER:STAT " & If(value, "ON", "OFF"))
         End Set
     End Property
     Public Property NumberAverages() As Integer
@@ -1106,8 +1104,7 @@ RetryStep:
             Return QueryString("DISP:ENAB?")
         End Get
         Set(ByVal value As Boolean)
-            ' Sends "True" or "False" text; EnableDisplay sends ON or OFF for the same command.
-            Write("DISP:ENAB " & value)
+            Write("DISP:ENAB " & If(value, "ON", "OFF"))
         End Set
     End Property
     Public Property CouplingParameters() As Integer

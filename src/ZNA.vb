@@ -1455,9 +1455,7 @@ Connect_Again:
             Return CBool(QueryString("SENS:AVER:STATE?"))
         End Get
         Set(value As Boolean)
-            ' The Boolean is appended as VB text, so the command carries True or False rather than
-            ' ON/OFF or 1/0.
-            Write("SENS:AVER:STAT " & value)
+            Write("SENS:AVER:STAT " & If(value, "ON", "OFF"))
         End Set
     End Property
 
@@ -1501,8 +1499,7 @@ Connect_Again:
             Return CBool(QueryString("DISP:ENAB?"))
         End Get
         Set(value As Boolean)
-            ' As with Averaging, the Boolean is sent as the text True or False.
-            Write("DISP:ENAB " & value)
+            Write("DISP:ENAB " & If(value, "ON", "OFF"))
         End Set
     End Property
 

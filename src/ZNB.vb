@@ -1723,9 +1723,7 @@ RetryStep:
             Return CBool(Me.QueryString("SENS:AVER:STATE?"))
         End Get
         Set(ByVal value As Boolean)
-            ' Concatenating a Boolean gives "True" or "False", so the command text ends in that
-            ' word.
-            Me.Write("SENS:AVER:STAT " & value)
+            Me.Write("SENS:AVER:STAT " & If(value, "ON", "OFF"))
         End Set
     End Property
     ''' <summary>
@@ -1774,8 +1772,7 @@ RetryStep:
             Return CBool(Me.QueryString("DISP:ENAB?"))
         End Get
         Set(ByVal value As Boolean)
-            ' Like Averaging, the Boolean is sent as the word "True" or "False".
-            Me.Write("DISP:ENAB " & value)
+            Me.Write("DISP:ENAB " & If(value, "ON", "OFF"))
         End Set
     End Property
 

@@ -168,6 +168,8 @@ Public Class VnaDriverTests
             Assert.Contains("Thru", CStr(vna.SelectedTraceName))
             vna.SelectedTraceDisplayFormat = DisplayFormat.Smith
             Assert.Equal(DisplayFormat.Smith, CType(vna.SelectedTraceDisplayFormat, DisplayFormat))
+            vna.TraceDisplay = True
+            Assert.True(CBool(vna.TraceDisplay))
             vna.TraceDisplay = False
             Assert.False(CBool(vna.TraceDisplay))
             vna.EnableDisplay = True

@@ -277,8 +277,9 @@ Public Class Analyzer
         End If
         If Not Command(form, n, args, argument) AndAlso argument <> "" Then
             Select Case argument.ToUpperInvariant()
-                Case "ON", "TRUE" : argument = "1"
-                Case "OFF", "FALSE" : argument = "0"
+                Case "ON" : argument = "1"
+                Case "OFF" : argument = "0"
+                Case "TRUE", "FALSE" : Return Nothing
             End Select
             settings(fullKey) = argument
         End If
