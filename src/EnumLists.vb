@@ -95,8 +95,8 @@ Public Enum TransformCoupling
 End Enum
 
 ''' <summary>
-''' For ports 1 and 2 the hundreds digit encodes the mode pair (1 dd, 2 cd, 3 dc, 4 cc) and the last
-''' two digits the ports, e.g. Scd12 is 212.
+''' The hundreds digit encodes the mode pair (1 dd, 2 cd, 3 dc, 4 cc) and the last two digits the
+''' ports, e.g. Scd12 is 212.
 ''' </summary>
 Public Enum BalMeasurement
     Sdd21 = 121
@@ -115,14 +115,14 @@ Public Enum BalMeasurement
     Scc12 = 412
     Scc22 = 422
     Scc11 = 411
-    Sdd43 = 343
-    Sdd34 = 334
-    Sdd44 = 344
-    Sdd33 = 333
-    Scd43 = 443
-    Scd34 = 434
-    Scd44 = 444
-    Scd33 = 433
+    Sdd43 = 143
+    Sdd34 = 134
+    Sdd44 = 144
+    Sdd33 = 133
+    Scd43 = 243
+    Scd34 = 234
+    Scd44 = 244
+    Scd33 = 233
     Sdc43 = 343
     Sdc34 = 334
     Sdc44 = 344

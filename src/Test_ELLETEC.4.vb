@@ -50,7 +50,7 @@ Partial Public Class Test_ELLETEC
                 End If
             Next i
             Try
-                number = CDbl(Str)
+                number = Double.Parse(Str, CultureInfo.InvariantCulture)
             Catch ex As Exception
                 Dim pos As Integer = 0
                 ' If conversion fails, for example on "1.2.3", the first dot is removed, giving
@@ -164,7 +164,7 @@ Partial Public Class Test_ELLETEC
                 End If
             Next i
             Try
-                number = CDbl(Str)
+                number = Double.Parse(Str, CultureInfo.InvariantCulture)
             Catch ex As Exception
                 Dim pos As Integer = 0
                 pos = Str.IndexOf(".")

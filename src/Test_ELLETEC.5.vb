@@ -32,7 +32,7 @@ Partial Public Class Test_ELLETEC
             risetime = 10000 * 0.000000000001
             Risetime_TextBox.Text = "10000"
         Else
-            risetime = CDbl(Risetime_TextBox.Text) * 0.000000000001
+            risetime = Val(Risetime_TextBox.Text) * 0.000000000001
         End If
 
         ' risetime_mode is compared as a string later to pick the threshold pair (90/10 or
@@ -42,6 +42,12 @@ Partial Public Class Test_ELLETEC
         Else
             risetime_mode = "10-90" 'default mode
         End If
+
+        ' A disabled button raises no Click, so a click handled during the DoEvents calls
+        ' below cannot start a second run on the same shared fields. Every early exit, the
+        ' catch handler and the normal end re-enable it.
+        ELLETEC.Enabled = False
+        ELLETEC.BackColor = Color.LightGray
 
         ' Lets the form repaint the corrected text boxes before the long calculation below
         ' blocks the UI thread.
@@ -115,12 +121,14 @@ Partial Public Class Test_ELLETEC
                 Running_Status.ForeColor = Color.Blue
                 System.Windows.Forms.Application.DoEvents()
             Else
-                ' On a failed import the run stops before the button is disabled, with the
-                ' progress bar reset to its start.
+                ' On a failed import the run stops with the button re-enabled and the progress
+                ' bar reset to its start.
                 MsgBox(" S4P data import ERROR!" & vbCrLf & vbCrLf & FilePath.Text, MsgBoxStyle.OkOnly)
                 Running_Status.Text = "S4P data import ERROR!"
                 Running_Status.ForeColor = Color.OrangeRed
                 ProgressBar1.Value = CInt((ProgressBar1.Maximum - ProgressBar1.Minimum) * 0.0)
+                ELLETEC.Enabled = True
+                ELLETEC.BackColor = Color.SpringGreen
                 Exit Sub
             End If
         Else
@@ -130,6 +138,8 @@ Partial Public Class Test_ELLETEC
                 Running_Status.Text = "no Sparameter available"
                 Running_Status.ForeColor = Color.OrangeRed
                 ProgressBar1.Value = CInt((ProgressBar1.Maximum - ProgressBar1.Minimum) * 0.0)
+                ELLETEC.Enabled = True
+                ELLETEC.BackColor = Color.SpringGreen
                 Exit Sub
             End If
             ' Green status text marks that the data in memory is used; blue marks a file
@@ -139,11 +149,6 @@ Partial Public Class Test_ELLETEC
             System.Windows.Forms.Application.DoEvents()
         End If
 
-        ' A disabled button raises no Click, so a click handled during the DoEvents calls
-        ' below cannot start a second run on the same shared fields. The report-stage early
-        ' exits, the catch handler and the normal end re-enable it.
-        ELLETEC.Enabled = False
-        ELLETEC.BackColor = Color.LightGray
         System.Windows.Forms.Application.DoEvents()
 
         Dim fitPoints As Integer
@@ -1396,7 +1401,7 @@ Partial Public Class Test_ELLETEC
 
             ' The report is saved as .xlsx in the report folder, using the timestamped name
             ' built above.
-            xlWorkbook.SaveAs(saveDirectory_TestReport & reportName & ".xlsx", AccessMode:=Excel.XlSaveAsAccessMode.xlNoChange)
+            xlWorkbook.SaveAs(saveDirectory_TestReport & reportName & ".xlsx", FileFormat:=Excel.XlFileFormat.xlOpenXMLWorkbook, AccessMode:=Excel.XlSaveAsAccessMode.xlNoChange)
             xlWorkbook.Close(False)
             ' Excel is quit before its COM references are passed to ReleaseObject, from the
             ' sheet up to the application.

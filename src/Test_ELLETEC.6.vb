@@ -399,7 +399,7 @@ Partial Public Class Test_ELLETEC
                 ' Digits and dots can still fail to parse when two or more dots appear. The
                 ' handler below removes the first dot, so "1.2.3" becomes "12.3" and is then
                 ' parsed on the next pass.
-                varNumericValueDBL = CDbl(varStringToCheck)
+                varNumericValueDBL = Double.Parse(varStringToCheck, Globalization.CultureInfo.InvariantCulture)
             Catch ex As Exception
                 Dim intIsDot As Integer = 0
                 intIsDot = varStringToCheck.IndexOf(".")
@@ -426,7 +426,7 @@ Partial Public Class Test_ELLETEC
             ' text re-enters the handler and parses to the same value.
             risetime = RisetimeMode_min * 0.000000000001
 
-            Risetime_TextBox.Text = Format(risetime * 1000000000000.0, "F2")
+            Risetime_TextBox.Text = (risetime * 1000000000000.0).ToString("F2", Globalization.CultureInfo.InvariantCulture)
         End If
 
     End Sub
@@ -562,7 +562,7 @@ Partial Public Class Test_ELLETEC
             Try
                 ' As in the rise-time box, two or more dots make this fail, and the catch
                 ' block removes the first dot before the next pass.
-                varNumericValueDBL = CDbl(varStringToCheck)
+                varNumericValueDBL = Double.Parse(varStringToCheck, Globalization.CultureInfo.InvariantCulture)
             Catch ex As Exception
                 Dim intIsDot As Integer = 0
                 intIsDot = varStringToCheck.IndexOf(".")
@@ -587,7 +587,7 @@ Partial Public Class Test_ELLETEC
             ' unchanged.
             CableLength = CableLength_min
 
-            CableLength_TextBox.Text = Format(CableLength, "F3")
+            CableLength_TextBox.Text = CableLength.ToString("F3", Globalization.CultureInfo.InvariantCulture)
 
 
         End If

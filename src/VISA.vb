@@ -128,15 +128,16 @@ Public Class VISA
     End Function
 
     ''' <summary>
-    ''' Reads an IEEE 488.2 binary block: 32-bit formats are read as Single and widened to Double,
-    ''' and any other format is read directly as Double; any failure returns Nothing.
+    ''' Reads an IEEE 488.2 binary block: 32-bit formats are read as Single or Integer, as the format
+    ''' gives, and widened to Double, and any other format is read directly as Double; any failure
+    ''' returns Nothing.
     ''' </summary>
     Public Overridable Function ReadBinary(Optional format As IEEEBinaryType = IEEEBinaryType.BinaryType_R4) As Double()
         '* format may be BinaryType_R4 or BinaryType_R8 for 32-bit or 64-bit floating point values
         '-------------------------------------------------------------------------------------------------
         Try
             If format = IEEEBinaryType.BinaryType_I4 OrElse format = IEEEBinaryType.BinaryType_R4 Then
-                Dim trace As Single() = DirectCast(iviObj, IFormattedIO488).ReadIEEEBlock(format, False, True)
+                Dim trace As Object = DirectCast(iviObj, IFormattedIO488).ReadIEEEBlock(format, False, True)
                 Dim result = New Double(trace.Length - 1) {}
                 For j As Integer = 0 To trace.Length - 1
                     result(j) = trace(j)

@@ -57,9 +57,5 @@ Public Enum WaveformErrors
     PortDoesNotExist = 23
     InsufficientWritePermissions = 24
     InvalidFrequencyStart = 25
-    ''' <summary>
-    ''' YDataIncompatible shares the value 11 with InvalidNumPoints, so the two compare equal
-    ''' and converting 11 to a name cannot tell them apart.
-    ''' </summary>
-    YDataIncompatible = 11
+    YDataIncompatible = 26
 End Enum

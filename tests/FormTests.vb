@@ -166,8 +166,19 @@ Public Class FormTests
         Next
     End Sub
 
+    ''' <summary>On a system whose decimal mark is a comma; the boxes take a dot.</summary>
     <Fact>
     Public Sub SettingsFieldsKeepTheirRules()
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            SettingsRules()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
+    Private Sub SettingsRules()
         Dim window = Start()
         For Each c In {("Fmax_ILfit_TextBox", "0x2.5.0", "25.0", "Fmax_ILfit", CObj(25.0)),
                        ("Fmax_ILfit_TextBox", "", "32", "Fmax_ILfit", CObj(32.0)),
@@ -183,6 +194,7 @@ Public Class FormTests
                        ("IFBW_TextBox", "", "1000", "IFBW", CObj(1000)),
                        ("Risetime_TextBox", "3a5", "35", "risetime", CObj(35 * 0.000000000001)),
                        ("Risetime_TextBox", "", "30.00", "risetime", CObj(30 * 0.000000000001)),
+                       ("Risetime_TextBox", "35.5", "35.5", "risetime", CObj(35.5 * 0.000000000001)),
                        ("CableLength_TextBox", "2.5x", "2.5", "CableLength", CObj(2.5)),
                        ("CableLength_TextBox", "", "1.000", "CableLength", CObj(1.0)),
                        ("TextBox_Sample_Description", "Cable:A/1?", "CableA1", "Sample_Description", CObj("CableA1")),
@@ -196,6 +208,8 @@ Public Class FormTests
         Assert.Equal(("            20-80", "20-80"), (mode.Text, CStr(Member(window, "risetime_mode"))))
         mode.Checked = False
         Assert.Equal(("default 10-90", "10-90"), (mode.Text, CStr(Member(window, "risetime_mode"))))
+        Analyse(window)
+        Assert.Equal(35.5 * 0.000000000001, Member(window, "risetime"))
     End Sub
 
     ''' <summary>
@@ -216,6 +230,13 @@ Public Class FormTests
         Choose(window, "Button_Select_Template", template)
         CType(Member(window, "PORT1234"), CheckBox).Checked = port1234
         CType(Member(window, "Zref_TextBox"), TextBox).Text = zref
+        ' A click while the file is imported (here when its Z0 is shown) starts no second run.
+        Dim clicked = False
+        AddHandler CType(Member(window, "Z0_TextBox"), TextBox).TextChanged,
+            Sub()
+                If Not clicked Then window.BeginInvoke(New Action(AddressOf CType(Member(window, "ELLETEC"), Button).PerformClick))
+                clicked = True
+            End Sub
         Assert.Empty(Analyse(window))
         Assert.Equal("Test Report Generated.", Text(window, "Running_Status"))
         Using stream = File.OpenRead(Directory.GetFiles("TestData", "Test_Report_*.xlsx").Single())

@@ -40,12 +40,14 @@ Public Class MixedModeTests
 
         ' S(a,b) = 10a + b tells every mode and port apart.
         Dim numbered As New WaveformCollection
-        For Each s In From row In Enumerable.Range(1, 4) From col In Enumerable.Range(1, 4) Select New With {row, col}
+        For Each s In From row In Enumerable.Range(1, 8) From col In Enumerable.Range(1, 8) Select New With {row, col}
             numbered.Add(New Waveform(New XData("GHz", 1, 1), New YData("S" & s.row & "_" & s.col, "Real", {10.0 * s.row + s.col}, "Imag", {0.0})))
         Next
         Dim modes = {BalMeasurement.Sdd21, BalMeasurement.Scd21, BalMeasurement.Sdc21, BalMeasurement.Scc21, BalMeasurement.Scc12}
         Assert.Equal({0.0, -2, -20, 64, 46}, modes.Select(Function(m) Balanced(numbered, lines, m, ri)(0)).ToArray())
         Assert.Equal(-1.0, Balanced(numbered, pairs, BalMeasurement.Scd12, ri)(0))
+        Dim modes43 = {BalMeasurement.Sdd43, BalMeasurement.Scd43, BalMeasurement.Sdc43, BalMeasurement.Scc43}
+        Assert.Equal({0.0, -1, -10, 161}, modes43.Select(Function(m) Balanced(numbered, Enumerable.Range(1, 8).ToArray(), m, ri)(0)).ToArray())
 
         Dim s21 As New Waveform
         Assert.Equal(WaveformErrors.NoError, wfCalculation.calcSxxdB(sParameters, "S2_1", "S21", s21))

@@ -1,6 +1,6 @@
 ' Stand-in for Excel (a host program) as the report code drives it through
 ' Microsoft.Office.Interop.Excel: the application, workbooks, sheets and ranges it uses, handing on
-' to NPOI to open the .xlsx or .xls template, fill its cells and save the workbook as .xlsx.
+' to NPOI to open the .xlsx or .xls template, fill its cells and save the workbook.
 Imports System.IO
 Imports NPOI.SS
 Imports NPOI.SS.UserModel
@@ -11,6 +11,10 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Enum XlSaveAsAccessMode
         xlNoChange = 1
+    End Enum
+
+    Public Enum XlFileFormat
+        xlOpenXMLWorkbook = 51
     End Enum
 
     ''' <summary>
@@ -28,16 +32,44 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Class Workbooks
         ''' <summary>
-        ''' Opens an .xlsx or .xls workbook. The sheets of an .xls one, with their values and
-        ''' formulas, are taken into a new .xlsx workbook, the form SaveAs writes. The file itself is
-        ''' only written by a later SaveAs.
+        ''' Opens an .xlsx or .xls workbook in its own format. The file itself is only written by a
+        ''' later SaveAs.
         ''' </summary>
         Public Function Open(Filename As String) As Workbook
-            Dim book As IWorkbook
             Using stream As New FileStream(Filename, FileMode.Open, FileAccess.Read)
-                book = WorkbookFactory.Create(stream)
+                Return New Workbook(WorkbookFactory.Create(stream))
             End Using
-            If TypeOf book Is XSSFWorkbook Then Return New Workbook(book)
+        End Function
+    End Class
+
+    Public Class Workbook
+        Private mBook As IWorkbook
+
+        Friend Sub New(book As IWorkbook)
+            mBook = book
+            Sheets = New Sheets(book)
+        End Sub
+
+        Public ReadOnly Property Sheets As Sheets
+
+        Public ReadOnly Property Worksheets As Sheets
+            Get
+                Return Sheets
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Saves the workbook in its own format, or as .xlsx when FileFormat asks for it: the sheets
+        ''' of an .xls workbook, with their values and formulas, are then taken into an .xlsx one.
+        ''' </summary>
+        Public Sub SaveAs(Filename As String, Optional FileFormat As XlFileFormat = Nothing, Optional AccessMode As XlSaveAsAccessMode = XlSaveAsAccessMode.xlNoChange)
+            If FileFormat = XlFileFormat.xlOpenXMLWorkbook AndAlso Not TypeOf mBook Is XSSFWorkbook Then mBook = ToXlsx(mBook)
+            Using stream As New FileStream(Filename, FileMode.Create)
+                mBook.Write(stream)
+            End Using
+        End Sub
+
+        Private Shared Function ToXlsx(book As IWorkbook) As IWorkbook
             Dim converted As New XSSFWorkbook()
             For s As Integer = 0 To book.NumberOfSheets - 1
                 Dim sheet As ISheet = converted.CreateSheet(book.GetSheetAt(s).SheetName)
@@ -54,31 +86,8 @@ Namespace Microsoft.Office.Interop.Excel
                     Next
                 Next
             Next
-            Return New Workbook(converted)
+            Return converted
         End Function
-    End Class
-
-    Public Class Workbook
-        Private ReadOnly mBook As IWorkbook
-
-        Friend Sub New(book As IWorkbook)
-            mBook = book
-            Sheets = New Sheets(book)
-        End Sub
-
-        Public ReadOnly Property Sheets As Sheets
-
-        Public ReadOnly Property Worksheets As Sheets
-            Get
-                Return Sheets
-            End Get
-        End Property
-
-        Public Sub SaveAs(Filename As String, Optional AccessMode As XlSaveAsAccessMode = XlSaveAsAccessMode.xlNoChange)
-            Using stream As New FileStream(Filename, FileMode.Create)
-                mBook.Write(stream)
-            End Using
-        End Sub
 
         ''' <summary>
         ''' Closes the workbook without saving it.
