@@ -45,10 +45,10 @@ Public Class C3672
         Dim catalog() As String = Me.ReadTraceCatalog
         Dim trace As Trace
 
-        If catalog.Length < 1 Then          'Creates new trace to load calibration and prevent error 105
+        If catalog.Contains("NO CATALOG") Then          'Creates new trace to load calibration and prevent error 105
             ' Placeholder measurement named CalibrationTrace on parameter S11 in balanced-balanced
             ' mode, passed to AddTrace and then SelectTrace.
-            trace = New Trace("S11", "CalibrationTrace", "Hz", "dB", 1, "S11", "", True, True, 1, 1, BalancedMode.BalancedBalanced)
+            trace = New Trace("S11", "CalibrationTrace", "Hz", "dB", "deg", DisplayFormat.LogMag, "S11", "", True, 1, 1, BalancedMode.BalancedBalanced)
             AddTrace(trace)
             SelectTrace(trace)
         End If

@@ -398,10 +398,10 @@ Public Class N522X
         ' Check if there are any different traces in the catalog
 
         Dim traceCatalogConfirm() As String = ReadTraceCatalog()
-        ' When the trace catalog has no entries, an S11 trace is defined and selected before the
-        ' calibration is activated.
-        If traceCatalogConfirm.Length < 1 Then
-            Dim dummyTrace As New Trace("S11", "CalibrationTrace", "Hz", "dB", 1, "S11", "", True, True, 1, 1, BalancedMode.BalancedBalanced)
+        ' When the trace catalog reports NO CATALOG, an S11 trace is defined and selected before
+        ' the calibration is activated.
+        If traceCatalogConfirm.Contains("NO CATALOG") Then
+            Dim dummyTrace As New Trace("S11", "CalibrationTrace", "Hz", "dB", "deg", DisplayFormat.LogMag, "S11", "", True, 1, 1, BalancedMode.BalancedBalanced)
             AddTrace(dummyTrace)
             SelectTrace(dummyTrace)
         End If
@@ -1185,11 +1185,12 @@ RepeatStep:
                     'Make sure the module send information back on its orientation. NOTE: Only standards that need to be orient will be. Queries for those 
                     ' ports that have been previously oriented will report back their orientations
                     eCalOrientation(0) = CInt(QueryString("SENS:CORR:CKIT:ECAL:ORI? " & portsToCalibrate(0)))
+                    ' The steps take the listed ports in turn, so any step count runs through once.
                     ' An orientation of 0, or any exception while reading it, loops back to
                     ' RepeatStep; the exception case waits 100 ms first. Either way the step's
                     ' message box is shown again.
-                    eCalOrientation(i) = CInt(QueryString("SENS:CORR:CKIT:ECAL:ORI? " & portsToCalibrate(i)))
-                    If eCalOrientation(0) = 0 Or eCalOrientation(i) = 0 Then GoTo RepeatStep
+                    eCalOrientation(i Mod portsToCalibrate.Length) = CInt(QueryString("SENS:CORR:CKIT:ECAL:ORI? " & portsToCalibrate(i Mod portsToCalibrate.Length)))
+                    If eCalOrientation(0) = 0 Or eCalOrientation(i Mod portsToCalibrate.Length) = 0 Then GoTo RepeatStep
 
                 Catch ex As Exception
                     Thread.Sleep(100)

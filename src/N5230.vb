@@ -64,10 +64,10 @@ Public Class N5230
 
         ' No trace is selected - clicking the calibration button in this instance only
         ' requires calibration, not setting up a trace and selecting it on screen
-        If cal.Length < 1 Then
+        If cal.Contains("NO CATALOG") Then
             ' Placeholder S11 trace in window 1, added through AddTrace and then made current with
             ' SelectTrace, so the activation command below has a measurement to act on.
-            Dim u As New Trace("S11", "CalibrationTrace", "Hz", "dB", 1, "S11", "", True, True, 1, 1, BalancedMode.BalancedBalanced)
+            Dim u As New Trace("S11", "CalibrationTrace", "Hz", "dB", "deg", DisplayFormat.LogMag, "S11", "", True, 1, 1, BalancedMode.BalancedBalanced)
             AddTrace(u)
             SelectTrace(u)
         End If
@@ -808,13 +808,13 @@ RetryStep:
                 Write("SENS:CORR:PREF:ECAL:ORI OFF")
 
                 Try
-                    ' Both the first listed port and the port at the step's index must report a
-                    ' nonzero orientation before the step is measured. A zero reply restarts the
-                    ' step from its prompt, and a thrown exception does the same after a 100 ms
-                    ' pause.
+                    ' Both the first listed port and the step's port (the listed ports taken in
+                    ' turn, so any step count runs through once) must report a nonzero orientation
+                    ' before the step is measured. A zero reply restarts the step from its prompt,
+                    ' and a thrown exception does the same after a 100 ms pause.
                     extensionCalArray(0) = QueryString("SENS:CORR:CKIT:ECAL:ORI? " & portsToCalibrate(0))
-                    extensionCalArray(i) = QueryString("SENS:CORR:CKIT:ECAL:ORI? " & portsToCalibrate(i))
-                    If (extensionCalArray(0) = 0) Or (extensionCalArray(i) = 0) Then
+                    extensionCalArray(i Mod portsToCalibrate.Length) = QueryString("SENS:CORR:CKIT:ECAL:ORI? " & portsToCalibrate(i Mod portsToCalibrate.Length))
+                    If (extensionCalArray(0) = 0) Or (extensionCalArray(i Mod portsToCalibrate.Length) = 0) Then
                         GoTo RetryStep
                     End If
 

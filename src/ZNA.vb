@@ -95,10 +95,10 @@ Public Class ZNA
         calibrationName = calibrationName.TrimEnd(CType(".", Char))
         'Read in trace catalog from VNA
         Dim cal_names() As String = ReadTraceCatalog()
-        ' When ReadTraceCatalog returns no entries, a placeholder S11 trace named CalibrationTrace
+        ' When ReadTraceCatalog reports NO CATALOG, a placeholder S11 trace named CalibrationTrace
         ' is created and selected before any calibration set is activated.
-        If cal_names.Length < 1 Then
-            Dim calTrace As New Trace("S11", "CalibrationTrace", "Hz", "dB", 1, "S11", "", True, True, 1, 1, BalancedMode.BalancedBalanced)
+        If cal_names.Contains("NO CATALOG") Then
+            Dim calTrace As New Trace("S11", "CalibrationTrace", "Hz", "dB", "deg", DisplayFormat.LogMag, "S11", "", True, 1, 1, BalancedMode.BalancedBalanced)
             AddTrace(calTrace)
             SelectTrace(calTrace)
         End If
@@ -1123,14 +1123,15 @@ Connect_Again:
                 'sends back the Af instead of the Op for the closed one
                 ' to solve probem, check for Af Open
                 Try
-                    ' The orientations of portsToCalibrate(0) and portsToCalibrate(i) are read. A
+                    ' The orientations of portsToCalibrate(0) and of the step's port are read; the
+                    ' steps take the listed ports in turn, so any step count runs through once. A
                     ' 0 reply for either, or any exception while querying or converting, sends the
                     ' step back to Connect_Again (after 100 ms for an exception). The step repeats
                     ' until both are non-zero or the user cancels.
                     ecal_ori(0) = CInt(QueryString("SENS:CORR:CKIT:ECAL:ORI? " & portsToCalibrate(0)))
-                    ecal_ori(i) = CInt(QueryString("SENS:CORR:CKIT:ECAL:ORI? " & portsToCalibrate(i)))
+                    ecal_ori(i Mod portsToCalibrate.Length) = CInt(QueryString("SENS:CORR:CKIT:ECAL:ORI? " & portsToCalibrate(i Mod portsToCalibrate.Length)))
 
-                    If ecal_ori(0) = 0 Or ecal_ori(i) = 0 Then GoTo Connect_Again
+                    If ecal_ori(0) = 0 Or ecal_ori(i Mod portsToCalibrate.Length) = 0 Then GoTo Connect_Again
                 Catch e As Exception
                     System.Threading.Thread.Sleep(100)
                     GoTo Connect_Again

@@ -113,11 +113,11 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
         Dim calTrace As Trace
 
         'Define a trace if none exists
-        If traceCatalog.Length < 1 Then
-            ' With an empty trace catalog a trace named CalibrationTrace on physical S11 in window
-            ' 1 is defined and selected, so that at least one measurement exists before a
-            ' calibration set is activated.
-            calTrace = New Trace("S11", "CalibrationTrace", "Hz", "dB", 1, "S11", "", True, True, 1, 1, BalancedMode.BalancedBalanced)
+        If traceCatalog.Contains("NO CATALOG") Then
+            ' With an empty trace catalog (NO CATALOG) a trace named CalibrationTrace on physical
+            ' S11 in window 1 is defined and selected, so that at least one measurement exists
+            ' before a calibration set is activated.
+            calTrace = New Trace("S11", "CalibrationTrace", "Hz", "dB", "deg", DisplayFormat.LogMag, "S11", "", True, 1, 1, BalancedMode.BalancedBalanced)
             Me.AddTrace(calTrace)
             Me.SelectTrace(calTrace)
         End If
@@ -1272,7 +1272,8 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
 
 
             ' The step loop uses the shared field i, which also selects the step description, the
-            ' port to check and the standard to acquire.
+            ' port to check (the listed ports in turn, so any step count runs through once) and
+            ' the standard to acquire.
             For i = 1 To steps
 
 ' RetryStep jumps back here, so a repeated step fetches its description again and shows the dialog
@@ -1301,10 +1302,10 @@ RetryStep:
                 Try
                     'compare port numbers from table with ECal module
                     ECalPorts(0) = CInt(Me.QueryString("SENS:CORR:CKIT:ECAL:ORI? " & portsToCalibrate(0)))
-                    ECalPorts(i) = CInt(Me.QueryString("SENS:CORR:CKIT:ECAL:ORI? " & portsToCalibrate(i)))
+                    ECalPorts(i Mod portsToCalibrate.Length) = CInt(Me.QueryString("SENS:CORR:CKIT:ECAL:ORI? " & portsToCalibrate(i Mod portsToCalibrate.Length)))
 
                     'repeat the step if a port is not connected
-                    If ECalPorts(0) = 0 Or ECalPorts(i) = 0 Then
+                    If ECalPorts(0) = 0 Or ECalPorts(i Mod portsToCalibrate.Length) = 0 Then
                         ' The GoTo reruns the whole step, dialog included, so the operator can fix
                         ' the connection before it is checked again.
                         GoTo RetryStep

@@ -257,13 +257,16 @@ Public Class VnaDriverTests
         End Using
     End Sub
 
-    ''' <summary>Runs the call while a timer on this thread answers each message box with OK.</summary>
+    ''' <summary>
+    ''' Runs the call while a timer on this thread answers each message box with OK, and with Cancel
+    ''' after ten boxes so that a step shown again and again ends.
+    ''' </summary>
     Private Shared Function AnsweringMessageBoxes(Of T)(action As Func(Of T), ByRef answered As Integer) As T
         Dim count = 0
         Dim timer As New Timer With {.Interval = 200}
         AddHandler timer.Tick, Sub()
                                    For Each box In Application.OpenForms.Cast(Of Form)().ToList()
-                                       box.DialogResult = DialogResult.OK
+                                       box.DialogResult = If(count < 10, DialogResult.OK, DialogResult.Cancel)
                                        count += 1
                                    Next
                                End Sub
@@ -282,11 +285,14 @@ Public Class VnaDriverTests
             Dim vna = Driver(model, sim.Resource)
             Dim boxes As Integer
             For run = 1 To 2
-                Assert.Equal(VNAErrors.NoError, AnsweringMessageBoxes(Function() CType(vna.RunECalibration("", "MyCal", New Integer() {1, 2, 3, 4}), VNAErrors), boxes))
+                Dim ports = If(run = 1, New Integer() {1, 2, 3, 4}, New Integer() {1})
+                Assert.Equal(VNAErrors.NoError, AnsweringMessageBoxes(Function() CType(vna.RunECalibration("", "MyCal", ports), VNAErrors), boxes))
                 Assert.InRange(boxes, 1, 3)
             Next
             Assert.Equal({"CalSet_1", "MyCal"}, CType(vna.ReadCalibrationCatalog(), String()).Select(Function(n) n.Trim()))
             Assert.Equal(VNAErrors.CalibrationNotFound, CType(vna.LoadCalibration("Other"), VNAErrors))
+            Assert.Equal(VNAErrors.NoError, CType(vna.LoadCalibration("CalSet_1"), VNAErrors))
+            vna.ClearTraces()
             Assert.Equal(VNAErrors.NoError, CType(vna.LoadCalibration("MyCal."), VNAErrors))
             Assert.Contains("MyCal", CStr(vna.LoadedCalibration))
             Assert.True(CBool(vna.CorrectionEnabled))

@@ -330,7 +330,9 @@ Public Class Analyzer
             Case "CALC:FORM" : If selected IsNot Nothing Then selected.Format = argument.ToUpperInvariant()
             Case "CALC:TRAC:FORM"
                 If Numbered(n(1)) IsNot Nothing Then Numbered(n(1)).Format = argument.ToUpperInvariant()
-            Case "SENS:CORR:CSET:ACT" : activeSet = If(FindSet(If(args.FirstOrDefault(), "")), activeSet)
+            Case "SENS:CORR:CSET:ACT"
+                ' With no measurement defined the set is refused and the active one kept.
+                If traces.Count > 0 Then activeSet = If(FindSet(If(args.FirstOrDefault(), "")), activeSet)
             Case "SENS:CORR:CSET:DEL" : calSets.Remove(FindSet(If(args.FirstOrDefault(), "")))
             Case "SENS:CORR:CSET:NAME" : If activeSet IsNot Nothing Then activeSet.Name = If(args.FirstOrDefault(), "")
             Case "SENS:CORR:COLL:GUID:SAVE"
