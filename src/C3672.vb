@@ -407,7 +407,7 @@ Public Class C3672
         ' left empty or only partly filled.
         sParameters.Clear()
         Dim catalog As String = Me.QueryString("calculate1:DATA:CALL:CATalog?")
-        Dim arrayOfTraces() As String = catalog.Split({","c}, StringSplitOptions.RemoveEmptyEntries) ' Assumes there already is a trace called S11 in the instrument'
+        Dim arrayOfTraces() As String = catalog.Trim().Trim("'"c, """"c).Split({","c}, StringSplitOptions.RemoveEmptyEntries) ' Assumes there already is a trace called S11 in the instrument'
 
         ' Forces 32-bit binary output to match the R4 decoding of ReadBinary below, whatever the
         ' transfer argument says.
@@ -423,8 +423,8 @@ Public Class C3672
 
         Dim VNA_SData(-1) As Double       ' Original array to hold both Real and Imaginary data
 
-        ' The CALL query asks for the data of every measurement in the channel as one block. It is
-        ' written, then read separately as binary.
+        ' The CALL query asks for the data of every measurement in the channel as one block, in
+        ' the order of the catalog above. It is written, then read separately as binary.
         Write("CALC:DATA:CALL? SDATA")
         VNA_SData = Me.ReadBinary(IEEEBinaryType.BinaryType_R4)
 
@@ -454,11 +454,13 @@ Public Class C3672
         For stringIndex = 1 To s.Length
             Dim DataSortedReal(Pts - 1), DataSortedImag(Pts - 1) As Double      ' Holds final sareparamters as seperated Real and imaginary data.
 
-            ' Each waveform copies Pts real values, then Pts imaginary values from the next block.
-            ' With stringIndex 1 and 201 points, the real part comes from elements 201..401 and
-            ' the imaginary part from 402..602. The next parameter starts at 603.
-            Array.Copy(VNA_SData, Pts * (((stringIndex * 2) - 1)), DataSortedReal, 0, (Pts))
-            Array.Copy(VNA_SData, Pts * ((stringIndex) * 2), DataSortedImag, 0, (Pts))
+            ' After the stimulus block, each parameter of the catalog has Pts real values, then Pts
+            ' imaginary values. With 201 points, the parameter at catalog place 0 has its real part
+            ' in elements 201..401 and its imaginary part in 402..602; the next starts at 603.
+            Dim block As Integer = Array.IndexOf(arrayOfTraces, TracesNeeded.Split(","c)(stringIndex - 1))
+            If block < 0 Then Return VNAErrors.MeasurementNameNotFoundOnVNA
+            Array.Copy(VNA_SData, Pts * (((block * 2) + 1)), DataSortedReal, 0, (Pts))
+            Array.Copy(VNA_SData, Pts * ((block + 1) * 2), DataSortedImag, 0, (Pts))
 
 
             Dim DeltaF As Double

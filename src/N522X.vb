@@ -943,7 +943,7 @@ Public Class N522X
     End Function
 
     ''' <summary>
-    ''' Takes one sweep, reads the four-port SNP block in 32-bit binary, and adds one complex
+    ''' Takes one sweep, reads the SNP block of portList's ports in 32-bit binary, and adds one complex
     ''' Waveform to sParameters for each ordered port pair made from portList. sParameters must
     ''' already exist, because it is cleared first.
     ''' </summary>
@@ -1003,7 +1003,7 @@ Public Class N522X
         Dim xArray() As Double = {}
 
         'Currently there isn't a way to convert these to ASCII
-        Write("CALC:DATA:SNP:PORTs? '1,2,3,4'")
+        Write("CALC:DATA:SNP:PORTs? '" & String.Join(",", portList) & "'")
 
         ' The SNP reply is read after the query is written; continuous triggering is restored
         ' before the null check, so it is turned back on even when no data comes back.
@@ -1028,10 +1028,10 @@ Public Class N522X
         traceString = traceString.TrimEnd(",")
 
         Dim individualFreqTraceName() As String = traceString.Split(",")
-        ' Takes data as consecutive blocks of numPoints values, skipping the first block; waveform
-        ' i takes its real block from offset numPoints×(2i−1) and its imaginary block from
+        ' Takes data as consecutive blocks of numPoints values, skipping the first (stimulus) block;
+        ' waveform i takes its real block from offset numPoints×(2i−1) and its imaginary block from
         ' numPoints×2i. With 201 points the second waveform reads real values from 603 and
-        ' imaginary from 804. Blocks are used in order, whatever port numbers portList holds.
+        ' imaginary from 804. The blocks follow the port list sent with the query.
         For i As Integer = 1 To individualFreqTraceName.Length
             Dim tempReal(numPoints - 1) As Double
             Dim tempImag(numPoints - 1) As Double

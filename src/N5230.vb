@@ -607,7 +607,7 @@ Public Class N5230
     Public Function GetSParameters(ByVal portList() As Integer, ByRef sParameters As WaveformCollection, Optional transfer As TransferFormat = TransferFormat.Real32) As VNAErrors Implements IAgilentVNA.GetSParameters
         sParameters.Clear()
         Dim catalog As String = QueryString("CALCulate:DATA:CALL:CATalog?")
-        Dim traceList() As String = catalog.Split(New Char() {","}, StringSplitOptions.RemoveEmptyEntries)
+        Dim traceList() As String = catalog.Trim().Trim("'"c, """"c).Split(New Char() {","}, StringSplitOptions.RemoveEmptyEntries)
         ' 32-bit binary, matching the R4 read below.
         Write("FORMAT:DATA REAL,32")
 
@@ -631,8 +631,7 @@ Public Class N5230
         Dim pString1 As String = ""
 
         ' Every ordered pair is built in row-major order: ports {1,2} give S1_1,S1_2,S2_1,S2_2,
-        ' and the data blocks must arrive in that same order. An empty portList yields a single
-        ' name "" after the split, so one waveform is still built.
+        ' and each takes the data blocks of its parameter's place in the catalog.
         For i As Integer = 0 To portList.Length - 1
             For j As Integer = 0 To portList.Length - 1
                 pString = pString & "S" & portList(i) & portList(j) & ","
@@ -651,10 +650,12 @@ Public Class N5230
             Dim real(nop - 1) As Double
             Dim imag(nop - 1) As Double
             ' The layout assumed is one leading block of nop values, then a real block and an
-            ' imaginary block for each parameter. With nop = 201, the first parameter reads real
-            ' from 201 and imag from 402, and the second from 603 and 804.
-            System.Array.Copy(readArray, nop * (indexj * 2 - 1), real, 0, nop)
-            System.Array.Copy(readArray, nop * (indexj * 2), imag, 0, nop)
+            ' imaginary block for each parameter of the catalog. With nop = 201, the first parameter
+            ' reads real from 201 and imag from 402, and the second from 603 and 804.
+            Dim block As Integer = System.Array.IndexOf(traceList, pString.Split(","c)(indexj - 1))
+            If block < 0 Then Return VNAErrors.MeasurementNameNotFoundOnVNA
+            System.Array.Copy(readArray, nop * (block * 2 + 1), real, 0, nop)
+            System.Array.Copy(readArray, nop * (block * 2 + 2), imag, 0, nop)
             ' Converted to GHz: 1e9..3e9 Hz with 201 points gives start 1.0 and step 0.01.
             Dim deltaF As Double = (StopFrequency - StartFrequency) / (nop - 1)
             sParameters.Add(New Waveform(New XData("GHz", StartFrequency / 1.0E+09, deltaF / 1.0E+09), _

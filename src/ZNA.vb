@@ -877,7 +877,7 @@ exit_row:
 
         'Read the catalog tells us exactly what S-parameters are available
         Dim singleLine As String = QueryString("CALCulate:DATA:CALL:CATalog?")
-        Dim arrayOfSParameters As String() = singleLine.Split({","c}, StringSplitOptions.RemoveEmptyEntries)
+        Dim arrayOfSParameters As String() = singleLine.Trim().Trim("'"c, """"c).Split({","c}, StringSplitOptions.RemoveEmptyEntries)
 
         'Define the binary data format
         Write("FORMAT:BORDER NORMAL")
@@ -909,9 +909,8 @@ exit_row:
 
         Dim BergName As String = ""
         Dim BergNameRaw As String = ""
-        ' Names are built row by row over portList, so {1,2} yields S1_1, S1_2, S2_1, S2_2. The
-        ' n-th name labels the n-th block of the binary reply, so the instrument must return its
-        ' blocks in this row-major order.
+        ' Names are built row by row over portList, so {1,2} yields S1_1, S1_2, S2_1, S2_2. Each
+        ' name takes the block of its parameter at that parameter's place in the catalog.
         For row As Integer = 0 To portList.Length - 1
             For col As Integer = 0 To portList.Length - 1
                 BergName = BergName & "S" & portList(row) & portList(col) & ","
@@ -934,12 +933,14 @@ exit_row:
             '  vIMD = {j1, j2, j3 ....}
 
             ' Get the starting Elem and ending Elem to parse
-            Dim sElem As Integer = (n * 2 - 2) * XdataPoints
+            Dim block As Integer = Array.IndexOf(arrayOfSParameters, BergName.Split(","c)(n - 1))
+            If block < 0 Then Return VNAErrors.MeasurementNameNotFoundOnVNA
+            Dim sElem As Integer = block * 2 * XdataPoints
             ' Each parameter occupies 2N consecutive values, where N is the number of points. For
-            ' N = 3 and n = 2: sElem = 6, eElem = 11 and NiSEelem = -3, so b = 6, 8, 10 give bb =
+            ' N = 3 and block 1: sElem = 6, eElem = 11 and NiSEelem = -3, so b = 6, 8, 10 give bb =
             ' 0, 1, 2 and each pair at b is stored as point bb.
-            Dim NiSEelem As Integer = XdataPoints * (n - 1) - sElem
-            Dim eElem As Integer = (n * 2 * XdataPoints) - 1
+            Dim NiSEelem As Integer = XdataPoints * block - sElem
+            Dim eElem As Integer = ((block + 1) * 2 * XdataPoints) - 1
 
             For b As Integer = sElem To eElem Step 2
                 Dim bb As Integer = CInt((b / 2)) + NiSEelem

@@ -1049,8 +1049,8 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
         ' The write and read are separate calls, and ReadBinary is used with its default 4-byte
         ' real format.
         Me.Write("CALC:DATA:CALL? SDATA")
-        ' sRaw is expected to hold one block of N interleaved complex points per parameter, in the
-        ' order the loops below name them.
+        ' sRaw is expected to hold one block of N interleaved complex points per parameter of the
+        ' channel, in the order of CALC:DATA:CALL:CAT?.
         sRaw = Me.ReadBinary
 
         'Take the VNA back to running the display
@@ -1082,21 +1082,26 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
         ' The number of names, the square of portList.Length, sets how many blocks are read from
         ' sRaw.
         Dim singleName As String() = paramNamesLine.Split(","c)
+        ' sRaw holds the channel's parameters in the order of this catalog.
+        Dim channelParams As String() = Me.QueryString("CALC:DATA:CALL:CAT?").Trim().Trim("'"c, """"c).Split(","c)
 
-        ' Block p starts at (p - 1) * N * 2; with N = 3 and p = 2, real parts come from indices 6,
-        ' 8, 10 and imaginary parts from 7, 9, 11.
+        ' Name p takes the block of its parameter in the catalog, which starts at block * N * 2;
+        ' with N = 3 and block 1, real parts come from indices 6, 8, 10 and imaginary parts from
+        ' 7, 9, 11.
         For p As Integer = 1 To singleName.Length
 
             Dim smResults(numberPoints - 1) As Double
             Dim smResultsIm(numberPoints - 1) As Double
+            Dim block As Integer = Array.IndexOf(channelParams, paramNames.Split(","c)(p - 1))
+            If block < 0 Then Return VNAErrors.MeasurementNameNotFoundOnVNA
 
             For j As Integer = 0 To numberPoints - 1
 
                 'Extract the real and imaginary parts
-                smResults(j) = sRaw(j * 2 + (p - 1) * numberPoints * 2)
-                ' If sRaw holds fewer blocks than names, this index throws
+                smResults(j) = sRaw(j * 2 + block * numberPoints * 2)
+                ' If sRaw holds fewer blocks than the catalog names, this index throws
                 ' IndexOutOfRangeException.
-                smResultsIm(j) = sRaw(j * 2 + 1 + (p - 1) * numberPoints * 2)
+                smResultsIm(j) = sRaw(j * 2 + 1 + block * numberPoints * 2)
 
             Next
 

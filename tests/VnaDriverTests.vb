@@ -247,6 +247,12 @@ Public Class VnaDriverTests
                     AssertNear(Expected(n \ 4 + 1, n Mod 4 + 1, 0.01 + k * 0.09995), s(n), k)
                 Next
             Next
+            Dim ports = {1, 3, 4}
+            Assert.Equal(VNAErrors.NoError, CType(vna.GetSParameters(ports, s), VNAErrors))
+            Assert.Equal("S1_1,S1_3,S1_4,S3_1,S3_3,S3_4,S4_1,S4_3,S4_4", String.Join(",", s.WaveformNames))
+            For n = 0 To 8
+                AssertNear(Expected(ports(n \ 3), ports(n Mod 3), 0.01 + 100 * 0.09995), s(n), 100)
+            Next
             For Each transfer In {TransferFormat.Real32, TransferFormat.ASCII}
                 Dim wf As Waveform = Nothing
                 Assert.Equal(VNAErrors.NoError, CType(vna.GetTraceData(s21, "Run", wf, transfer), VNAErrors))
