@@ -637,7 +637,7 @@ Public Class C3672
             Return QueryDouble("SENS:FREQ:STAR?")
         End Get
         Set(ByVal value As Double)
-            Write("SENS:FREQ:STAR " & value)
+            Write("SENS:FREQ:STAR " & value.ToString(System.Globalization.CultureInfo.InvariantCulture))
         End Set
     End Property
 
@@ -646,7 +646,7 @@ Public Class C3672
             Return QueryDouble("SENS:FREQ:STOP?")
         End Get
         Set(ByVal value As Double)
-            Write("SENS:FREQ:STOP " & value)
+            Write("SENS:FREQ:STOP " & value.ToString(System.Globalization.CultureInfo.InvariantCulture))
         End Set
     End Property
 

@@ -21,7 +21,7 @@ Public Class E5071
     ''' </summary>
     Public Sub New(ByVal deviceName As String, Optional ByVal timeout As Integer = 120)
         MyBase.New(deviceName, timeout, 2)
-        Me.timeout = 20
+        Me.timeout = timeout
     End Sub
     ''' <summary>
     ''' Applies the four sweep settings through the property setters, one bus command each. The
@@ -30,7 +30,9 @@ Public Class E5071
     Sub AcquisitionSetup(ByVal startFreq As Double, ByVal stopFreq As Double, ByVal numberPoints As Integer, ByVal IFBW As Integer) Implements IAgilentVNA.AcquisitionSetup
 
         If stopFreq < startFreq Then
-            stopFreq = stopFreq
+            Dim lowerFreq As Double = stopFreq
+            stopFreq = startFreq
+            startFreq = lowerFreq
         End If
         Me.StartFrequency = startFreq
         Me.StopFrequency = stopFreq
@@ -114,10 +116,9 @@ Public Class E5071
         End If
         ' Check if calibration exists
         For i = 0 To catalog.Length - 1
-            ' The match is a case-insensitive substring test on the catalog entry. "a.STA"
-            ' therefore matches an entry "A.sta", and any entry that contains the name plus
-            ' extension also counts.
-            If catalog(i).ToLower.Contains((fileName + extension).ToLower) Then
+            ' The match is a case-insensitive test of the whole catalog entry, quotes removed, so
+            ' "a.STA" matches an entry "A.sta" but not "BA.STA".
+            If catalog(i).Trim(Chr(34)).ToLower = (fileName + extension).ToLower Then
                 ' The instrument loads the file by the full path in double quotes, exactly as the
                 ' caller gave it.
                 Write("MMEM:LOAD " + Chr(34) + filePathAndName + Chr(34))
@@ -1086,8 +1087,8 @@ Public Class E5071
             Write("MMEM:DEL '" + folderPath.ToUpper() + fileName.ToUpper() + ".STA'")
             folderCatalog = QueryString("MMEM:CAT? '" + folderPath + "'")
             ' The folder is re-read after the delete, and CalibrationNotDeleted is returned if the
-            ' upper-cased full path and name still appear in it.
-            If folderCatalog.Contains(folderPath.ToUpper() + fileName.ToUpper() + ".STA") Then Return VNAErrors.CalibrationNotDeleted
+            ' upper-cased name still appears as an entry in it (the catalog lists names without paths).
+            If Array.IndexOf(folderCatalog.ToUpper().Replace(Chr(34), "").Split(","c), fileName.ToUpper() + ".STA") >= 0 Then Return VNAErrors.CalibrationNotDeleted
         End If
         ' The file is stored under the caller's folder text and the upper-cased name with ".STA".
         Write("MMEM:STOR:STAT '" + folderPath + fileName.ToUpper() + ".STA'")
