@@ -205,15 +205,15 @@ Public Class C3672
 
     Public Function DeleteAllTrace() As VNAErrors
         Write("CALC:PAR:DEL:ALL")
-        Return VNAErrors.MeasurementNameNotFoundOnVNA
+        Return VNAErrors.NoError
     End Function
 
     Public Function DeleteSingleTrace(ByVal singleTrace As Trace) As VNAErrors
         Dim tempString() As String = ReadTraceCatalog()
         For i = 0 To tempString.Length - 1
-            ' Contains is tested against each "name,parameter" entry, so a name that is only a
-            ' substring of another entry also counts as found.
-            If (tempString(i).Contains(singleTrace.MeasurementName)) Then
+            ' Each entry is "name,parameter"; only an entry whose name field is the whole requested
+            ' name counts as found.
+            If (tempString(i).StartsWith(singleTrace.MeasurementName & ",")) Then
                 Write("CALC:PAR:DEL '" & singleTrace.MeasurementName & "'")
                 Return VNAErrors.NoError
             End If

@@ -231,11 +231,11 @@ Public Class E5071
         '' Check if the newly added trace does not fit
         ' If trace is the first/default trace, check if measurement is unique and redefine trace
         If traceCount = 1 Then
-            Dim tempTraceName As String = QueryString("CALC:PAR1:TNAM:DATA?")
-            ' Trace 1 is kept and overwritten only when its name reply equals one of three
-            ' placeholder forms: the ClearTraces name, an empty quoted string followed by a line
-            ' feed, or an empty reply. Any other name causes a second trace to be created.
-            If (tempTraceName <> "TemporaryName" AndAlso tempTraceName <> Chr(34) & Chr(34) & Chr(10) AndAlso tempTraceName <> String.Empty) Then
+            Dim tempTraceName As String = QueryString("CALC:PAR1:TNAM:DATA?").TrimEnd(Chr(10)).Trim(Chr(34))
+            ' Trace 1 is kept and overwritten only when its name, without quotes and line feed, is
+            ' the ClearTraces placeholder or empty. Any other name causes a second trace to be
+            ' created.
+            If (tempTraceName <> "TemporaryName" AndAlso tempTraceName <> String.Empty) Then
                 Me.NumberofTraces = traceCount + 1
                 SelectTrace(traceCount + 1)
             End If
@@ -328,7 +328,7 @@ Public Class E5071
             Case DisplayFormat.SmithAdmittance
                 Write("CALC:TRAC" + CStr(traceCount) + ":FORM SADM")
             Case Else
-                Write("CALC:TRAC" + CStr(traceCount) + ":FORM:MLOG")
+                Write("CALC:TRAC" + CStr(traceCount) + ":FORM MLOG")
         End Select
 
         ' A DefineTransform.Parameter of -1 means no transform. The transform and equation

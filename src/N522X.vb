@@ -478,9 +478,10 @@ Public Class N522X
 
     ''' <summary>
     ''' Returns NoMeasurementNameSpecified or NoMeasurementParameterSpecified before anything is
-    ''' sent. BadRegExMatch is returned when a balanced trace's DummyTrace is not a plain
-    ''' S-parameter, and InvalidEquationString when the instrument rejects the equation. By then the
-    ''' measurement is already defined, so a failed call can leave a partly set-up trace behind.
+    ''' sent. BadRegExMatch is returned when a balanced trace's Parameter does not fit its mode or
+    ''' its DummyTrace is not a plain S-parameter, and InvalidEquationString when the instrument
+    ''' rejects the equation. By then the measurement is already defined, so a failed call can
+    ''' leave a partly set-up trace behind.
     ''' </summary>
     Public Function AddTrace(singleTrace As Trace) As VNAErrors Implements IAgilentVNA.AddTrace
 
@@ -532,6 +533,8 @@ Public Class N522X
                         Else
                             Return (VNAErrors.BadRegExMatch)
                         End If
+                    Else
+                        Return (VNAErrors.BadRegExMatch)
                     End If
                 Case BalancedMode.SingleEndedBalanced
                     ' Accepts SSS11, SSD12 or SSC12, SDS21 or SCS21, and SDD22, SDC22 and similar
@@ -545,6 +548,8 @@ Public Class N522X
                         Else
                             Return (VNAErrors.BadRegExMatch)
                         End If
+                    Else
+                        Return (VNAErrors.BadRegExMatch)
                     End If
                 Case BalancedMode.SingleSingleBalanced
                     ' Accepts SSS12, SSD13, SDS31, SCC33 and similar for the device with two
@@ -558,6 +563,8 @@ Public Class N522X
                         Else
                             Return (VNAErrors.BadRegExMatch)
                         End If
+                    Else
+                        Return (VNAErrors.BadRegExMatch)
                     End If
             End Select
         End If
@@ -620,12 +627,12 @@ Public Class N522X
             Write("CALC:TRAN:TIME:STAT ON")
             Write("CALC:TRAN:TIME:START " & traceStart)
             Write("CALC:TRAN:TIME:STOP " & traceStop)
-            Write("CALC:TRAN:COUP:PAR " & singleTrace.DefineTransform.Parameter)
+            Write("CALC:TRAN:COUP:PAR " & singleTrace.DefineTransform.Coupling)
 
             ' Setup VNA resolution
             Dim spanRes As Double = 0.45 / span
             Dim spanMax As Double = 1.48 / span
-            Dim resolution As Double = singleTrace.DefineTransform.Stimulus
+            Dim resolution As Double = singleTrace.DefineTransform.Parameter
             If resolution <> 0 Then
                 If resolution < spanRes Then
                     resolution = spanRes
@@ -638,9 +645,9 @@ Public Class N522X
 
             Write("CALC:TRAN:TIME:MARK:MODE AUTO")
             Write("CALC:TRAN:TIME:STIM STEP")
-            ' The marker distance unit is chosen from DefineTransform.Parameter (Feet or Inches);
+            ' The marker distance unit is chosen from DefineTransform.DistanceUnit (Feet or Inches);
             ' any other value gives metres.
-            Select Case singleTrace.DefineTransform.Parameter
+            Select Case singleTrace.DefineTransform.DistanceUnit
                 Case Velocity.Feet
                     Write("CALC:TRAN:TIME:MARK:UNIT FEET")
                 Case Velocity.Inches
@@ -730,20 +737,19 @@ Public Class N522X
 
     Public Function DeleteAllTrace() As VNAErrors
         Write("CALCulate:PARameter:DELete:ALL")
-        Return VNAErrors.MeasurementNameNotFoundOnVNA
+        Return VNAErrors.NoError
     End Function
 
     ''' <summary>
-    ''' Matches the name as a substring of each "name,parameter" catalog entry, so a name contained
-    ''' in another entry's text also counts. The first hit deletes the trace by its exact name and
-    ''' returns NoError.
+    ''' Matches the name against the name field of each "name,parameter" catalog entry. The first
+    ''' hit deletes the trace by its exact name and returns NoError.
     ''' </summary>
     Public Function DeleteSingleTrace(singleTrace As Trace) As VNAErrors
         Dim parameters As String()
         parameters = ReadTraceCatalog()
 
         For i = 0 To parameters.Length - 1
-            If parameters(i).Contains(singleTrace.MeasurementName) Then
+            If parameters(i).StartsWith(singleTrace.MeasurementName & ",") Then
                 Write("CALC:PAR:DEL '" + singleTrace.MeasurementName + "'")
                 Return VNAErrors.NoError
             End If
@@ -818,7 +824,7 @@ Public Class N522X
     Public Function SetSDD() As VNAErrors
         Write("INITiate:CONTinuous ON")
         Write("CALC:FSIM:BAL:DEV BBAL")
-        Write("CALC:FSIM:BAL:TOP:BBAL +1,+3,+2,+4")
+        Write("CALC:FSIM:BAL:TOP:BBAL:PPOR +1,+3,+2,+4")
         Write("CALC:PAR:DEF:EXT ""SDD21"",S11")
         Write("CALC:PAR:SEL ""SDD21""")
         Write("CALC:FSIM:BAL:PAR:STATE ON")

@@ -143,19 +143,18 @@ Public Class N5230
         BalancedMode = New SESEBalPortTopology(CInt(portStr(0)), CInt(portStr(1)), CInt(portStr(2)), CInt(portStr(3)))
     End Sub
     Public Function DeleteAllTrace() As VNAErrors
-        ' Same instrument command as ClearTraces. The returned code is fixed and does not reflect
-        ' what the instrument did.
+        ' Same instrument command as ClearTraces.
         Write("CALCulate:PARameter:DELete:ALL")
-        Return VNAErrors.MeasurementNameNotFoundOnVNA
+        Return VNAErrors.NoError
     End Function
     Public Function DeleteSingleTrace(singleTrace As Trace) As VNAErrors
         Dim cal() As String
         cal = ReadTraceCatalog()
 
         For i = 0 To cal.Length - 1
-            ' Catalog entries have the form "name,parameter" and the test is a substring test. A
-            ' name such as S11 is therefore also found in an entry like "CH1_S11_1,S11".
-            If cal(i).Contains(singleTrace.MeasurementName) Then
+            ' Catalog entries have the form "name,parameter"; only the whole name field matches, so
+            ' a name such as S11 is not found in an entry like "CH1_S11_1,S11".
+            If cal(i).StartsWith(singleTrace.MeasurementName & ",") Then
                 Write("CALC:PAR:DEL '" & singleTrace.MeasurementName & "'")
                 Return Nothing
             End If
@@ -200,8 +199,8 @@ Public Class N5230
             Write("CALC:PAR:DEF:EXT " & quotes & singleTrace.MeasurementName & quotes & "," & singleTrace.Parameter)
             Write("CALC:PAR:SEL " & quotes & singleTrace.MeasurementName & quotes)
         Else
-            ' When Parameter fails the pattern for its mode, this Select sends nothing and returns
-            ' no error. Execution then continues to the display steps.
+            ' When Parameter fails the pattern for its mode, nothing is sent and BadRegExMatch is
+            ' returned.
             Select Case singleTrace.BalancedMode
                 Case BalancedMode.BalancedBalanced
                     'If trying to create Balanced-Balanced trace, check first if requested trace is mixed mode parameter
@@ -221,6 +220,8 @@ Public Class N5230
                         Else
                             Return VNAErrors.BadRegExMatch
                         End If
+                    Else
+                        Return VNAErrors.BadRegExMatch
                     End If
                 Case BalancedMode.SingleEndedBalanced
                     '1, 5 and 6 port VNA  - SBAL mode requires single port or mixed mode
@@ -237,6 +238,8 @@ Public Class N5230
                         Else
                             Return VNAErrors.BadRegExMatch
                         End If
+                    Else
+                        Return VNAErrors.BadRegExMatch
                     End If
                 Case BalancedMode.SingleSingleBalanced
                     'SBAL mode requires single port or mixed mode parameter for 11 port VNA
@@ -252,6 +255,8 @@ Public Class N5230
                         Else
                             Return VNAErrors.BadRegExMatch
                         End If
+                    Else
+                        Return VNAErrors.BadRegExMatch
                     End If
             End Select
         End If
@@ -324,13 +329,11 @@ Public Class N5230
             Write("CALC:TRAN:TIME:STAT ON")
             Write("CALC:TRAN:TIME:START " & transformStart)
             Write("CALC:TRAN:TIME:STOP " & transformStop)
-            ' The same DefineTransform.Parameter value is also used by the Select below to choose
-            ' the marker distance unit.
-            Write("CALC:TRAN:COUP:PAR " & singleTrace.DefineTransform.Parameter)
-            ' The Stimulus value, converted to Double, becomes the step rise time. Zero skips the
-            ' rise-time command. Any other value is clamped into minTime..maxTime: with a 1e9 Hz
-            ' span, a value of 1 becomes 1.48e-9.
-            stepSize = singleTrace.DefineTransform.Stimulus
+            Write("CALC:TRAN:COUP:PAR " & singleTrace.DefineTransform.Coupling)
+            ' DefineTransform.Parameter is the step rise time in seconds. Zero skips the rise-time
+            ' command. Any other value is clamped into minTime..maxTime: with a 1e9 Hz span, a
+            ' value of 1e-8 becomes 1.48e-9.
+            stepSize = singleTrace.DefineTransform.Parameter
             ' stepsize clamped between min and max
             If stepSize <> 0 Then
                 If stepSize < minTime Then
@@ -343,7 +346,7 @@ Public Class N5230
             Write("CALC:TRAN:TIME:MARK:MODE AUTO")
             Write("CALC:TRAN:TIME:STIM STEP")
             ' FEET and INCHES map to their own units; every other value gives meters.
-            Select Case singleTrace.DefineTransform.Parameter
+            Select Case singleTrace.DefineTransform.DistanceUnit
                 Case DistanceToTimeUnits.FEET
                     Write("CALC:TRAN:TIME:MARK:UNIT FEET")
                 Case DistanceToTimeUnits.INCHES
@@ -491,7 +494,7 @@ Public Class N5230
     Public Function SetSDD() As VNAErrors
         Write("INITiate:CONTinuous ON")
         Write("CALC:FSIM:BAL:DEV BBAL")
-        Write("CALC:FSIM:BAL:TOP:BBAL +1,+3,+2,+4")
+        Write("CALC:FSIM:BAL:TOP:BBAL:PPOR +1,+3,+2,+4")
         Write("CALC:PAR:DEF:EXT ""SDD21"",S11")
         Write("CALC:PAR:SEL ""SDD21""")
         Write("CALC:FSIM:BAL:PAR:STATE ON")

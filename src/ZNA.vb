@@ -385,15 +385,12 @@ Public Class ZNA
                 Write("CALC:TRAN:TIME:STAT ON")   'Transform ON 
                 Write("CALC:TRAN:TIME:START " & transformStartTime) 'Time
                 Write("CALC:TRAN:TIME:STOP " & transformStopTime)  'Time
-                ' The same DefineTransform.Parameter value is sent as the coupling parameter here
-                ' and then picks the marker unit below: 1 for feet, 2 for inch, anything else
-                ' metres.
-                Write("CALC:TRAN:COUP:PAR " & singleTrace.DefineTransform.Parameter)
+                Write("CALC:TRAN:COUP:PAR " & singleTrace.DefineTransform.Coupling)
 
-                ' Stimulus also serves as the requested step rise time. A value of 0 leaves the
+                ' Parameter is the requested step rise time. A value of 0 leaves the
                 ' instrument's rise time unchanged; any other value is clamped into the limits
                 ' above, so 10 ps with a 10 GHz span is sent as 45 ps.
-                Dim transformStepSize As Double = CType(singleTrace.DefineTransform.Stimulus, Double)
+                Dim transformStepSize As Double = singleTrace.DefineTransform.Parameter
                 If Not transformStepSize = 0 Then
                     If transformStepSize < lowerLimitReflectTime Then
                         transformStepSize = lowerLimitReflectTime
@@ -404,7 +401,8 @@ Public Class ZNA
                 End If
                 Write("CALC:TRAN:TIME:MARK:MODE AUTO") ' Puts ZNA in Stimulus Mode as per programming guide
                 Write("CALC:TRAN:TIME:STIM STEP") ' Puts DUT in STEP Mode
-                Select Case singleTrace.DefineTransform.Parameter
+                ' The marker unit follows DistanceUnit: 1 for feet, 2 for inch, anything else metres.
+                Select Case singleTrace.DefineTransform.DistanceUnit
                     Case 1
                         Write("CALC:TRAN:TIME:MARK:UNIT FEET")
                     Case 2
@@ -509,7 +507,7 @@ Public Class ZNA
     ''' <returns></returns>
     Public Function DeleteAllTrace() As VNAErrors
         Write("CALCulate:PARameter:DELete:ALL")
-        Return VNAErrors.MeasurementNameNotFoundOnVNA
+        Return VNAErrors.NoError
     End Function
 
     ''' <summary>
@@ -517,12 +515,11 @@ Public Class ZNA
     ''' </summary>
     ''' <param name="singleTrace">The trace to delete from the VNA.</param>
     Public Function DeleteSingleTrace(singleTrace As Trace) As VNAErrors
-        ' Matching uses Contains on each "name,parameter" entry, so a name that appears anywhere
-        ' in an entry, as Trc1 does inside Trc10,S21, counts as found. The delete command is then
-        ' sent with the requested name itself.
+        ' Only an entry whose name field is the whole requested name counts as found, so Trc1 does
+        ' not match Trc10,S21. The delete command is then sent with the requested name itself.
         Dim traceCatalog() As String = ReadTraceCatalog()
         For i = 0 To traceCatalog.Length - 1
-            If traceCatalog(i).Contains(singleTrace.MeasurementName) Then
+            If traceCatalog(i).StartsWith(singleTrace.MeasurementName & ",") Then
                 ' The meas ’Channel,SDDx’is found delete it
                 Write("CALC:PAR:DEL '" & singleTrace.MeasurementName & "'")
                 Return VNAErrors.NoError
@@ -611,7 +608,7 @@ Public Class ZNA
     Public Function SetSDD() As VNAErrors
         Write("INITiate:CONTinuous ON")
         Write("CALC:FSIM:BAL:DEV BBAL")
-        Write("CALC:FSIM:BAL:TOP:BBAL +1,+3,+2,+4")
+        Write("CALC:FSIM:BAL:TOP:BBAL:PPOR +1,+3,+2,+4")
         Write("CALC:PAR:DEF:EXT ""SDD21"",S11")
         Write("CALC:PAR:SEL ""SDD21""")
         Write("CALC:FSIM:BAL:PAR:STATE ON")

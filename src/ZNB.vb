@@ -335,6 +335,8 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
                             Return VNAErrors.BadRegExMatch
 
                         End If
+                    Else
+                        Return VNAErrors.BadRegExMatch
                     End If
 
                 ' Single-ended-balanced names accepted include SSS11, SSD12, SCS21 and SDC22: the
@@ -357,6 +359,8 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
                             Return VNAErrors.BadRegExMatch
 
                         End If
+                    Else
+                        Return VNAErrors.BadRegExMatch
                     End If
 
                 ' Single-single-balanced names accepted include SSS12, SSD13, SCS32 and SDD33,
@@ -379,6 +383,8 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
                             Return VNAErrors.BadRegExMatch
 
                         End If
+                    Else
+                        Return VNAErrors.BadRegExMatch
                     End If
 
 
@@ -482,14 +488,12 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
             Me.Write("CALC:TRAN:TIME:STAT ON")
             Me.Write("CALC:TRAN:TIME:START " & startTime)
             Me.Write("CALC:TRAN:TIME:STOP " & stopTime)
-            ' DefineTransform.Parameter is sent here as the coupling value and also chooses the
-            ' marker unit below.
-            Me.Write("CALC:TRAN:COUP:PAR " & singleTrace.DefineTransform.Parameter)
+            Me.Write("CALC:TRAN:COUP:PAR " & singleTrace.DefineTransform.Coupling)
 
             'set stimulus
-            Dim stimulus As Double = singleTrace.DefineTransform.Stimulus
-            ' A Stimulus of 0 skips the rise-time write; any other value is clamped into
-            ' minRate..maxRate, so 1e-9 with a 2e9 Hz span is sent as 7.4e-10.
+            Dim stimulus As Double = singleTrace.DefineTransform.Parameter
+            ' A rise time (Parameter) of 0 skips the rise-time write; any other value is clamped
+            ' into minRate..maxRate, so 1e-9 with a 2e9 Hz span is sent as 7.4e-10.
             If stimulus <> 0.0 Then
                 If stimulus < minRate Then
                     stimulus = minRate
@@ -509,11 +513,11 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
             ' whatever the caller supplied.
             Me.Write("CALC:TRAN:TIME:STIM STEP")
 
-            ' A Parameter of 1 selects feet, 2 selects inches, and every other value, including 0,
+            ' A DistanceUnit of 1 selects feet, 2 selects inches, and every other value, including 0,
             ' selects metres.
-            If singleTrace.DefineTransform.Parameter = 1 Then
+            If singleTrace.DefineTransform.DistanceUnit = 1 Then
                 Me.Write("CALC:TRAN:TIME:MARK:UNIT FEET")
-            ElseIf singleTrace.DefineTransform.Parameter = 2 Then
+            ElseIf singleTrace.DefineTransform.DistanceUnit = 2 Then
                 Me.Write("CALC:TRAN:TIME:MARK:UNIT INCH")
             Else
                 Me.Write("CALC:TRAN:TIME:MARK:UNIT METR")
@@ -650,7 +654,7 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
         ' Sends the long form of the same delete-all command that ClearTraces uses.
         Me.Write("CALCulate:PARameter:DELete:ALL")
 
-        Return VNAErrors.MeasurementNameNotFoundOnVNA
+        Return VNAErrors.NoError
 
     End Function
     ''' <summary>
@@ -667,7 +671,7 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
         For i = 0 To traceCatalog.Length - 1
 
             'The string array returned from CALC:PAR:CAT has an extra "'" on the beginning, need to strip it off.
-            If traceCatalog(i).Contains(singleTrace.MeasurementName) Then
+            If traceCatalog(i).StartsWith(singleTrace.MeasurementName & ",") Then
 
                 'If the measurement is in the list, select it
                 Me.Write("CALC:PAR:DEL '" & singleTrace.MeasurementName & "'")
@@ -797,7 +801,7 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
         ' fixed topology is written.
         Me.Write("CALC:FSIM:BAL:DEV BBAL")
         ' The topology is fixed here and does not read any BalBalPortTopology value.
-        Me.Write("CALC:FSIM:BAL:TOP:BBAL +1,+3,+2,+4")    'Hard coded bal/bal toplogy!
+        Me.Write("CALC:FSIM:BAL:TOP:BBAL:PPOR +1,+3,+2,+4")    'Hard coded bal/bal toplogy!
         ' Like AddTrace, SDD21 is first created on physical S11 and selected, then switched to the
         ' mixed-mode parameter by the next two writes.
         Me.Write("CALC:PAR:DEF:EXT " & Chr(34) & "SDD21" & Chr(34) & ",S11")

@@ -155,10 +155,13 @@ Public Class VnaDriverTests
             Dim vna = Driver(model, sim.Resource)
             Dim thru As New Trace("S21", "Thru", "Hz", "dB", "deg", DisplayFormat.LogMag)
             Dim sdd As New Trace("SDD21", "Sdd21", "Hz", "dB", "deg", DisplayFormat.Phase, "S11")
+            thru.DefineTransform = New Transform(0, 1.5E-10, StimulusType.ConversionOrPlacement, 5.0E-11, MeasurementUnit.Feet, TransformCoupling.Stimulus Or TransformCoupling.Window)
             vna.SetPortTopology(New BalBalPortTopology(1, 3, 2, 4))
             Assert.Equal(VNAErrors.NoError, CType(vna.AddTrace(thru), VNAErrors))
+            If model <> "C3672" Then Assert.Equal("5E-11,5,FEET", String.Join(",", {"CALC:TRAN:TIME:STEP:RTIM?", "CALC:TRAN:COUP:PAR?", "CALC:TRAN:TIME:MARK:UNIT?"}.Select(Function(q) CStr(vna.QueryString(q)).Trim())))
             Assert.Equal(VNAErrors.NoError, CType(vna.AddTrace(sdd), VNAErrors))
             Assert.Equal(VNAErrors.NoMeasurementNameSpecified, CType(vna.AddTrace(Plain("", "S21")), VNAErrors))
+            If model <> "C3672" Then Assert.Equal(VNAErrors.BadRegExMatch, CType(vna.AddTrace(Plain("Bad", "SDD33")), VNAErrors))
             Assert.Equal({"Thru,S21", "Sdd21,SDD21"}, CType(vna.ReadTraceCatalog(), String()))
             Assert.Equal(DisplayFormat.Phase, CType(vna.SelectedTraceDisplayFormat, DisplayFormat))
             Dim wf As Waveform = Nothing
@@ -176,7 +179,7 @@ Public Class VnaDriverTests
             Assert.True(CBool(vna.QueryString(If(model.StartsWith("ZN"), "SYST:DISP:UPD?", "DISP:ENAB?"))))
             Assert.Equal(VNAErrors.NoError, CType(vna.DeleteSingleTrace(thru), VNAErrors))
             Assert.Equal(VNAErrors.MeasurementNameNotFoundOnVNA, CType(vna.SelectTrace(thru), VNAErrors))
-            vna.DeleteAllTrace()
+            Assert.Equal(VNAErrors.NoError, CType(vna.DeleteAllTrace(), VNAErrors))
             Assert.Equal({"NO CATALOG"}, CType(vna.ReadTraceCatalog(), String()))
             vna.AddTrace(thru)
             vna.ClearTraces()
@@ -196,7 +199,7 @@ Public Class VnaDriverTests
             Assert.Equal(VNAErrors.MeasurementNameNotUnique, vna.AddTrace(sdd))
             Dim names() As String = Nothing
             vna.TraceCatalog(names)
-            Assert.Equal({"TemporaryName", "Thru", "Sdd21"}, names)
+            Assert.Equal({"Thru", "Sdd21"}, names)
             Dim wf As Waveform = Nothing
             Assert.Equal(VNAErrors.NoError, vna.GetTraceData(sdd, "Run", wf))
             AssertNear((Expected(2, 1, 10.005) + Expected(4, 3, 10.005)) / 2, wf, 100)
