@@ -275,8 +275,6 @@ Public Class Analyzer
             Dim value As String = Nothing
             Return If(settings.TryGetValue(fullKey, value), value, "0")
         End If
-        ' Only the E5071 takes a balanced port topology without its PPORts node.
-        If form.StartsWith("CALC:FSIM:BAL:TOP:") AndAlso Model <> "E5071" AndAlso Not header.Split(":"c).Last().StartsWith("PPOR") Then Return Nothing
         If Not Command(form, n, args, argument) AndAlso argument <> "" Then
             Select Case argument.ToUpperInvariant()
                 Case "ON" : argument = "1"
