@@ -245,20 +245,20 @@ Public Class C3672
         ' Continuous sweeping is turned off so that each single-sweep command below gives one
         ' sweep that can be waited on.
         Write("INIT:CONT Off")          ' Turn continuos to od to be able to sweep one by one
-        Write("TRIG:SOUR EXT")          ' Change trigger to external
+        Write("TRIG:SOUR IMM")          ' Change trigger to immediate
 
         Dim Reg As Byte
         Reg = QueryString("STAT:OPER:DEV?")        ' Get STATUS(Bit) V5062B1(0,8)=Trigger,Average = 16, Sweep in progress = 8;V5062B1(2,7)=Trigger, Average=16, Sweep=2 
 
         For i = 1 To numberOfSweeps
             b = False
-            ' Each pass requests one sweep, then polls the device status every 20 ms until it
-            ' reads 16. The reply string is converted implicitly to Byte.
+            ' Each pass requests one sweep, then polls the device status every 20 ms until bit 4
+            ' (16) is set. The reply string is converted implicitly to Byte.
             Write("SENS:SWE:MODE SING")
             While b = False
                 System.Threading.Thread.Sleep(20)
                 temp = QueryString("STAT:OPER:DEV?")
-                If temp = 16 Then          ' COMPLETE
+                If (temp And 16) = 16 Then          ' COMPLETE
                     b = True
                 End If
                 ' DoEvents keeps the Windows Forms message loop running during the poll. The UI
@@ -342,10 +342,10 @@ Public Class C3672
         Write("INITiate:IMMediate")
         d = QueryString("*OPC?")
         System.Threading.Thread.Sleep(1000)
-        ' If selection fails the method returns here, and continuous triggering stays off because
-        ' the ON command at the end is not reached.
+        ' If selection fails the method returns here, after continuous triggering is turned back on.
         Response = SelectTrace(singleTrace)
         If Response <> VNAErrors.NoError Then
+            Write("INITiate:CONTinuous ON")
             Return Response
         End If
 
@@ -354,11 +354,11 @@ Public Class C3672
 
             ' SDATA holds complex data interleaved as real, imaginary for each point. In ASCII,
             ' every field is parsed, and any field that fails aborts with
-            ' AsciiToDoubleConversionFailed.
+            ' AsciiToDoubleConversionFailed after continuous triggering is turned back on.
             Dim tempString() As String = QueryString("CALC:DATA? SDATA").Split(",")
             ReDim sData(tempString.Length - 1)
             For j = 0 To tempString.Length - 1
-                If Not Double.TryParse(tempString(j), sData(j)) Then Return VNAErrors.AsciiToDoubleConversionFailed
+                If Not Double.TryParse(tempString(j), sData(j)) Then Write("INITiate:CONTinuous ON") : Return VNAErrors.AsciiToDoubleConversionFailed
             Next
         Else
             sData = Me.QueryBinary("CALC:DATA? SDATA", TransferMode)
@@ -395,7 +395,7 @@ Public Class C3672
         Else
             singleWaveform = New Waveform(New XData(singleTrace.xUnits, FSTart, deltaF), New YData(saveName & " " & singleTrace.MeasurementName, singleTrace.yPrimaryUnits, YdataReal))
         End If
-        ' Continuous sweeping is restored only on the paths that reach this line.
+        ' Continuous sweeping is restored here, as on the early returns.
         Write("INITiate:CONTinuous ON")
 
         Return VNAErrors.NoError

@@ -522,8 +522,8 @@ Public Class E5071
         Next
     End Sub
     ''' <summary>
-    ''' Each requested sweep resends the full trigger setup and then blocks until the status byte
-    ''' reads 32. Sweeps therefore run one after another, never overlapped.
+    ''' Each requested sweep resends the full trigger setup and then blocks until bit 5 (32) of the
+    ''' status byte is set. Sweeps therefore run one after another, never overlapped.
     ''' </summary>
     Sub TriggerSweep(ByVal numberOfSweeps As Integer) Implements IAgilentVNA.TriggerSweep
         ' Strict the input number of sweeps to positive values, adjust if modified
@@ -540,9 +540,9 @@ Public Class E5071
             Write("TRIG:SING")                            'Trigger Single Sweep
             Write("*OPC")                                 'Operation Complete
             Dim status As Integer = 0                     'Local varible for checking status
-            Do While status <> 32                         'Keep checking status
+            Do While (status And 32) = 0                  'Keep checking status
                 ' The status reply is converted to Integer by implicit conversion. The loop has no
-                ' exit other than reading exactly 32, checked every 30 ms.
+                ' exit other than reading bit 5 (32) set, checked every 30 ms.
                 status = QueryString("*STB?")             'Query Status Command
                 Thread.Sleep(30)                          'Wait 0.03 seconds
             Loop                                          'Loop keep waiting while the instrument is busy
@@ -686,7 +686,7 @@ Public Class E5071
         Select Case transfer
             Case TransferFormat.ASCII
                 Write("FORM:DATA ASC")
-            Case TransferFormat.Real64
+            Case TransferFormat.Real32
                 Write("FORM:DATA REAL32")
                 FormatChoice = IEEEBinaryType.BinaryType_R4
             Case Else

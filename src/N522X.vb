@@ -774,8 +774,8 @@ Public Class N522X
         ' Disable automatic triggering when individual sweeps are taken
         Write("INIT:CONT Off")
 
-        ' Set trigger source to external as we can start a sweep with a bus command
-        Write("TRIG:SOUR EXT")
+        ' Set trigger source to immediate so each single sweep command starts a sweep
+        Write("TRIG:SOUR IMM")
 
         ' CByte throws if the reply is above 255 or not numeric.
         OSRB = CByte(QueryString("STAT:OPER:DEV?"))
@@ -783,14 +783,14 @@ Public Class N522X
         For i = 1 To numberOfSweeps
             Dim OSRB_reset_flag As Boolean = False
             ' Each pass starts one single sweep, then polls the device operation register every 20
-            ' ms. It waits only for the value to equal exactly 16; any other value, including 16
-            ' with other bits set, keeps it waiting, and no time limit is applied.
+            ' ms. It waits for bit 4 (16) to be set, whatever other bits are set with it, and no
+            ' time limit is applied.
             Write("SENS:SWE:MODE SING")
             While OSRB_reset_flag = False
                 System.Threading.Thread.Sleep(20)
                 'Wait for IFBW to clear before measurement complete
                 OSRB = CByte(QueryString("STAT:OPER:DEV?"))
-                If OSRB = 16 Then OSRB_reset_flag = True
+                If (OSRB And 16) = 16 Then OSRB_reset_flag = True
             End While
         Next
     End Sub
@@ -844,9 +844,9 @@ Public Class N522X
 
     ''' <summary>
     ''' Takes one new sweep, selects the trace and reads its corrected complex data. It builds a
-    ''' Waveform whose x axis starts at the current start frequency and advances by a fixed step. On
-    ''' success continuous triggering is turned back on; when SelectTrace or an ASCII conversion
-    ''' fails, the method returns early and leaves it off.
+    ''' Waveform whose x axis starts at the current start frequency and advances by a fixed step.
+    ''' Continuous triggering is turned back on, also when SelectTrace or an ASCII conversion fails
+    ''' and the method returns early.
     ''' </summary>
     Public Function GetTraceData(singleTrace As Trace, saveName As String, ByRef singleWaveform As Waveform, Optional transfer As TransferFormat = TransferFormat.Real32) As VNAErrors Implements IAgilentVNA.GetTraceData
 
@@ -887,6 +887,7 @@ Public Class N522X
         ' returns the selected measurement on channel 1.
         Dim err As VNAErrors = SelectTrace(singleTrace)
         If err <> VNAErrors.NoError Then
+            Write("INITiate:CONTinuous ON")
             Return err
         End If
 
@@ -902,7 +903,7 @@ Public Class N522X
 
             'Convert ASCII numbers to doubles
             For i As Integer = 0 To asciiData.Length - 1
-                If Double.TryParse(asciiData(i), rawData(i)) = False Then Return VNAErrors.AsciiToDoubleConversionFailed
+                If Double.TryParse(asciiData(i), rawData(i)) = False Then Write("INITiate:CONTinuous ON") : Return VNAErrors.AsciiToDoubleConversionFailed
             Next
         Else
             rawData = QueryBinary("CALC1:DATA? SDATA", vnaFormat)

@@ -416,7 +416,7 @@ Public Class N5230
     ''' <summary>
     ''' Blocks the caller until every requested sweep has completed. DoEvents keeps a Windows Forms
     ''' UI responsive while it waits. The instrument is left with continuous sweep off and the
-    ''' external trigger source selected.
+    ''' immediate (internal) trigger source selected.
     ''' </summary>
     Public Sub TriggerSweep(numberOfSweeps As Integer) Implements IAgilentVNA.TriggerSweep
 
@@ -441,7 +441,7 @@ Public Class N5230
         End If
 
         Write("INIT:CONT Off")
-        Write("TRIG:SOUR EXT")
+        Write("TRIG:SOUR IMM")
         ' This read happens before the loop. Under SCPI, reading an event register clears it, so
         ' bits left over from earlier activity do not end the first poll.
         j = QueryString("STAT:OPER:DEV?")
@@ -455,9 +455,9 @@ Public Class N5230
                 ' The reply is converted to Byte, so a non-numeric reply or a value above 255
                 ' throws. Polling runs every 20 ms with no timeout.
                 status = QueryString("STAT:OPER:DEV?")
-                ' The test is exact equality, so a reading of 18 (16 plus another bit) does not
-                ' count as done and polling continues.
-                If status = 16 Then sweepDone = True
+                ' Only bit 4 (16) is tested, so a reading of 18 (16 plus another bit) also counts
+                ' as done.
+                If (status And 16) = 16 Then sweepDone = True
                 Windows.Forms.Application.DoEvents()
             Loop
 
@@ -517,7 +517,7 @@ Public Class N5230
     ''' <summary>
     ''' Sets the transfer format, runs one sweep to completion, selects the trace, reads corrected
     ''' data, splits interleaved values, and builds a Waveform whose x axis is in Hz. Continuous
-    ''' sweep is switched back on only on the success path; the early returns leave it off.
+    ''' sweep is switched back on, on the early returns too.
     ''' </summary>
     Public Function GetTraceData(ByVal singleTrace As Trace, ByVal saveName As String, ByRef singleWaveform As Waveform, Optional ByVal transfer As TransferFormat = TransferFormat.Real32) As VNAErrors Implements IAgilentVNA.GetTraceData
         Dim dataFormat As IEEEBinaryType = IEEEBinaryType.BinaryType_R4
@@ -546,7 +546,7 @@ Public Class N5230
         Dim result As VNAErrors = SelectTrace(singleTrace)
 
         ' Any nonzero VNAErrors value from SelectTrace is passed back unchanged.
-        If result <> Nothing Then Return result
+        If result <> Nothing Then Write("INITiate:CONTinuous ON") : Return result
 
         Dim outputData() As Double = {}
 
@@ -557,6 +557,7 @@ Public Class N5230
             ReDim outputData(temp2.Length - 1)
             For i As Integer = 0 To temp2.Length - 1
                 If Not Double.TryParse(temp2(i), outputData(i)) Then
+                    Write("INITiate:CONTinuous ON")
                     Return VNAErrors.AsciiToDoubleConversionFailed
                 End If
             Next

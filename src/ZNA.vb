@@ -554,17 +554,17 @@ Public Class ZNA
         ' Set the continuous initiation to OFF
         Write("INIT:CONT Off")
 
-        ' Set the triggering mode parameter on the VNA to External
-        Write("TRIG:SOUR EXT")
+        ' Set the triggering mode parameter on the VNA to Immediate
+        Write("TRIG:SOUR IMM")
         Dim PreviousOperStatusByte As Byte = CByte(QueryString("STAT:OPER:DEV?"))
-        ' Continuous initiation stays off and the trigger source stays external after this method
+        ' Continuous initiation stays off and the trigger source stays immediate after this method
         ' returns; GetTraceData, GetSParameters and WaitUntilSweepComplete are the methods that
         ' switch continuous initiation back on.
         For i = 1 To numberOfSweeps ' numberOfSweeps
             ' Initiate the sweep mode to single ON
             Dim bOperationComplete As Boolean = False
             ' Each iteration arms one single sweep and then polls the operation device register
-            ' every 20 ms. The sweep counts as done only when the reply equals &H10 exactly, and
+            ' every 20 ms. The sweep counts as done when bit &H10 of the reply is set, and
             ' Application.DoEvents keeps the Windows Forms message loop running during the wait.
             ' Replies are converted with CByte, so a value above 255 throws OverflowException.
             Write("SENS:SWE:MODE SING")
@@ -573,7 +573,7 @@ Public Class ZNA
             Do While bOperationComplete <> True
                 System.Threading.Thread.Sleep(20)
                 Dim StatusByte As Byte = CByte(QueryString("STAT:OPER:DEV?"))
-                If StatusByte = &H10 Then
+                If (StatusByte And &H10) = &H10 Then
                     bOperationComplete = True
                 End If
                 Application.DoEvents()
@@ -799,7 +799,7 @@ exit_row:
         Write("INITiate:CONTinuous OFF")
         ' Continuous sweeping is stopped, one immediate sweep is run, and *OPC? plus 1 s waits for
         ' it to finish, so the data read below come from a completed sweep. Continuous sweeping is
-        ' restarted only at the end of the success path; the early returns below leave it off.
+        ' restarted at the end, and before the early returns below.
         Write("INITiate:IMMediate")
         Dim str_opc As String = QueryString("*OPC?")
         System.Threading.Thread.Sleep(1000)
@@ -808,7 +808,7 @@ exit_row:
         Dim retValue As VNAErrors = SelectTrace(singleTrace)
         ' Any non-zero SelectTrace result, such as MeasurementNameNotFoundOnVNA, is returned
         ' unchanged before any data are read.
-        If retValue <> 0 Then Return retValue
+        If retValue <> 0 Then Write("INITiate:CONTinuous ON") : Return retValue
         Dim fData() As Double = New Double() {}
         If transfer = TransferFormat.ASCII Then
             ' ASCII replies are split on commas, and each field is parsed with Double.TryParse
@@ -817,7 +817,7 @@ exit_row:
             Dim tempData() As String = QueryString("CALCulate:Data:Trace? '" & singleTrace.MeasurementName & "', SDATa").Split(CType(",", Char))
             ReDim fData(tempData.Length - 1)
             For w As Integer = 0 To tempData.Length - 1
-                If Not Double.TryParse(tempData(w), fData(w)) Then Return VNAErrors.AsciiToDoubleConversionFailed
+                If Not Double.TryParse(tempData(w), fData(w)) Then Write("INITiate:CONTinuous ON") : Return VNAErrors.AsciiToDoubleConversionFailed
             Next
         Else
             fData = QueryBinary("CALCulate:Data:Trace? '" & singleTrace.MeasurementName & "', SDATa", readBinaryType)

@@ -714,9 +714,9 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
 
         'Setup for triggering sweeps over the VNA OR spoof averaging manually
         Me.Write("INIT:CONT Off")
-        ' Continuous sweep is switched off and the trigger source is set to external before the
+        ' Continuous sweep is switched off and the trigger source is set to immediate before the
         ' loop; these settings remain in place after the method returns.
-        Me.Write("TRIG:SOUR EXT")
+        Me.Write("TRIG:SOUR IMM")
         ' CByte throws OverflowException for a reply above 255 and InvalidCastException for a
         ' non-numeric reply.
         Dim operationStatus As Byte = CByte(Me.QueryString("STAT:OPER:DEV?"))
@@ -738,9 +738,8 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
 
                 operationStatus = CByte(Me.QueryString("STAT:OPER:DEV?"))
 
-                ' Only a reply of exactly 16 ends the wait; any other value, including 16 combined
-                ' with other bits, keeps polling.
-                If operationStatus = 16 Then
+                ' A reply with bit 4 (16) set ends the wait, whatever other bits are set with it.
+                If (operationStatus And 16) = 16 Then
                     newStatus = True
                 End If
 
@@ -896,7 +895,8 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
         ' after a full acquisition.
         If traceSelected <> VNAErrors.NoError Then
 
-            ' An early return here leaves continuous sweep off, as set above.
+            ' Continuous sweep is restored before the early return.
+            Me.Write("INITiate:CONTinuous ON")
             Return traceSelected
 
         End If
@@ -919,8 +919,9 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
             For i As Integer = 0 To retString.Length - 1
 
                 ' TryParse uses the current culture; the first entry that fails to parse stops the
-                ' method with AsciiToDoubleConversionFailed.
+                ' method with AsciiToDoubleConversionFailed, after continuous sweep is restored.
                 If Double.TryParse(retString(i), singleTraceData(i)) = False Then
+                    Me.Write("INITiate:CONTinuous ON")
                     Return VNAErrors.AsciiToDoubleConversionFailed
 
                 End If
@@ -987,7 +988,7 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
         'Reset acquisition mode
         Me.Write("INITiate:CONTinuous ON")
 
-        ' Continuous sweep has been restored just above, so only the early returns leave it off.
+        ' Continuous sweep has been restored just above, as on the early returns.
         Return VNAErrors.NoError
 
     End Function

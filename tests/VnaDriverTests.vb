@@ -221,8 +221,9 @@ Public Class VnaDriverTests
                 Assert.NotEqual("EXT", CStr(vna.QueryString("TRIG:SOUR?")).Trim())
                 vna.SetSxxMeasurement("S21")
             End If
-            vna.TriggerSweep(3)
-            Assert.Equal(If(model = "E5071", "BUS", "EXT"), CStr(vna.QueryString("TRIG:SOUR?")).Trim())
+            vna.Write("*SRE 32")
+            Assert.True(Task.Run(Sub() vna.TriggerSweep(3)).Wait(20000), "the sweeps did not end")
+            Assert.Equal(If(model = "E5071", "BUS", "IMM"), CStr(vna.QueryString("TRIG:SOUR?")).Trim())
             If model = "ZNA" Then
                 Assert.Equal(VNAErrors.NoError, CType(vna.WaitUntilSweepComplete(), VNAErrors))
                 Assert.Equal(1, CInt(vna.QueryString("INIT:CONT?")))

@@ -111,7 +111,11 @@ Public Class Analyzer
     Private activeSet As CalSet
     Private ReadOnly files As New Dictionary(Of String, Dictionary(Of String, String))
     Private eventStatus, eventEnable, serviceEnable As Integer
-    Private sweepDone As Boolean
+    ''' <summary>
+    ''' The device event register (STAT:OPER:DEV): a sweep latches bit 3 as it starts and bit 4 as
+    ''' it ends; a read or *CLS clears it.
+    ''' </summary>
+    Private deviceEvents As Integer
     Private thruPairs As Integer
     Private savedSets As Integer = 1
 
@@ -240,7 +244,8 @@ Public Class Analyzer
 
     ''' <summary>
     ''' IEEE 488.2 common commands: identification, operation complete and the status bytes
-    ''' (*STB? has bit 5 while the event status and its enable mask share a bit).
+    ''' (*STB? has bit 5 while the event status and its enable mask share a bit, and bit 6 while
+    ''' one of its bits is enabled by *SRE).
     ''' </summary>
     Private Function Common(header As String, argument As String, query As Boolean) As String
         Select Case header & If(query, "?", "")
@@ -255,10 +260,12 @@ Public Class Analyzer
             Case "*ESE?" : Return CStr(eventEnable)
             Case "*SRE" : serviceEnable = CInt(Val(argument))
             Case "*SRE?" : Return CStr(serviceEnable)
-            Case "*STB?" : Return If((eventStatus And eventEnable) <> 0, "32", "0")
+            Case "*STB?"
+                Dim status = If((eventStatus And eventEnable) <> 0, 32, 0)
+                Return CStr(If((status And serviceEnable) <> 0, status Or 64, status))
             Case "*CLS"
                 eventStatus = 0
-                sweepDone = False
+                deviceEvents = 0
             Case "*RST" : Preset(True)
         End Select
         Return Nothing
@@ -294,9 +301,9 @@ Public Class Analyzer
             Case "SYST:PRES" : Preset(True)
             Case "SYST:FPR" : Preset(False)
             Case "SENS:SWE:MODE"
-                If argument.ToUpperInvariant().StartsWith("SING") Then sweepDone = True
+                If argument.ToUpperInvariant().StartsWith("SING") Then Sweep()
                 Return False
-            Case "INIT:IMM", "TRIG:SING" : sweepDone = True
+            Case "INIT:IMM", "TRIG:SING" : Sweep()
             Case "CALC:PAR:DEF:EXT", "CALC:PAR:DEF"
                 If args.Count >= 2 Then
                     Dim trace = Find(args(0))
@@ -358,15 +365,23 @@ Public Class Analyzer
     End Function
 
     ''' <summary>
+    ''' One sweep, run at once; with the external trigger source it waits for a trigger that no
+    ''' hardware here gives, so it never starts.
+    ''' </summary>
+    Private Sub Sweep()
+        If Not Setting("TRIG:SOUR").ToUpperInvariant().StartsWith("EXT") Then deviceEvents = deviceEvents Or 8 Or 16
+    End Sub
+
+    ''' <summary>
     ''' Replies computed from the state; Nothing for a query that reads back a stored setting.
     ''' </summary>
     Private Function Answer(form As String, n As List(Of Integer), args As List(Of String)) As String
         Dim first = If(args.FirstOrDefault(), "")
         Select Case form
             Case "STAT:OPER:DEV"
-                Dim done = sweepDone
-                sweepDone = False
-                Return If(done, "16", "0")
+                Dim value = deviceEvents
+                deviceEvents = 0
+                Return CStr(value)
             Case "SENS:FREQ:SPAN" : Return Text(Number("SENS:FREQ:STOP") - Number("SENS:FREQ:STAR"))
             Case "SWE:TIME", "SENS:SWE:TIME" : Return Text(Number("SENS:SWE:POIN") / Number("SENS:BWID"))
             Case "CALC:EQU:VAL" : Return "1"
