@@ -450,6 +450,7 @@ Public Class C3672
         TracesNeeded = TracesNeeded.TrimEnd(",")      ' Names of traces to be used to get S-parameters from vector network analyzer e.g S21,S11
         TracesNames = TracesNames.TrimEnd(",")        ' Names of traces to be used e.g S11
         Dim s() As String = TracesNames.Split(",")    ' Array to hold trace names
+        Dim needed() As String = TracesNeeded.Split(","c)
 
         For stringIndex = 1 To s.Length
             Dim DataSortedReal(Pts - 1), DataSortedImag(Pts - 1) As Double      ' Holds final sareparamters as seperated Real and imaginary data.
@@ -457,7 +458,7 @@ Public Class C3672
             ' After the stimulus block, each parameter of the catalog has Pts real values, then Pts
             ' imaginary values. With 201 points, the parameter at catalog place 0 has its real part
             ' in elements 201..401 and its imaginary part in 402..602; the next starts at 603.
-            Dim block As Integer = Array.IndexOf(arrayOfTraces, TracesNeeded.Split(","c)(stringIndex - 1))
+            Dim block As Integer = Array.IndexOf(arrayOfTraces, needed(stringIndex - 1))
             If block < 0 Then Return VNAErrors.MeasurementNameNotFoundOnVNA
             Array.Copy(VNA_SData, Pts * (((block * 2) + 1)), DataSortedReal, 0, (Pts))
             Array.Copy(VNA_SData, Pts * ((block + 1) * 2), DataSortedImag, 0, (Pts))

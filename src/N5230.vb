@@ -647,6 +647,7 @@ Public Class N5230
         pString1 = pString1.TrimEnd(",")
 
         Dim mArray() As String = pString1.Split(",")
+        Dim pArray() As String = pString.Split(",")
 
         ' Copy real and imaginary data and build up waveforms in collection
         For indexj As Integer = 1 To mArray.Length
@@ -656,7 +657,7 @@ Public Class N5230
             ' The layout assumed is one leading block of nop values, then a real block and an
             ' imaginary block for each parameter of the catalog. With nop = 201, the first parameter
             ' reads real from 201 and imag from 402, and the second from 603 and 804.
-            Dim block As Integer = System.Array.IndexOf(traceList, pString.Split(","c)(indexj - 1))
+            Dim block As Integer = System.Array.IndexOf(traceList, pArray(indexj - 1))
             If block < 0 Then Return VNAErrors.MeasurementNameNotFoundOnVNA
             System.Array.Copy(readArray, nop * (block * 2 + 1), real, 0, nop)
             System.Array.Copy(readArray, nop * (block * 2 + 2), imag, 0, nop)

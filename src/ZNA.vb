@@ -917,6 +917,7 @@ exit_row:
         BergName = BergName.TrimEnd(","c)
         BergNameRaw = BergNameRaw.TrimEnd(","c)
         Dim SParamList() As String = BergNameRaw.Split(","c)
+        Dim BergNameList() As String = BergName.Split(","c)
 
         For n As Integer = 1 To SParamList.Length
 
@@ -930,7 +931,7 @@ exit_row:
             '  vIMD = {j1, j2, j3 ....}
 
             ' Get the starting Elem and ending Elem to parse
-            Dim block As Integer = Array.IndexOf(arrayOfSParameters, BergName.Split(","c)(n - 1))
+            Dim block As Integer = Array.IndexOf(arrayOfSParameters, BergNameList(n - 1))
             If block < 0 Then Return VNAErrors.MeasurementNameNotFoundOnVNA
             Dim sElem As Integer = block * 2 * XdataPoints
             ' Each parameter occupies 2N consecutive values, where N is the number of points. For

@@ -1087,6 +1087,7 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
         ' The number of names, the square of portList.Length, sets how many blocks are read from
         ' sRaw.
         Dim singleName As String() = paramNamesLine.Split(","c)
+        Dim paramNameList As String() = paramNames.Split(","c)
         ' sRaw holds the channel's parameters in the order of this catalog.
         Dim channelParams As String() = Me.QueryString("CALC:DATA:CALL:CAT?").Trim().Trim("'"c, """"c).Split(","c)
 
@@ -1097,7 +1098,7 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
 
             Dim smResults(numberPoints - 1) As Double
             Dim smResultsIm(numberPoints - 1) As Double
-            Dim block As Integer = Array.IndexOf(channelParams, paramNames.Split(","c)(p - 1))
+            Dim block As Integer = Array.IndexOf(channelParams, paramNameList(p - 1))
             If block < 0 Then Return VNAErrors.MeasurementNameNotFoundOnVNA
 
             For j As Integer = 0 To numberPoints - 1
