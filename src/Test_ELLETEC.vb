@@ -5,8 +5,6 @@ Imports System.Windows.Forms.VisualStyles.VisualStyleElement.Window
 Imports System.Runtime.InteropServices.Marshal
 Imports System.ComponentModel
 
-Imports CybeRia.InstrumentClassLibrary.ConstantModule
-Imports CommonModule
 Imports System.Data.Common
 Imports System.Xml.Linq
 Imports ILNumerics

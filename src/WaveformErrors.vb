@@ -8,14 +8,11 @@ Imports System.Net.Sockets
 
 Imports System.Windows.Forms.DataVisualization.Charting
 Imports Microsoft.Win32
-Imports System.Web.UI
 Imports System.Runtime.InteropServices.ComTypes
 
 Imports System.Reflection.MethodInfo
 
 Imports ILNumerics
-Imports ILNumerics.Misc
-Imports ILNumerics.Drawing
 Imports System.Web
 Imports System.Net.NetworkInformation
 Imports System.Data.SqlClient
