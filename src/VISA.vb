@@ -114,7 +114,7 @@ Public Class VISA
         Try
             ' The driver parses the ASCII reply into an Object array, and each element is then
             ' converted to Double, so a reply "1.5,2,3" gives {1.5, 2.0, 3.0}.
-            Dim trace As Object() = DirectCast(iviObj, IFormattedIO488).ReadList(IEEEASCIIType.ASCIIType_Any, separator)
+            Dim trace As Object() = iviObj.ReadList(IEEEASCIIType.ASCIIType_Any, separator)
             Dim result = New Double(trace.Length - 1) {}
             For i As Integer = 0 To trace.Length - 1
                 result(i) = CType(trace(i), Double)
@@ -137,14 +137,14 @@ Public Class VISA
         '-------------------------------------------------------------------------------------------------
         Try
             If format = IEEEBinaryType.BinaryType_I4 OrElse format = IEEEBinaryType.BinaryType_R4 Then
-                Dim trace As Object = DirectCast(iviObj, IFormattedIO488).ReadIEEEBlock(format, False, True)
+                Dim trace As Object = iviObj.ReadIEEEBlock(format, False, True)
                 Dim result = New Double(trace.Length - 1) {}
                 For j As Integer = 0 To trace.Length - 1
                     result(j) = trace(j)
                 Next j
                 Return result
             Else
-                Dim trace As Double() = DirectCast(iviObj, IFormattedIO488).ReadIEEEBlock(format, True, True)
+                Dim trace As Double() = iviObj.ReadIEEEBlock(format, True, True)
                 Dim result = New Double(trace.Length - 1) {}
                 For j As Integer = 0 To trace.Length - 1
                     result(j) = trace(j)
@@ -162,7 +162,7 @@ Public Class VISA
         Try
             ' ReadNumber parses one ASCII number of any notation, the result is converted with
             ' CDbl, and any failure returns 0.0.
-            Return CDbl(DirectCast(iviObj, IFormattedIO488).ReadNumber(IEEEASCIIType.ASCIIType_Any, True))
+            Return CDbl(iviObj.ReadNumber(IEEEASCIIType.ASCIIType_Any, True))
         Catch
             Return 0.0
         End Try
@@ -176,7 +176,7 @@ Public Class VISA
         '-----------------------------------------------------------------------------------------------------------
         Try
             ' Passing True sends the command with the END flag, which ends the message.
-            DirectCast(iviObj, IFormattedIO488).WriteString(command, True)
+            iviObj.WriteString(command, True)
         Catch exceptionInfo As Exception
             ' The new exception text carries the driver's message and the failing command, split
             ' by CR LF, so the user interface can show what was sent and why it failed.
@@ -234,7 +234,7 @@ Public Class VISA
             ' Buffered input is discarded and pending output flushed before the device clear, so
             ' no stale reply is left to read after it; any error in these three steps is ignored.
             iviObj.FlushRead()
-            DirectCast(iviObj, IFormattedIO488).FlushWrite(True)
+            iviObj.FlushWrite(True)
             iviObj.IO.Clear()
         Catch
         End Try

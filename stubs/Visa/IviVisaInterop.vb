@@ -124,20 +124,11 @@ Namespace Ivi.Visa.Interop
 
     End Class
 
-    Public Interface IFormattedIO488
-        Sub WriteString(data As String, Optional flushAndEND As Boolean = True)
-        Function ReadList(Optional type As IEEEASCIIType = IEEEASCIIType.ASCIIType_Any, Optional listSeparator As String = ",;") As Object
-        Function ReadIEEEBlock(type As IEEEBinaryType, Optional seekToBlock As Boolean = False, Optional flushToEND As Boolean = True) As Object
-        Function ReadNumber(Optional type As IEEEASCIIType = IEEEASCIIType.ASCIIType_Any, Optional flushToEND As Boolean = True) As Object
-        Sub FlushWrite(Optional sendEND As Boolean = True)
-    End Interface
-
     ''' <summary>
     ''' Formatted I/O on the session set in IO: messages go out at once (so FlushWrite has nothing
     ''' left to send), replies are read from the session's buffer.
     ''' </summary>
     Public Class FormattedIO488
-        Implements IFormattedIO488
 
         Public Property IO As IMessage
 
@@ -147,7 +138,7 @@ Namespace Ivi.Visa.Interop
             End Get
         End Property
 
-        Public Sub WriteString(data As String, Optional flushAndEND As Boolean = True) Implements IFormattedIO488.WriteString
+        Public Sub WriteString(data As String, Optional flushAndEND As Boolean = True)
             If flushAndEND AndAlso Not data.EndsWith(vbLf) Then data &= vbLf
             Session.Send(data)
         End Sub
@@ -162,12 +153,12 @@ Namespace Ivi.Visa.Interop
         ''' <summary>
         ''' One reply line split at any of the separator characters, each field a Double.
         ''' </summary>
-        Public Function ReadList(Optional type As IEEEASCIIType = IEEEASCIIType.ASCIIType_Any, Optional listSeparator As String = ",;") As Object Implements IFormattedIO488.ReadList
+        Public Function ReadList(Optional type As IEEEASCIIType = IEEEASCIIType.ASCIIType_Any, Optional listSeparator As String = ",;") As Object
             Dim fields = Session.ReadLine().TrimEnd(vbLf(0), vbCr(0)).Split(listSeparator.ToCharArray())
             Return fields.Select(Function(f) CObj(Double.Parse(f, Globalization.CultureInfo.InvariantCulture))).ToArray()
         End Function
 
-        Public Function ReadNumber(Optional type As IEEEASCIIType = IEEEASCIIType.ASCIIType_Any, Optional flushToEND As Boolean = True) As Object Implements IFormattedIO488.ReadNumber
+        Public Function ReadNumber(Optional type As IEEEASCIIType = IEEEASCIIType.ASCIIType_Any, Optional flushToEND As Boolean = True) As Object
             Dim field = Session.ReadLine().Split(","c, ";"c)(0)
             Return Double.Parse(field, Globalization.CultureInfo.InvariantCulture)
         End Function
@@ -176,7 +167,7 @@ Namespace Ivi.Visa.Interop
         ''' Reads a definite-length block #&lt;d&gt;&lt;length&gt;&lt;bytes&gt; of big-endian values
         ''' (Single, Double or Integer array by type), then the rest of the message up to its LF.
         ''' </summary>
-        Public Function ReadIEEEBlock(type As IEEEBinaryType, Optional seekToBlock As Boolean = False, Optional flushToEND As Boolean = True) As Object Implements IFormattedIO488.ReadIEEEBlock
+        Public Function ReadIEEEBlock(type As IEEEBinaryType, Optional seekToBlock As Boolean = False, Optional flushToEND As Boolean = True) As Object
             Dim first = Session.ReadByte()
             While seekToBlock AndAlso first <> AscW("#"c)
                 first = Session.ReadByte()
@@ -217,7 +208,7 @@ Namespace Ivi.Visa.Interop
             Session.Discard()
         End Sub
 
-        Public Sub FlushWrite(Optional sendEND As Boolean = True) Implements IFormattedIO488.FlushWrite
+        Public Sub FlushWrite(Optional sendEND As Boolean = True)
         End Sub
 
     End Class
