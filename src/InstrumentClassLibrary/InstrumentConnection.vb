@@ -18,13 +18,11 @@ Public Class InstrumentConnection
     ''' case.
     ''' </summary>
     Public Function Initialize(ByVal deviceName As String, ByVal timeout As Integer) As Integer
-        Dim errorStat As Integer = -1
         myDevice = New VISA(deviceName, timeout)
         If myDevice.Connected = False Then
-            Return errorStat
+            Return -1
         Else
-            errorStat = 0
-            Return errorStat
+            Return 0
         End If
     End Function
 
@@ -33,13 +31,11 @@ Public Class InstrumentConnection
     ''' address and fixes the I/O timeout at 10 seconds.
     ''' </summary>
     Public Function Intialize(ByVal gpibBoardId As Integer, ByVal gpibAddress As Integer) As Integer
-        Dim errorStat As Integer = 0
         myDevice = New VISA(gpibBoardId, gpibAddress, 10)
         If myDevice.Connected = False Then
-            errorStat = -1
-            Return errorStat
+            Return -1
         Else
-            Return errorStat
+            Return 0
         End If
     End Function
 
