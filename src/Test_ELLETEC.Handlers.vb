@@ -261,7 +261,7 @@ Partial Public Class Test_ELLETEC
     ''' clamped to 1..500000, and the cleaned text is written back. Writing Text fires this
     ''' handler again, so each pass removes one bad character until only digits remain.
     ''' </summary>
-    Private Sub TextBox_IFBW_TextChanged(sender As Object, e As EventArgs) Handles IFBW_TextBox.TextChanged
+    Private Sub IFBW_TextBox_TextChanged(sender As Object, e As EventArgs) Handles IFBW_TextBox.TextChanged
 
         Dim IFBW_default As Integer = 1000
 
@@ -361,9 +361,8 @@ Partial Public Class Test_ELLETEC
         Dim intStringLength As Integer
         Dim intStringToCheck As Integer
 
-        ' Used only as the value for an empty box. Typed values are not raised to this
-        ' minimum.
-        Dim RisetimeMode_min As Double = 30
+        ' Used only as the value for an empty box.
+        Dim Risetime_default As Double = 30
 
         ' Leading zeros are stripped on every pass. "0.5" becomes ".5", and a lone "0" becomes
         ' empty, which falls through to the 30 ps default. The write-back re-enters the
@@ -424,7 +423,7 @@ Partial Public Class Test_ELLETEC
         Else
             ' With the box empty, the rise time becomes 30 ps and the box shows "30.00". That
             ' text re-enters the handler and parses to the same value.
-            risetime = RisetimeMode_min * 0.000000000001
+            risetime = Risetime_default * 0.000000000001
 
             Risetime_TextBox.Text = (risetime * 1000000000000.0).ToString("F2", Globalization.CultureInfo.InvariantCulture)
         End If
@@ -525,7 +524,7 @@ Partial Public Class Test_ELLETEC
     ''' </summary>
     Private Sub CableLength_TextBox_TextChanged(sender As Object, e As EventArgs) Handles CableLength_TextBox.TextChanged
 
-        Dim CableLength_min As Double = 1.0#
+        Dim CableLength_default As Double = 1.0#
 
         Dim varNumericValueDBL As Double
         Dim varStringToCheck As String
@@ -585,7 +584,7 @@ Partial Public Class Test_ELLETEC
         Else
             ' Only an empty box gives 1.000. Values typed below that, such as "0.5", are kept
             ' unchanged.
-            CableLength = CableLength_min
+            CableLength = CableLength_default
 
             CableLength_TextBox.Text = CableLength.ToString("F3", Globalization.CultureInfo.InvariantCulture)
 

@@ -15,7 +15,7 @@ Partial Public Class Test_ELLETEC
     ''' Cleans the text one step at a time: each time Text is assigned, TextChanged is raised again,
     ''' so the handler reruns on the corrected text until only digits and dots remain.
     ''' </summary>
-    Private Sub TextBox1_TextChanged(sender As Object, e As EventArgs) Handles Fmax_ILfit_TextBox.TextChanged
+    Private Sub Fmax_ILfit_TextBox_TextChanged(sender As Object, e As EventArgs) Handles Fmax_ILfit_TextBox.TextChanged
 
         Dim default_value As Double = 32
         Dim number As Double
@@ -76,7 +76,7 @@ Partial Public Class Test_ELLETEC
             ' Writing "32" raises TextChanged again, and that pass parses it as a normal value.
             Fmax_ILfit_TextBox.Text = CStr(Fmax_ILfit)
         End If
-    End Sub    '      END: TextBox1_TextChanged
+    End Sub
 
     ''' <summary>
     ''' Unlike the other two boxes, dots are rejected and leading zeros are kept, so "07" parses to
