@@ -46,7 +46,7 @@ Partial Public Class Test_ELLETEC
     ''' path produced is placed in FilePathOfTestFigure but is not used afterwards.
     ''' </summary>
     Private Sub Label_Save_Figure_Click(sender As Object, e As EventArgs) Handles Label_Save_Figure.Click
-        Dim FilePathOfTestFigure As Object = ""
+        Dim FilePathOfTestFigure As String = ""
         SaveFigure(Chart_X, True, "", FilePathOfTestFigure)
     End Sub
 
@@ -173,7 +173,7 @@ Partial Public Class Test_ELLETEC
             ' Clears the ByRef path so a caller can't mistake a failed save for a written
             ' file.
             FilePathNameOfTestFigure = ""
-            Return ex.Message.ToString
+            Return ex.Message
         End Try
 
         Return "NoError"
@@ -269,10 +269,8 @@ Partial Public Class Test_ELLETEC
         ' 1000 in effect unless a valid number is parsed.
         IFBW = IFBW_default
 
-        ' These are Object-typed, so the comparisons and assignment below are late-bound; the
-        ' values still act as the integers 1 and 500000.
-        Dim IFBW_min As Object = 1
-        Dim IFBW_max As Object = 500000
+        Dim IFBW_min As Integer = 1
+        Dim IFBW_max As Integer = 500000
 
         Dim varNumericValueDBL As Double
         Dim varStringToCheck As String

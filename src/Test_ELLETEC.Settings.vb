@@ -89,8 +89,8 @@ Partial Public Class Test_ELLETEC
         ' stores the real value.
         nth_OrderPolynomial = default_value
 
-        Dim Min As Object = 1
-        Dim Max As Object = 8
+        Dim Min As Integer = 1
+        Dim Max As Integer = 8
         Dim number As Double
         Dim Str As String
         Str = nth_order.Text
@@ -122,9 +122,9 @@ Partial Public Class Test_ELLETEC
             ' Out-of-range orders are clamped: "0" becomes 1 and "12" becomes 8, and the clamped
             ' value is written back into the box.
             If number < Min Then
-                number = CDbl(Min)
+                number = Min
             ElseIf number > Max Then
-                number = CDbl(Max)
+                number = Max
             End If
             nth_OrderPolynomial = CInt(Math.Round(number, 0))
             nth_order.Text = CStr(nth_OrderPolynomial)
@@ -198,15 +198,12 @@ Partial Public Class Test_ELLETEC
     ''' Returns the local host name from the DNS class.
     ''' </summary>
     Public Function GetComputerName() As String
-        Dim ComputerName As String = Dns.GetHostName
-
-        Return ComputerName
+        Return Dns.GetHostName
     End Function
     Public Function GetUserName() As String
         If TypeOf My.User.CurrentPrincipal Is WindowsPrincipal Then 'if under Authentication
             Dim parts() As String = Split(My.User.Name, "\")
-            Dim username As String = parts(1)
-            Return username
+            Return parts(1)
         Else 'Not under Authentication
             Return My.User.Name
         End If
