@@ -610,8 +610,8 @@ Partial Public Class Test_ELLETEC
         ' reports that no identification was found.
         Dim InstIDNString As String() = {}
 
-        Dim VNAModel As String = ""
         Dim VNASupplier As String = ""
+        Dim VNAModel As String = ""
         Dim VNASerialNumber As String = ""
         Dim VNAFirmwareNumber As String = ""
 
@@ -657,12 +657,12 @@ Partial Public Class Test_ELLETEC
             Exit Sub
         End Try
 
-        ' Reads the fields by position: model, supplier, serial number and firmware. Each
+        ' Reads the fields by position: supplier, model, serial number and firmware. Each
         ' field is read only when the array is long enough for it.
         If InstIDNString.Length > 0 Then
-            VNAModel = InstIDNString(0)
+            VNASupplier = InstIDNString(0)
             If InstIDNString.Length > 1 Then
-                VNASupplier = InstIDNString(1)
+                VNAModel = InstIDNString(1)
                 If InstIDNString.Length > 2 Then
                     VNASerialNumber = InstIDNString(2)
                     Assigned_VNA_SN = VNASerialNumber
@@ -691,7 +691,7 @@ Partial Public Class Test_ELLETEC
             ' to red but never reset the background.
             Running_Status.BackColor = Color.LightGreen
             Running_Status.ForeColor = Color.Blue
-            Running_Status.Text = "Instrument Model " & VNASupplier & " Connected. Please Setup Test Parameter and Perform Calibration Before Testing"
+            Running_Status.Text = "Instrument Model " & VNAModel & " Connected. Please Setup Test Parameter and Perform Calibration Before Testing"
             ' Lets the form repaint the new status right away, without waiting for the handler
             ' to return.
             Application.DoEvents()

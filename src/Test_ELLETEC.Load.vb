@@ -74,10 +74,10 @@ Partial Public Class Test_ELLETEC
         SampleNumber = Convert.ToInt32(Me.SampleNumber_Setting.Value)
 
         ' connect VNA(s)
-        Dim vnaID As String = ""
+        Dim VNA_Supplier As String = ""
         Dim VNA_Name As String = ""
-        Dim VNA_Addr As String = ""
-        Dim VNA_Info As String = ""
+        Dim VNA_SerialNumber As String = ""
+        Dim VNA_Firmware As String = ""
         Running_Status.Text = "Getting VNA info ..."
         Running_Status.ForeColor = Color.Blue
         Application.DoEvents()
@@ -91,15 +91,15 @@ Partial Public Class Test_ELLETEC
             Else
                 SelectedVNA = VNA_list(i1)
                 If DeviceInfo.Length > 0 Then
-                    vnaID = DeviceInfo(0)
+                    VNA_Supplier = DeviceInfo(0)
                     If DeviceInfo.Length > 1 Then
                         VNA_Name = DeviceInfo(1)
                         If DeviceInfo.Length > 2 Then
-                            VNA_Addr = DeviceInfo(2)
-                            If DeviceInfo.Length > 3 Then VNA_Info = DeviceInfo(3)
+                            VNA_SerialNumber = DeviceInfo(2)
+                            If DeviceInfo.Length > 3 Then VNA_Firmware = DeviceInfo(3)
                         End If
                     End If
-                    Running_Status.Text = VNA_Name & " -- " & vnaID & " -- " & VNA_Addr & " -- " & VNA_Info
+                    Running_Status.Text = VNA_Name & " -- " & VNA_Supplier & " -- " & VNA_SerialNumber & " -- " & VNA_Firmware
                     Running_Status.BackColor = Color.LightGreen
                     Running_Status.ForeColor = Color.Blue
                 End If
