@@ -23,24 +23,24 @@ Partial Public Class Test_ELLETEC
         ' Holds the name of the second series that is looked up or added in Chart15, Chart16 and
         ' Chart18. It is declared Object, so each use relies on Option Strict Off to pass it where
         ' a series name is expected.
-        Dim lsSrName As Object
+        Dim secondSeriesName As Object
         ' Checks the names Chart1 to Chart30, which is more than the eighteen charts set up below,
         ' so any further charts with such names are also emptied and trimmed. A name with no
         ' matching control is skipped.
-        For i_Index = 1 To 30
+        For chartIndex = 1 To 30
 
-            Dim sChartName = "Chart" & i_Index
+            Dim chartName = "Chart" & chartIndex
             ' Passing True makes Find search nested containers too, so charts placed inside panels
             ' or tab pages are found. It returns an empty array, not Nothing, when no control has
             ' the name.
-            Dim chCs = Me.Controls.Find(sChartName, True)
+            Dim foundControls = Me.Controls.Find(chartName, True)
 
-            ' AndAlso stops before chCs(0) is read on an empty result. The type test skips a
-            ' control that has a matching name but is not a Chart, which DirectCast would
+            ' AndAlso stops before foundControls(0) is read on an empty result. The type test
+            ' skips a control that has a matching name but is not a Chart, which DirectCast would
             ' otherwise reject with an exception.
-            If chCs.Length > 0 AndAlso TypeOf chCs(0) Is Chart Then
+            If foundControls.Length > 0 AndAlso TypeOf foundControls(0) Is Chart Then
 
-                Dim ch = DirectCast(chCs(0), Chart)
+                Dim ch = DirectCast(foundControls(0), Chart)
                 ' Every series is emptied first, including the ones about to be removed, so
                 ' Series(0) starts with no points before the blocks below seed it.
                 For iC = 0 To ch.Series.Count - 1
@@ -905,20 +905,20 @@ Partial Public Class Test_ELLETEC
             .Series(0).Name = "Z11"
             ' The second trace is found or created by name, so the code works whether or not the
             ' chart already has that series.
-            lsSrName = "Z33"
+            secondSeriesName = "Z33"
             ' FindByName returns Nothing when no series has the name, and Contains(Nothing) is
             ' then False. After the trimming pass at the top, only Series(0) remains and it is now
             ' named Z11, so on this path the Else branch runs and adds Z33.
-            If .Series.Contains(.Series.FindByName(lsSrName)) Then
+            If .Series.Contains(.Series.FindByName(secondSeriesName)) Then
                 ' If the series is already there, only its points are emptied; its type and color
                 ' are left as they are.
-                .Series.Item(lsSrName).Points.Clear()
+                .Series.Item(secondSeriesName).Points.Clear()
             Else
                 ' The added series uses FastLine and orange, so the second trace stands apart from
                 ' the blue Series(0).
-                .Series.Add(lsSrName)
-                .Series.Item(lsSrName).ChartType = SeriesChartType.FastLine
-                .Series.Item(lsSrName).Color = Color.Orange
+                .Series.Add(secondSeriesName)
+                .Series.Item(secondSeriesName).ChartType = SeriesChartType.FastLine
+                .Series.Item(secondSeriesName).Color = Color.Orange
             End If
 
             .ChartAreas(0).AxisX.Title = "Time(ns)"
@@ -977,13 +977,13 @@ Partial Public Class Test_ELLETEC
             .Series(0).Name = "Z22"
             ' Found or created the same way as Z33 on Chart15; after the trimming pass the Else
             ' branch adds it.
-            lsSrName = "Z44"
-            If .Series.Contains(.Series.FindByName(lsSrName)) Then
-                .Series.Item(lsSrName).Points.Clear()
+            secondSeriesName = "Z44"
+            If .Series.Contains(.Series.FindByName(secondSeriesName)) Then
+                .Series.Item(secondSeriesName).Points.Clear()
             Else
-                .Series.Add(lsSrName)
-                .Series.Item(lsSrName).ChartType = SeriesChartType.FastLine
-                .Series.Item(lsSrName).Color = Color.Orange
+                .Series.Add(secondSeriesName)
+                .Series.Item(secondSeriesName).ChartType = SeriesChartType.FastLine
+                .Series.Item(secondSeriesName).Color = Color.Orange
             End If
             .ChartAreas(0).AxisX.Title = "Time(ns)"
             .ChartAreas(0).AxisY.Title = "Ohms"
@@ -1098,13 +1098,13 @@ Partial Public Class Test_ELLETEC
             .Series(0).Name = "T21"
             ' Found or created the same way as Z33 on Chart15; after the trimming pass the Else
             ' branch adds T43.
-            lsSrName = "T43"
-            If .Series.Contains(.Series.FindByName(lsSrName)) Then
-                .Series.Item(lsSrName).Points.Clear()
+            secondSeriesName = "T43"
+            If .Series.Contains(.Series.FindByName(secondSeriesName)) Then
+                .Series.Item(secondSeriesName).Points.Clear()
             Else
-                .Series.Add(lsSrName)
-                .Series.Item(lsSrName).ChartType = SeriesChartType.FastLine
-                .Series.Item(lsSrName).Color = Color.Orange
+                .Series.Add(secondSeriesName)
+                .Series.Item(secondSeriesName).ChartType = SeriesChartType.FastLine
+                .Series.Item(secondSeriesName).Color = Color.Orange
             End If
 
             .ChartAreas(0).AxisX.Title = "Time(ns)"
