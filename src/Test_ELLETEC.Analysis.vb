@@ -1026,7 +1026,6 @@ Partial Public Class Test_ELLETEC
 
         Dim chartName As String
         Dim foundControls As Control()
-        Dim chartFound As Chart
         ' Find with True searches the whole control tree, so charts inside containers are
         ' found, and numbers with no matching chart are skipped. Each chart found is passed
         ' through the shared Chart_X field to SaveFigure, together with the report folder.
@@ -1034,8 +1033,7 @@ Partial Public Class Test_ELLETEC
             chartName = "Chart" & chartIndex.ToString()
             foundControls = Me.Controls.Find(chartName, True)
             If foundControls.Length > 0 AndAlso TypeOf foundControls(0) Is Chart Then
-                chartFound = CType(foundControls(0), Chart)
-                Chart_X = chartFound
+                Chart_X = CType(foundControls(0), Chart)
                 SaveFigure(Chart_X, False, saveDirectory_TestReport, figureList)
             End If
         Next
@@ -1071,8 +1069,7 @@ Partial Public Class Test_ELLETEC
             xlSheet = CType(xlWorkbook.Worksheets(sheetName), Excel.Worksheet)
             ' ClearContents empties A1:K11 but keeps the template's formatting. The data
             ' sheets use Cells.Clear, which removes formats as well.
-            Dim summaryRange As Excel.Range = xlSheet.Range("A1", "K11")
-            summaryRange.ClearContents()
+            xlSheet.Range("A1", "K11").ClearContents()
             xlSheet.Cells(2, 2) = "Sample Description"
             xlSheet.Cells(2, 3) = Sample_Description
             xlSheet.Cells(3, 2) = "Sample#"
