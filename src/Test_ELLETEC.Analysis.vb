@@ -25,7 +25,7 @@ Partial Public Class Test_ELLETEC
         ' Val returns 0 for text it cannot parse, so an empty or non-numeric box lands in this
         ' branch. The entry is taken in picoseconds and stored in seconds: "0.5" becomes the 5
         ' ps default, "20000" is capped at 10000 ps, and "35" gives 35e-12 s.
-        If Val(Risetime_TextBox.Text.ToString) < 1 Then 'check risetime value
+        If Val(Risetime_TextBox.Text) < 1 Then 'check risetime value
             risetime = 5 * 0.000000000001
             Risetime_TextBox.Text = "5"
         ElseIf Val(Risetime_TextBox.Text) > 10000 Then
