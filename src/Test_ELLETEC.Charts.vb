@@ -1,7 +1,6 @@
 Option Strict Off
 
 Imports ILNumerics
-Imports ILNumerics.Drawing.Plotting
 Imports System.Windows.Forms.VisualStyles.VisualStyleElement
 Imports System.Windows.Forms.DataVisualization.Charting
 
