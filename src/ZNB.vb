@@ -803,8 +803,8 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
         Me.Write("CALC:FSIM:BAL:TOP:BBAL:PPOR +1,+3,+2,+4")    'Hard coded bal/bal toplogy!
         ' Like AddTrace, SDD21 is first created on physical S11 and selected, then switched to the
         ' mixed-mode parameter by the next two writes.
-        Me.Write("CALC:PAR:DEF:EXT " & Chr(34) & "SDD21" & Chr(34) & ",S11")
-        Me.Write("CALC:PAR:SEL " & Chr(34) & "SDD21" & Chr(34))
+        Me.Write("CALC:PAR:DEF:EXT " & ControlChars.Quote & "SDD21" & ControlChars.Quote & ",S11")
+        Me.Write("CALC:PAR:SEL " & ControlChars.Quote & "SDD21" & ControlChars.Quote)
         ' Balanced parameter state must be on for the BBAL:DEF command to apply to the selected
         ' trace.
         Me.Write("CALC:FSIM:BAL:PAR:STATE ON")
@@ -812,7 +812,7 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
 
         ' The new trace is placed in window 1 as trace slot 3, whatever traces already occupy that
         ' window.
-        Me.Write("DISP:WIND1:TRAC3:FEED " & Chr(34) & "SDD21" & Chr(34))
+        Me.Write("DISP:WIND1:TRAC3:FEED " & ControlChars.Quote & "SDD21" & ControlChars.Quote)
 
         Return VNAErrors.NoError
 
