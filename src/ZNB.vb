@@ -447,11 +447,11 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
             ' Transform settings are applied only when DefineTransform.Stimulus is not -1; both
             ' values here are read live from the instrument.
             Dim numberOfPoints As Integer = Me.NumberOfPoints
-            ' pointsPerHz receives the frequency span reply in Hz; samplingRate is then (points -
+            ' spanHz receives the frequency span reply in Hz; samplingRate is then (points -
             ' 1) / span, so 201 points over 2e9 Hz gives 1e-7.
-            Dim pointsPerHz As Double = Me.QueryDouble("SENS:FREQ:SPAN?")
+            Dim spanHz As Double = Me.QueryDouble("SENS:FREQ:SPAN?")
             'rate in MHz
-            Dim samplingRate As Double = (numberOfPoints - 1) / pointsPerHz
+            Dim samplingRate As Double = (numberOfPoints - 1) / spanHz
 
             'Hard limit the poperty range
             Dim startTime As Double = singleTrace.DefineTransform.StartTime
@@ -476,10 +476,10 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
             End If
 
             'Miminum sampling rate for display range is 450 MHz with 0 dB loss
-            Dim minRate As Double = 0.45 / pointsPerHz
+            Dim minRate As Double = 0.45 / spanHz
             ' The stimulus bounds scale inversely with span: for a 2e9 Hz span, minRate is
             ' 2.25e-10 and maxRate is 7.4e-10.
-            Dim maxRate As Double = 1.48 / pointsPerHz
+            Dim maxRate As Double = 1.48 / spanHz
 
             'Set the start and stop gate
             Me.Write("CALC:PAR:SEL '" & singleTrace.MeasurementName & "'")
@@ -729,13 +729,13 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
         ' index.
         For i = 1 To numberOfSweeps
 
-            Dim newStatus As Boolean = False
+            Dim sweepDone As Boolean = False
 
             ' Each pass asks for one single sweep and then polls until the device register reports
             ' the awaited value.
             Me.Write("SENS:SWE:MODE SING")
 
-            While newStatus = False
+            While sweepDone = False
 
                 ' A 20 ms pause between status queries limits how often the bus is polled.
                 System.Threading.Thread.Sleep(20)
@@ -744,7 +744,7 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
 
                 ' A reply with bit 4 (16) set ends the wait, whatever other bits are set with it.
                 If (operationStatus And 16) = 16 Then
-                    newStatus = True
+                    sweepDone = True
                 End If
 
                 ' DoEvents lets the Windows Forms message loop run during the wait, so UI handlers
