@@ -1012,18 +1012,18 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
 
         ' The catalog reply lists name and parameter as separate comma fields, so one trace gives
         ' two entries and empty fields are dropped.
-        Dim catString As String() = catInfo.Split({","c}, StringSplitOptions.RemoveEmptyEntries)
+        Dim catalogFields As String() = catInfo.Split({","c}, StringSplitOptions.RemoveEmptyEntries)
 
         'If one or more measurements are present, select the first one
-        If catString.Length > 1 Then
+        If catalogFields.Length > 1 Then
 
             ' The first entry loses its leading single quote and any double quotes, so "'Trc1"
             ' becomes "Trc1".
-            catString(0) = catString(0).TrimStart("'"c).Replace("""", "")
+            catalogFields(0) = catalogFields(0).TrimStart("'"c).Replace("""", "")
 
             ' A trace is selected only when the catalog has more than one field, which covers any
             ' catalog holding at least one name and parameter pair.
-            Me.Write("CALC:PAR:SEL '" & catString(0) & "'")
+            Me.Write("CALC:PAR:SEL '" & catalogFields(0) & "'")
 
         End If
 
@@ -1067,7 +1067,7 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
 
         'Strings for parameter names
         Dim paramNames As String = ""
-        Dim paramNamesLine As String = ""
+        Dim waveformNameList As String = ""
 
         'Build the string to ask for the various parameters in SCPI notation
         For first As Integer = 0 To portList.Length - 1
@@ -1077,16 +1077,16 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
                 paramNames &= "S" & portList(first) & portList(second) & ","
                 ' The underscore form gives S1_1, S1_2, S2_1, S2_2 for {1, 2}; these become the
                 ' waveform names.
-                paramNamesLine &= "S" & portList(first) & "_" & portList(second) & ","
+                waveformNameList &= "S" & portList(first) & "_" & portList(second) & ","
 
             Next
         Next
 
         paramNames = paramNames.TrimEnd(","c)
-        paramNamesLine = paramNamesLine.TrimEnd(","c)
+        waveformNameList = waveformNameList.TrimEnd(","c)
         ' The number of names, the square of portList.Length, sets how many blocks are read from
         ' sRaw.
-        Dim singleName As String() = paramNamesLine.Split(","c)
+        Dim waveformNames As String() = waveformNameList.Split(","c)
         Dim paramNameList As String() = paramNames.Split(","c)
         ' sRaw holds the channel's parameters in the order of this catalog.
         Dim channelParams As String() = Me.QueryString("CALC:DATA:CALL:CAT?").Trim().Trim("'"c, """"c).Split(","c)
@@ -1094,20 +1094,20 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
         ' Name p takes the block of its parameter in the catalog, which starts at block * N * 2;
         ' with N = 3 and block 1, real parts come from indices 6, 8, 10 and imaginary parts from
         ' 7, 9, 11.
-        For p As Integer = 1 To singleName.Length
+        For p As Integer = 1 To waveformNames.Length
 
-            Dim smResults(numberPoints - 1) As Double
-            Dim smResultsIm(numberPoints - 1) As Double
+            Dim realValues(numberPoints - 1) As Double
+            Dim imaginaryValues(numberPoints - 1) As Double
             Dim block As Integer = Array.IndexOf(channelParams, paramNameList(p - 1))
             If block < 0 Then Return VNAErrors.MeasurementNameNotFoundOnVNA
 
             For j As Integer = 0 To numberPoints - 1
 
                 'Extract the real and imaginary parts
-                smResults(j) = sRaw(j * 2 + block * numberPoints * 2)
+                realValues(j) = sRaw(j * 2 + block * numberPoints * 2)
                 ' If sRaw holds fewer blocks than the catalog names, this index throws
                 ' IndexOutOfRangeException.
-                smResultsIm(j) = sRaw(j * 2 + 1 + block * numberPoints * 2)
+                imaginaryValues(j) = sRaw(j * 2 + 1 + block * numberPoints * 2)
 
             Next
 
@@ -1115,7 +1115,7 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
             Dim deltaf As Double = (Me.StopFrequency - Me.StartFrequency) / (numberPoints - 1)
 
             ' The X axis is scaled to GHz by dividing by 1e9, so a 1e6 Hz start becomes 0.001.
-            sParameters.Add(New Waveform(New XData("GHz", Me.StartFrequency / 1000000000, deltaf / 1000000000), New YData(singleName(p - 1), "Real", smResults, "Imag", smResultsIm)))
+            sParameters.Add(New Waveform(New XData("GHz", Me.StartFrequency / 1000000000, deltaf / 1000000000), New YData(waveformNames(p - 1), "Real", realValues, "Imag", imaginaryValues)))
 
         Next
 
