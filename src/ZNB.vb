@@ -1211,36 +1211,36 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
             'Get information about the ECAL connections from the VNA
             Dim connectArray As String() = Me.QueryString("SENS:CORR:COLL:CKIT:INF? ECAL1").Trim(""""c).Split(","c)
             ' There is one connector entry per port, ports 1 to 4.
-            Dim eCalPortNumber(3) As String       '4-port VNA
+            Dim portConnectors(3) As String       '4-port VNA
 
             '(4-port models only)
             If connectArray.Length >= 10 Then
 
                 'ZBT 1 _4:Port 4			
-                Dim subArray() As String = connectArray(2).Trim.Split(":"c)
+                Dim deviceEntry() As String = connectArray(2).Trim.Split(":"c)
                 ' The number of space-separated tokens after the first colon of entry 2 decides
                 ' how many of the following entries, starting at index 3, are read.
-                Dim deviceFrom1 As String() = subArray(1).Trim.Split(" "c)
+                Dim deviceConnections As String() = deviceEntry(1).Trim.Split(" "c)
 
                 'Find the number of device connections by counting the numbers attached to the "ZBT" command
-                For i As Integer = 0 To deviceFrom1.Length - 1
+                For i As Integer = 0 To deviceConnections.Length - 1
 
-                    Dim subArray2 As String() = connectArray(i + 3).Split(":"c)
+                    Dim portEntry As String() = connectArray(i + 3).Split(":"c)
                     ' Each port connector is the text after the first colon of its entry.
-                    eCalPortNumber(i) = subArray2(1)
+                    portConnectors(i) = portEntry(1)
 
                 Next
 
                 'Force the connection between the remaining ports between female calibration ports
                 'This code works for a four-port VNA with two female connections
-                If deviceFrom1.Length = 2 Then
+                If deviceConnections.Length = 2 Then
 
                     'Repeat the values - indicates that ports 3 and 4 have the same calibration devices on them as 1 and 2
-                    eCalPortNumber(2) = eCalPortNumber(0)
+                    portConnectors(2) = portConnectors(0)
                     ' With exactly two tokens, ports 3 and 4 reuse the connectors of ports 1 and
                     ' 2; with any other count, unfilled entries are Nothing and concatenate as
                     ' empty text.
-                    eCalPortNumber(3) = eCalPortNumber(1)
+                    portConnectors(3) = portConnectors(1)
 
                 End If
 
@@ -1251,26 +1251,26 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
 
             End If
 
-            'NOTE: SUBARRAY REMAINED AS A STRING (SINCE ALL AGREE, THIS WILL BE THE ECAL CAL KIT NAME
-            Dim subArray3 As String() = connectArray(0).Split(":"c)
+            'NOTE: kitEntry REMAINED AS A STRING (SINCE ALL AGREE, THIS WILL BE THE ECAL CAL KIT NAME
+            Dim kitEntry As String() = connectArray(0).Split(":"c)
             ' The kit name is the trimmed text after the first colon of entry 0; it is sent with "
             ' ECal" appended, so "K1" becomes 'K1 ECal' for all four ports.
-            subArray3(1) = subArray3(1).Trim
+            kitEntry(1) = kitEntry(1).Trim
 
             ' Connector and kit assignments are written for all four ports, whatever
             ' portsToCalibrate holds.
-            Me.Write("SENS:CORR:COLL:GUID:CONN:PORT1 '" & eCalPortNumber(0) & "'")
-            Me.Write("SENS:CORR:COLL:GUID:CONN:PORT2 '" & eCalPortNumber(1) & "'")
-            Me.Write("SENS:CORR:COLL:GUID:CONN:PORT3 '" & eCalPortNumber(2) & "'")
-            Me.Write("SENS:CORR:COLL:GUID:CONN:PORT4 '" & eCalPortNumber(3) & "'")
+            Me.Write("SENS:CORR:COLL:GUID:CONN:PORT1 '" & portConnectors(0) & "'")
+            Me.Write("SENS:CORR:COLL:GUID:CONN:PORT2 '" & portConnectors(1) & "'")
+            Me.Write("SENS:CORR:COLL:GUID:CONN:PORT3 '" & portConnectors(2) & "'")
+            Me.Write("SENS:CORR:COLL:GUID:CONN:PORT4 '" & portConnectors(3) & "'")
 
-            Me.Write("SENS:CORR:COLL:GUID:CKIT:PORT1 '" & subArray3(1) & " ECal'")
-            Me.Write("SENS:CORR:COLL:GUID:CKIT:PORT2 '" & subArray3(1) & " ECal'")
-            Me.Write("SENS:CORR:COLL:GUID:CKIT:PORT3 '" & subArray3(1) & " ECal'")
-            Me.Write("SENS:CORR:COLL:GUID:CKIT:PORT4 '" & subArray3(1) & " ECal'")
+            Me.Write("SENS:CORR:COLL:GUID:CKIT:PORT1 '" & kitEntry(1) & " ECal'")
+            Me.Write("SENS:CORR:COLL:GUID:CKIT:PORT2 '" & kitEntry(1) & " ECal'")
+            Me.Write("SENS:CORR:COLL:GUID:CKIT:PORT3 '" & kitEntry(1) & " ECal'")
+            Me.Write("SENS:CORR:COLL:GUID:CKIT:PORT4 '" & kitEntry(1) & " ECal'")
 
-            ' ECalPorts collects the orientation replies checked in each step below.
-            Dim ECalPorts(3) As Integer
+            ' portOrientations collects the orientation replies checked in each step below.
+            Dim portOrientations(3) As Integer
 
             'Check if the VNA Ecal port is connected - step through each of the ports selected and verify measurement states
             Me.Write("SENS:CORR:COLL:GUID:THRU:PORTS 1,2,1,3,1,4")
@@ -1290,12 +1290,12 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
 ' RetryStep jumps back here, so a repeated step fetches its description again and shows the dialog
 ' again.
 RetryStep:
-                Dim step1 As String = ""
+                Dim stepDescription As String = ""
 
-                step1 = Me.QueryString("sens:corr:coll:guid:desc? " & i)
+                stepDescription = Me.QueryString("sens:corr:coll:guid:desc? " & i)
                 ' The modal OK/Cancel box blocks until the operator answers; its title reads, for
                 ' example, "E Calibration Step 2 of 6".
-                Dim result As MsgBoxResult = MsgBox(step1, MsgBoxStyle.OkCancel, "E Calibration Step " & i & " of " & steps)
+                Dim result As MsgBoxResult = MsgBox(stepDescription, MsgBoxStyle.OkCancel, "E Calibration Step " & i & " of " & steps)
 
                 'cancel cal and return error
                 If result = MsgBoxResult.Cancel Then
@@ -1312,11 +1312,11 @@ RetryStep:
                 ' as a non-numeric reply, waits 100 ms and repeats it.
                 Try
                     'compare port numbers from table with ECal module
-                    ECalPorts(0) = CInt(Me.QueryString("SENS:CORR:CKIT:ECAL:ORI? " & portsToCalibrate(0)))
-                    ECalPorts(i Mod portsToCalibrate.Length) = CInt(Me.QueryString("SENS:CORR:CKIT:ECAL:ORI? " & portsToCalibrate(i Mod portsToCalibrate.Length)))
+                    portOrientations(0) = CInt(Me.QueryString("SENS:CORR:CKIT:ECAL:ORI? " & portsToCalibrate(0)))
+                    portOrientations(i Mod portsToCalibrate.Length) = CInt(Me.QueryString("SENS:CORR:CKIT:ECAL:ORI? " & portsToCalibrate(i Mod portsToCalibrate.Length)))
 
                     'repeat the step if a port is not connected
-                    If ECalPorts(0) = 0 Or ECalPorts(i Mod portsToCalibrate.Length) = 0 Then
+                    If portOrientations(0) = 0 Or portOrientations(i Mod portsToCalibrate.Length) = 0 Then
                         ' The GoTo reruns the whole step, dialog included, so the operator can fix
                         ' the connection before it is checked again.
                         GoTo RetryStep
@@ -1334,7 +1334,7 @@ RetryStep:
 
                 'Receive device info to determine number of standards read.
                 'This doesn't seem to be needed - Read ESR bit for each step to verify measurement.
-                Dim esr2 As Byte = CByte(Me.QueryString("*ESR?"))
+                Dim eventStatus As Byte = CByte(Me.QueryString("*ESR?"))
 
                 'start data acquisition for the current step
                 Me.Write("SENS:CORR:COLL:GUID:ACQ STAN" & i & ", ASYN")
@@ -1344,12 +1344,12 @@ RetryStep:
                 ' The *ESR? read just before the acquisition clears the event register, so the
                 ' wait below reacts only to events from this step; *OPC sets the
                 ' operation-complete bit once the asynchronous acquisition finishes.
-                esr2 = 0
-                While esr2 = 0
+                eventStatus = 0
+                While eventStatus = 0
                     Threading.Thread.Sleep(500)
                     ' Any nonzero register value ends the wait, error bits included; the poll runs
                     ' every 500 ms.
-                    esr2 = CByte(Me.QueryString("*ESR?"))
+                    eventStatus = CByte(Me.QueryString("*ESR?"))
                 End While
 
             Next
@@ -1363,13 +1363,13 @@ RetryStep:
 
             'Need to check if there is an existing calibration with the same name
             'Get a catalog of all currently named traces
-            Dim traceCatalog As String() = Me.QueryString("SENS:CORR:CSET:CAT? NAME").Replace("""", "").Trim.Split(","c)
+            Dim calCatalog As String() = Me.QueryString("SENS:CORR:CSET:CAT? NAME").Replace("""", "").Trim.Split(","c)
 
             'Check if the desired Trace.Name is in the list
-            For i = 0 To traceCatalog.Length - 1
+            For i = 0 To calCatalog.Length - 1
 
                 'The string array returned from CALC:PAR:CAT has an extra "'" on the beginning, need to strip it off.
-                If traceCatalog(i) = fileName Then
+                If calCatalog(i) = fileName Then
 
                     'Delete old calibration
                     Me.Write("SENS:CORR:CSET:CAT? GUID")
@@ -1377,10 +1377,10 @@ RetryStep:
                     ' The GUID catalog is read as a separate write and read, and the entry at the
                     ' same index as the matching name is deleted; for names "A,B", GUIDs "g1,g2"
                     ' and fileName "B", g2 is deleted.
-                    Dim deleteTrace As Object() = Me.ReadString.Split(","c)
+                    Dim calGuids As Object() = Me.ReadString.Split(","c)
 
                     'if same then call delete 
-                    Me.Write("SENS:CORR:CSET:DEL '" & deleteTrace(i) & "'")
+                    Me.Write("SENS:CORR:CSET:DEL '" & calGuids(i) & "'")
 
                     ' Only the first set with a matching name is removed.
                     Exit For
