@@ -532,8 +532,7 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
 
             ' CALC:EQU:VAL? returns a numeric reply, and CBool turns "1" into True and "0" into
             ' False.
-            Dim eqCheck As Boolean = CBool(Me.QueryString("CALC:EQU:VAL?"))
-            If eqCheck = True Then
+            If CBool(Me.QueryString("CALC:EQU:VAL?")) = True Then
                 Me.Write("CALC:EQU:STAT 1")
 
             Else
@@ -1008,11 +1007,10 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
         sParameters.Clear()
 
         'Check CAT to see if an S-parameter is active
-        Dim catInfo As String = Me.QueryString("CALC:PAR:CAT?")
 
         ' The catalog reply lists name and parameter as separate comma fields, so one trace gives
         ' two entries and empty fields are dropped.
-        Dim catalogFields As String() = catInfo.Split({","c}, StringSplitOptions.RemoveEmptyEntries)
+        Dim catalogFields As String() = Me.QueryString("CALC:PAR:CAT?").Split({","c}, StringSplitOptions.RemoveEmptyEntries)
 
         'If one or more measurements are present, select the first one
         If catalogFields.Length > 1 Then
@@ -1449,10 +1447,9 @@ RetryStep:
     Public ReadOnly Property FirmwareRevision As String
         Get
             ' Each read sends a fresh *IDN? query through VNAIdentification.
-            Dim VNAInfo As String() = Me.VNAIdentification.Split(","c)
             ' Returns the fourth comma field of the reply; a reply with fewer than four fields
             ' throws IndexOutOfRangeException.
-            Return VNAInfo(3)
+            Return Me.VNAIdentification.Split(","c)(3)
         End Get
     End Property
     ''' <summary>
