@@ -118,10 +118,10 @@ Public Class E5071
         For i = 0 To catalog.Length - 1
             ' The match is a case-insensitive test of the whole catalog entry, quotes removed, so
             ' "a.STA" matches an entry "A.sta" but not "BA.STA".
-            If catalog(i).Trim(Chr(34)).ToLower = (fileName + extension).ToLower Then
+            If catalog(i).Trim(ControlChars.Quote).ToLower = (fileName + extension).ToLower Then
                 ' The instrument loads the file by the full path in double quotes, exactly as the
                 ' caller gave it.
-                Write("MMEM:LOAD " + Chr(34) + filePathAndName + Chr(34))
+                Write("MMEM:LOAD " + ControlChars.Quote + filePathAndName + ControlChars.Quote)
                 Return VNAErrors.NoError
             End If
         Next
@@ -232,7 +232,7 @@ Public Class E5071
         '' Check if the newly added trace does not fit
         ' If trace is the first/default trace, check if measurement is unique and redefine trace
         If traceCount = 1 Then
-            Dim tempTraceName As String = QueryString("CALC:PAR1:TNAM:DATA?").TrimEnd(Chr(10)).Trim(Chr(34))
+            Dim tempTraceName As String = QueryString("CALC:PAR1:TNAM:DATA?").TrimEnd(ControlChars.Lf).Trim(ControlChars.Quote)
             ' Trace 1 is kept and overwritten only when its name, without quotes and line feed, is
             ' the ClearTraces placeholder or empty. Any other name causes a second trace to be
             ' created.
@@ -261,7 +261,7 @@ Public Class E5071
             ' test runs before BalancedMode is looked at, so a plain parameter is used even when
             ' the trace has a balanced mode set.
             Write("CALC1:PAR" + CStr(traceCount) + ":DEF " + singleTrace.Parameter)
-            Write("CALC1:PAR" + CStr(traceCount) + ":TNAM:DATA " + Chr(34) + singleTrace.MeasurementName + Chr(34))
+            Write("CALC1:PAR" + CStr(traceCount) + ":TNAM:DATA " + ControlChars.Quote + singleTrace.MeasurementName + ControlChars.Quote)
 
         ElseIf singleTrace.BalancedMode = BalancedMode.BalancedBalanced Then
             ' Balanced-balanced parameters are S, then two mode letters from c/d, then two ports
@@ -270,7 +270,7 @@ Public Class E5071
             If Regex.IsMatch(singleTrace.Parameter, "^[sS][cCdD]{2}[12]{2}$") Then
                 Write("CALC:FSIM:BAL:PAR" + CStr(traceCount) + ":STAT ON")
                 Write("CALC:FSIM:BAL:PAR" + CStr(traceCount) + ":BBAL " + singleTrace.Parameter)
-                Write("CALC1:PAR" + CStr(traceCount) + ":TNAM:DATA " + Chr(34) + singleTrace.MeasurementName + Chr(34))
+                Write("CALC1:PAR" + CStr(traceCount) + ":TNAM:DATA " + ControlChars.Quote + singleTrace.MeasurementName + ControlChars.Quote)
             Else
                 Return VNAErrors.InvalidMeasurementParameter
             End If
@@ -281,7 +281,7 @@ Public Class E5071
             If Regex.IsMatch(singleTrace.Parameter, "^[sS]{3}11$|^[sS]{2}[cCdD]{1}12$|^[sS]{1}[dDcC]{1}[Ss]{1}21$|^[sS]{1}[cCdD]{2}22$") Then
                 Write("CALC:FSIM:BAL:PAR" + CStr(traceCount) + ":STAT ON")
                 Write("CALC:FSIM:BAL:PAR" + CStr(traceCount) + ":SBAL " + singleTrace.Parameter)
-                Write("CALC1:PAR" + CStr(traceCount) + ":TNAM:DATA " + Chr(34) + singleTrace.MeasurementName + Chr(34))
+                Write("CALC1:PAR" + CStr(traceCount) + ":TNAM:DATA " + ControlChars.Quote + singleTrace.MeasurementName + ControlChars.Quote)
             Else
                 Return VNAErrors.InvalidMeasurementParameter
             End If
@@ -292,7 +292,7 @@ Public Class E5071
             If Regex.IsMatch(singleTrace.Parameter, "^[sS]{3}[12]{2}$|^[Ss]{2}[dDcC]{1}[12]{1}3$|^[Ss]{1}[dDcC]{1}[sS]{1}3[12]{1}$|^[Ss]{1}[cCdD]{2}33$") Then
                 Write("CALC:FSIM:BAL:PAR" + CStr(traceCount) + ":STAT ON")
                 Write("CALC:FSIM:BAL:PAR" + CStr(traceCount) + ":SSB " + singleTrace.Parameter)
-                Write("CALC1:PAR" + CStr(traceCount) + ":TNAM:DATA " + Chr(34) + singleTrace.MeasurementName + Chr(34))
+                Write("CALC1:PAR" + CStr(traceCount) + ":TNAM:DATA " + ControlChars.Quote + singleTrace.MeasurementName + ControlChars.Quote)
             Else
                 Return VNAErrors.InvalidMeasurementParameter
             End If
@@ -404,9 +404,9 @@ Public Class E5071
             ' Selects current trace
             SelectTrace(singleTrace)
             ' Writes equation in the form "=Log([S12])"
-            Write("CALC:EQU:TEXT " + Chr(34) + singleTrace.Equation + Chr(34))
+            Write("CALC:EQU:TEXT " + ControlChars.Quote + singleTrace.Equation + ControlChars.Quote)
             ' Read for correct formatting
-            Dim response As String = QueryString("CALC:EQU:TEXT?").TrimEnd(Chr(10)).Trim(Chr(34))
+            Dim response As String = QueryString("CALC:EQU:TEXT?").TrimEnd(ControlChars.Lf).Trim(ControlChars.Quote)
             ' Check if response is null, meaning error in expression
             If response = String.Empty Then Return VNAErrors.InvalidEquationString
             ' Checks if equation syntax is valid
@@ -445,7 +445,7 @@ Public Class E5071
         '' Check if trace exists
         Dim traceCount As Integer = Me.NumberofTraces
         For tNum As Integer = 1 To traceCount Step 1
-            Dim response As String = QueryString("CALC:PAR" + CStr(tNum) + ":TNAM:DATA?").TrimEnd(Chr(10)).Trim(Chr(34))
+            Dim response As String = QueryString("CALC:PAR" + CStr(tNum) + ":TNAM:DATA?").TrimEnd(ControlChars.Lf).Trim(ControlChars.Quote)
             If response = singleTrace.MeasurementName Then
                 '' Trace found, select it
                 Write("CALC:PAR" + CStr(tNum) + ":SEL")
@@ -511,7 +511,7 @@ Public Class E5071
         For i As Integer = 0 To traceCount - 1 Step 1
             catalogNames(i) = QueryString("CALC:PAR" + CStr(i + 1) + ":TNAM:DATA?")
             ' An empty name comes back as two double quotes and a line feed.
-            If catalogNames(i) = Chr(34) & Chr(34) & Chr(10) Then
+            If catalogNames(i) = ControlChars.Quote & ControlChars.Quote & vbLf Then
                 catalogNames(i) = "(NO NAME)"
             Else
                 ' The second Remove uses the length of the original reply, because the assignment
@@ -618,7 +618,7 @@ Public Class E5071
         If transfer = TransferFormat.ASCII Then
             ' Any field that does not parse as a Double aborts the whole transfer, discarding the
             ' data already parsed.
-            Dim transferDataString() As String = QueryString("SENS:CORR:DATA:CDAT? " + Chr(34) + portListString + Chr(34)).Split(",")
+            Dim transferDataString() As String = QueryString("SENS:CORR:DATA:CDAT? " + ControlChars.Quote + portListString + ControlChars.Quote).Split(",")
             ReDim transferData(transferDataString.Length - 1)
             For j As Integer = 0 To transferDataString.Length - 1 Step 1
                 If Not Double.TryParse(transferDataString(j), transferData(j)) Then
@@ -628,7 +628,7 @@ Public Class E5071
         Else
             ' The binary block is decoded by the base class into Doubles, at the width given by
             ' FormatChoice.
-            transferData = QueryBinary("SENS:CORR:DATA:CDAT? " + Chr(34) + portListString + Chr(34), FormatChoice)
+            transferData = QueryBinary("SENS:CORR:DATA:CDAT? " + ControlChars.Quote + portListString + ControlChars.Quote, FormatChoice)
         End If
         ' Check for the number of points
         numPoints = NumberOfPoints
@@ -1019,7 +1019,7 @@ Public Class E5071
         Dim errorPortList As VNAErrors = CheckPortList(portsToCalibrate)
         If errorPortList <> VNAErrors.NoError Then Return errorPortList
         ' Read the folder catalog, checking that the directory exists
-        Dim folderCatalog As String = QueryString("MMEM:CAT? '" + folderPath + "'").TrimEnd(Chr(10)).Trim(Chr(34))
+        Dim folderCatalog As String = QueryString("MMEM:CAT? '" + folderPath + "'").TrimEnd(ControlChars.Lf).Trim(ControlChars.Quote)
         ' A catalog reply of exactly "0,0", after the line feed and quotes are stripped, is taken
         ' to mean the directory does not exist.
         If folderCatalog = "0,0" Then Return VNAErrors.InvalidDirectory
@@ -1088,7 +1088,7 @@ Public Class E5071
             folderCatalog = QueryString("MMEM:CAT? '" + folderPath + "'")
             ' The folder is re-read after the delete, and CalibrationNotDeleted is returned if the
             ' upper-cased name still appears as an entry in it (the catalog lists names without paths).
-            If Array.IndexOf(folderCatalog.ToUpper().Replace(Chr(34), "").Split(","c), fileName.ToUpper() + ".STA") >= 0 Then Return VNAErrors.CalibrationNotDeleted
+            If Array.IndexOf(folderCatalog.ToUpper().Replace(ControlChars.Quote, "").Split(","c), fileName.ToUpper() + ".STA") >= 0 Then Return VNAErrors.CalibrationNotDeleted
         End If
         ' The file is stored under the caller's folder text and the upper-cased name with ".STA".
         Write("MMEM:STOR:STAT '" + folderPath + fileName.ToUpper() + ".STA'")
@@ -1103,7 +1103,7 @@ Public Class E5071
         ' Check the length of the folder path
         If folderPath.Length > 256 Then Return VNAErrors.PathLengthTooLong
         ' Read the folder contents
-        Dim response() As String = QueryString("MMEM:CAT? " + Chr(34) + folderPath + Chr(34)).Split(",")
+        Dim response() As String = QueryString("MMEM:CAT? " + ControlChars.Quote + folderPath + ControlChars.Quote).Split(",")
         Dim fileFound As Boolean = False
         ' With fewer than three fields there are no entries, so an empty catalog comes back with
         ' NoError. A missing folder is not told apart from an empty one here.
