@@ -725,35 +725,35 @@ Public Class E5071
 
 
         Dim pointNum As Integer = DataArray.Length \ 2
-        Dim resultArray0(pointNum - 1) As Double
-        Dim resultArray1(0) As Double
-        Dim doublewaveform As Boolean = True
+        Dim realPart(pointNum - 1) As Double
+        Dim imagPart(0) As Double
+        Dim hasImaginaryPart As Boolean = True
 
         ' When both the second value and the last value are zero, the trace is treated as
         ' real-only. Only the even-indexed values are kept, and a single-column waveform is built.
         If DataArray(1) = 0 And DataArray(DataArray.Length - 1) = 0 Then
-            doublewaveform = False
+            hasImaginaryPart = False
         Else
-            ReDim resultArray1(pointNum - 1)
+            ReDim imagPart(pointNum - 1)
         End If
-        For i = 1 To resultArray0.Length
-            resultArray0(i - 1) = DataArray((i * 2) - 2)
-            If doublewaveform Then
-                resultArray1(i - 1) = DataArray((i * 2) - 1)
+        For i = 1 To realPart.Length
+            realPart(i - 1) = DataArray((i * 2) - 2)
+            If hasImaginaryPart Then
+                imagPart(i - 1) = DataArray((i * 2) - 1)
             End If
         Next
         '' Create waveform named after the save name followed by the name of the source trace
         ' Check if waveform is simple or complex
-        If doublewaveform Then
+        If hasImaginaryPart Then
             ' The waveform is named saveName, a space, then the measurement name. Its units come
             ' from the Trace object, not from the instrument.
             singleWaveform = _
             New Waveform(New XData(singleTrace.xUnits, Me.StartFrequency, stepFreq), _
-                         New YData(saveName + " " + singleTrace.MeasurementName, singleTrace.yPrimaryUnits, resultArray0, singleTrace.ySecondaryUnits, resultArray1))
+                         New YData(saveName + " " + singleTrace.MeasurementName, singleTrace.yPrimaryUnits, realPart, singleTrace.ySecondaryUnits, imagPart))
         Else
             singleWaveform = _
             New Waveform(New XData(singleTrace.xUnits, Me.StartFrequency, stepFreq), _
-                         New YData(saveName + " " + singleTrace.MeasurementName, singleTrace.yPrimaryUnits, resultArray0))
+                         New YData(saveName + " " + singleTrace.MeasurementName, singleTrace.yPrimaryUnits, realPart))
         End If
 
         ' Set VNA back to continuous sweep mode.
@@ -1171,14 +1171,14 @@ Public Class E5071
                 Return VNAErrors.InvalidPortSpecified
             End If
         Next
-        Dim tempChecker(-1) As Integer
+        Dim distinctPorts(-1) As Integer
         For i As Integer = 0 To portList.Length - 1 Step 1
-            If Not tempChecker.Contains(portList(i)) Then
-                ReDim Preserve tempChecker(tempChecker.Length)
-                tempChecker(tempChecker.Length - 1) = portList(i)
+            If Not distinctPorts.Contains(portList(i)) Then
+                ReDim Preserve distinctPorts(distinctPorts.Length)
+                distinctPorts(distinctPorts.Length - 1) = portList(i)
             End If
         Next
-        If tempChecker.Length <> portList.Length Then
+        If distinctPorts.Length <> portList.Length Then
             Return VNAErrors.InvalidPortSpecified
         End If
         Return VNAErrors.NoError
