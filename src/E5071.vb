@@ -915,7 +915,7 @@ Public Class E5071
                 'Do Nothing
             End If
 
-            Write("SENS:BWID " + CStr(CDbl(value)))
+            Write("SENS:BWID " + CStr(value))
         End Set
     End Property
     ''' <summary>
