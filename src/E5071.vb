@@ -706,7 +706,7 @@ Public Class E5071
         Write("TRIG:SING")
         ' The operation-complete query blocks until the instrument replies. The fixed 1 second
         ' pause that follows adds to every call.
-        Dim Temp As String = QueryString("*OPC?")
+        QueryString("*OPC?")
         Thread.Sleep(1000)
         Dim DataArray() As Double = {}
         If transfer = TransferFormat.ASCII Then
@@ -1211,8 +1211,7 @@ Public Class E5071
     Public Overloads Overrides Function ReadBinary(Optional ByVal Format As IEEEBinaryType = IEEEBinaryType.BinaryType_R4) As Double() Implements IAgilentVNA.ReadBinary
         '' Description: Polymorphism of the method ReadBinary().
         ''' <see cref="VISA.ReadBinary"/>
-        Dim result() As Double = MyBase.ReadBinary(Format)
-        Return result
+        Return MyBase.ReadBinary(Format)
     End Function
     Public Overloads Overrides Function ReadList(Optional ByVal separator As String = ",") As Double() Implements IAgilentVNA.ReadList
         '' Description: Polymorphism of the method ReadList().
