@@ -491,7 +491,7 @@ Public Class C3672
 
     Public Function ReadTraceCatalog() As String()
         ' The extended catalog reply is unquoted, and only its first line is kept.
-        Dim tempData() As String = QueryString("CALC:PAR:CAT:EXT?").Trim(""""c).Split(CChar(vbLf))
+        Dim tempData() As String = QueryString("CALC:PAR:CAT:EXT?").Trim(""""c).Split(ControlChars.Lf)
         Dim catalog() As String = tempData(0).Trim(""""c).Split(",")   'assumes this QueryString will never contain multiple lines
         ' Entries come as name,parameter pairs, so the result has half as many slots.
         ' "CH1_S11_1,S11,CH1_S21_2,S21" becomes {"CH1_S11_1,S11", "CH1_S21_2,S21"}.
@@ -523,7 +523,7 @@ Public Class C3672
         ' The module reports at least ten comma fields: its name after the colon of the first, its
         ' ports in the third and the connector of each port after the colon of the fourth on. A
         ' module with fewer ports than are calibrated serves them in turn (1,2,1,2).
-        Dim eCalInfo() As String = QueryString("SENS:CORR:COLL:CKIT:INF? ECAL1").Trim(Chr(34)).Split(",")
+        Dim eCalInfo() As String = QueryString("SENS:CORR:COLL:CKIT:INF? ECAL1").Trim(ControlChars.Quote).Split(",")
         If eCalInfo.Length < 10 Then Return VNAErrors.ECalErrorECalNotConnected
         Dim eCalName As String = eCalInfo(0).Split(":")(1).Trim()
         Dim eCalPorts As Integer = eCalInfo(2).Trim().Split(":")(1).Trim().Split(" ").Length
@@ -555,10 +555,10 @@ Public Class C3672
 
         Write("SENS:CORR:COLL:GUID:SAVE 1")
         ' A set that already has the name is deleted by the GUID at its place in the catalog.
-        Dim calibrationCatalog() As String = QueryString("SENS:CORR:CSET:CAT? NAME").Replace(Chr(34), "").Trim().Split(",")
+        Dim calibrationCatalog() As String = QueryString("SENS:CORR:CSET:CAT? NAME").Replace(ControlChars.Quote, "").Trim().Split(",")
         Dim existing As Integer = Array.IndexOf(calibrationCatalog, fileName)
         If existing >= 0 Then
-            Write("SENS:CORR:CSET:DEL '" & QueryString("SENS:CORR:CSET:CAT? GUID").Replace(Chr(34), "").Trim().Split(",")(existing) & "'")
+            Write("SENS:CORR:CSET:DEL '" & QueryString("SENS:CORR:CSET:CAT? GUID").Replace(ControlChars.Quote, "").Trim().Split(",")(existing) & "'")
         End If
         Write("SENS:CORR:CSET:NAME '" & fileName & "'")
         Return VNAErrors.NoError
