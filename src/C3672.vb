@@ -108,8 +108,7 @@ Public Class C3672
     Public Overloads Sub ReadPortTopology(ByRef BalancedMode As BalBalPortTopology)
         ' The reply must hold four comma-separated integers in the order SetPortTopology sends
         ' them. CInt throws if a field is missing or not numeric.
-        Dim temp As String = QueryString("CALC:FSIM:BAL:TOP:BBAL:PPOR?")
-        Dim temparray() As String = temp.Split(",")
+        Dim temparray() As String = QueryString("CALC:FSIM:BAL:TOP:BBAL:PPOR?").Split(",")
         BalancedMode = New BalBalPortTopology(CInt(temparray(0)), CInt(temparray(1)), CInt(temparray(2)), CInt(temparray(3)))
     End Sub
 
@@ -326,7 +325,6 @@ Public Class C3672
         ' throwing.
         Dim deltaF = (FStop - FSTart) / (Pts - 1)
 
-        Dim d As String
         Dim Response As VNAErrors
 
         Select Case transfer
@@ -340,7 +338,7 @@ Public Class C3672
         ' afterwards comes from a completed sweep. The reply itself is discarded.
         Write("INITiate:CONTinuous OFF")
         Write("INITiate:IMMediate")
-        d = QueryString("*OPC?")
+        QueryString("*OPC?")
         System.Threading.Thread.Sleep(1000)
         ' If selection fails the method returns here, after continuous triggering is turned back on.
         Response = SelectTrace(singleTrace)
@@ -416,8 +414,7 @@ Public Class C3672
         Pts = Me.NumberOfPoints
         Write("INITiate:CONTinuous OFF")
         Write("INITiate:IMMediate")
-        Dim d As String
-        d = Me.QueryString("*OPC?")
+        Me.QueryString("*OPC?")
         System.Threading.Thread.Sleep(1000)
 
 
@@ -483,9 +480,7 @@ Public Class C3672
 
         ' The directory is wrapped in single quotes. The raw reply is split on commas without
         ' removing quotes or trimming.
-        Dim q As String = Me.QueryString("MMEM:CAT? '" & VNADirectory & "'")
-        Dim g = q.Split(",")
-        Return g
+        Return Me.QueryString("MMEM:CAT? '" & VNADirectory & "'").Split(",")
 
     End Function
 
@@ -589,8 +584,7 @@ Public Class C3672
         Get
             ' Takes the fourth comma-separated field of the identification reply. A reply with
             ' fewer than four fields throws IndexOutOfRangeException.
-            Dim tempId() = Me.VNAIdentification.Split(",")
-            Return tempId(3)
+            Return Me.VNAIdentification.Split(",")(3)
         End Get
     End Property
 
@@ -653,8 +647,7 @@ Public Class C3672
 
     Public Property NumberOfPoints As Integer Implements IAgilentVNA.NumberOfPoints
         Get
-            Dim t As String = Me.QueryString("SENS:SWE:POIN?")
-            Return CInt(t)
+            Return CInt(Me.QueryString("SENS:SWE:POIN?"))
         End Get
         Set(ByVal value As Integer)
 
@@ -670,23 +663,17 @@ Public Class C3672
 
     Public ReadOnly Property SelectedTraceXData As Double()
         Get
-            Dim Data() As Double
             ' Reads the X-axis values of the selected measurement as a binary block of 4-byte
             ' floats.
-            Data = Me.QueryBinary("CALC:X?", IEEEBinaryType.BinaryType_R4)
-
-            Return Data
+            Return Me.QueryBinary("CALC:X?", IEEEBinaryType.BinaryType_R4)
         End Get
     End Property
 
     Public ReadOnly Property SelectedTraceYData As Double()
         Get
-            Dim Data() As Double
             ' FDATA is the data in the current display format, unlike the complex SDATA that
             ' GetTraceData reads.
-            Data = Me.QueryBinary("CALC:DATA? FDATA", IEEEBinaryType.BinaryType_R4)
-
-            Return Data
+            Return Me.QueryBinary("CALC:DATA? FDATA", IEEEBinaryType.BinaryType_R4)
         End Get
     End Property
 
@@ -694,8 +681,7 @@ Public Class C3672
         Get
             ' The reply is converted implicitly to Integer, so an exponent form such as "1E+3"
             ' gives 1000.
-            Dim tempDouble As String = Me.QueryString("SENS:BWID?")
-            Return tempDouble
+            Return Me.QueryString("SENS:BWID?")
         End Get
         Set(value As Integer)
 
@@ -719,16 +705,14 @@ Public Class C3672
         Get
 
             ' Returns the active set name exactly as the instrument replies.
-            Dim s = Me.QueryString("SENS:CORR:CSET:ACT? NAME")
-            Return s
+            Return Me.QueryString("SENS:CORR:CSET:ACT? NAME")
 
         End Get
     End Property
 
     Public ReadOnly Property SelectedTraceName As String
         Get
-            Dim s = Me.QueryString("CALC:PAR:SEL?")
-            Return s
+            Return Me.QueryString("CALC:PAR:SEL?")
         End Get
     End Property
 
@@ -792,8 +776,7 @@ Public Class C3672
 
     Public Property Averaging As Boolean
         Get
-            Dim t As String = Me.QueryString("SENS:AVER:STATE?")
-            Return CBool(t)
+            Return CBool(Me.QueryString("SENS:AVER:STATE?"))
         End Get
         Set(value As Boolean)
             Write("SENS:AVER:STAT " & If(value, "ON", "OFF"))
