@@ -208,11 +208,11 @@ Public Class C3672
     End Function
 
     Public Function DeleteSingleTrace(ByVal singleTrace As Trace) As VNAErrors
-        Dim tempString() As String = ReadTraceCatalog()
-        For i = 0 To tempString.Length - 1
+        Dim catalog() As String = ReadTraceCatalog()
+        For i = 0 To catalog.Length - 1
             ' Each entry is "name,parameter"; only an entry whose name field is the whole requested
             ' name counts as found.
-            If (tempString(i).StartsWith(singleTrace.MeasurementName & ",")) Then
+            If (catalog(i).StartsWith(singleTrace.MeasurementName & ",")) Then
                 Write("CALC:PAR:DEL '" & singleTrace.MeasurementName & "'")
                 Return VNAErrors.NoError
             End If
@@ -224,7 +224,7 @@ Public Class C3672
 
     Public Sub TriggerSweep(ByVal numberOfSweeps As Integer) Implements IAgilentVNA.TriggerSweep
         Dim tempAvg As Boolean
-        Dim b As Boolean
+        Dim sweepComplete As Boolean
         Dim temp As Byte
 
         ' Exits before touching averaging or triggering when ReadTraceCatalog returns its "NO
@@ -250,15 +250,15 @@ Public Class C3672
         Reg = QueryString("STAT:OPER:DEV?")        ' Get STATUS(Bit) V5062B1(0,8)=Trigger,Average = 16, Sweep in progress = 8;V5062B1(2,7)=Trigger, Average=16, Sweep=2 
 
         For i = 1 To numberOfSweeps
-            b = False
+            sweepComplete = False
             ' Each pass requests one sweep, then polls the device status every 20 ms until bit 4
             ' (16) is set. The reply string is converted implicitly to Byte.
             Write("SENS:SWE:MODE SING")
-            While b = False
+            While sweepComplete = False
                 System.Threading.Thread.Sleep(20)
                 temp = QueryString("STAT:OPER:DEV?")
                 If (temp And 16) = 16 Then          ' COMPLETE
-                    b = True
+                    sweepComplete = True
                 End If
                 ' DoEvents keeps the Windows Forms message loop running during the poll. The UI
                 ' stays responsive, but event handlers can run in the middle of this method.
@@ -446,10 +446,10 @@ Public Class C3672
 
         TracesNeeded = TracesNeeded.TrimEnd(",")      ' Names of traces to be used to get S-parameters from vector network analyzer e.g S21,S11
         TracesNames = TracesNames.TrimEnd(",")        ' Names of traces to be used e.g S11
-        Dim s() As String = TracesNames.Split(",")    ' Array to hold trace names
+        Dim sParameterNames() As String = TracesNames.Split(",")    ' Array to hold trace names
         Dim needed() As String = TracesNeeded.Split(","c)
 
-        For stringIndex = 1 To s.Length
+        For stringIndex = 1 To sParameterNames.Length
             Dim DataSortedReal(Pts - 1), DataSortedImag(Pts - 1) As Double      ' Holds final sareparamters as seperated Real and imaginary data.
 
             ' After the stimulus block, each parameter of the catalog has Pts real values, then Pts
@@ -468,7 +468,7 @@ Public Class C3672
 
             ' Both axis values are divided by 1e9 so the X axis is in GHz, e.g. a 10 MHz step
             ' becomes 0.01.
-            sParameters.Add(New Waveform(New XData("GHz", StartFrequency / 1000000000, DeltaF / 1000000000), New YData(s(stringIndex - 1), "Real", DataSortedReal, "Imag", DataSortedImag)))
+            sParameters.Add(New Waveform(New XData("GHz", StartFrequency / 1000000000, DeltaF / 1000000000), New YData(sParameterNames(stringIndex - 1), "Real", DataSortedReal, "Imag", DataSortedImag)))
 
         Next
 
