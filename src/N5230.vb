@@ -50,7 +50,7 @@ Public Class N5230
     End Sub
     ''' <summary>
     ''' Finds a calibration set by exact name in the instrument's cal set catalog and activates it.
-    ''' On success it returns Nothing, which is the zero value of VNAErrors; if no name matches it
+    ''' On success it returns NoError; if no name matches it
     ''' returns CalibrationNotFound.
     ''' </summary>
     Public Function LoadCalibration(calibrationName As String) As VNAErrors Implements IAgilentVNA.LoadCalibration
@@ -80,7 +80,7 @@ Public Class N5230
             ' Exact, case-sensitive comparison; only the first match is activated.
             If cals(i) = calibrationName Then
                 Write("SENS:CORR:CSET:ACT """ & calibrationName & """,1")
-                Return Nothing
+                Return VNAErrors.NoError
             End If
         Next
         Return VNAErrors.CalibrationNotFound
@@ -156,7 +156,7 @@ Public Class N5230
             ' a name such as S11 is not found in an entry like "CH1_S11_1,S11".
             If cal(i).StartsWith(singleTrace.MeasurementName & ",") Then
                 Write("CALC:PAR:DEL '" & singleTrace.MeasurementName & "'")
-                Return Nothing
+                Return VNAErrors.NoError
             End If
         Next
         Return VNAErrors.MeasurementNameNotFoundOnVNA
@@ -166,7 +166,7 @@ Public Class N5230
     ''' for a plain S-parameter, or through a dummy physical parameter that is then redefined as a
     ''' balanced one. Next it finds the new measurement's catalog position, feeds it to a display
     ''' trace, and sets the display format. Finally it applies either a time-domain transform or an
-    ''' equation. Each failure returns a specific VNAErrors value early; success returns Nothing.
+    ''' equation. Each failure returns a specific VNAErrors value early; success returns NoError.
     ''' </summary>
     Public Function AddTrace(ByVal singleTrace As Trace) As VNAErrors Implements IAgilentVNA.AddTrace
 
@@ -371,9 +371,7 @@ Public Class N5230
                 Return VNAErrors.InvalidEquationString
             End If
         End If
-        ' Nothing here is the zero value of VNAErrors, which callers compare against, as
-        ' GetTraceData does.
-        Return Nothing
+        Return VNAErrors.NoError
     End Function
     Public Function get_Sweep(ByRef Fstart As Double, ByRef Fstop As Double, ByRef NumPoints As Integer, ByRef IFBW As Integer, ByRef SweepType As String, ByRef Z0 As Double) As VNAErrors
         ' Each of the four values comes from a property getter, so each is a separate instrument
@@ -398,7 +396,7 @@ Public Class N5230
         For nameCounter = 0 To (outputString.Length - 1)
             If outputString(nameCounter).Trim(""""c) = singleTrace.MeasurementName Then
                 Write("CALC:PAR:SEL '" & singleTrace.MeasurementName & "'")
-                Return Nothing
+                Return VNAErrors.NoError
             End If
         Next
         Return VNAErrors.MeasurementNameNotFoundOnVNA
@@ -500,7 +498,7 @@ Public Class N5230
         Write("CALC:FSIM:BAL:PAR:STATE ON")
         Write("CALC:FSIM:BAL:PAR:BBAL:DEF SDD21")
         Write("DISP:WIND1:TRAC3:FEED ""SDD21""")
-        Return Nothing
+        Return VNAErrors.NoError
     End Function
 
     Public Function SmoothingON(ByVal Percent As String)
@@ -549,7 +547,7 @@ Public Class N5230
         Dim result As VNAErrors = SelectTrace(singleTrace)
 
         ' Any nonzero VNAErrors value from SelectTrace is passed back unchanged.
-        If result <> Nothing Then Write("INITiate:CONTinuous ON") : Return result
+        If result <> VNAErrors.NoError Then Write("INITiate:CONTinuous ON") : Return result
 
         Dim outputData() As Double = {}
 
@@ -601,7 +599,7 @@ Public Class N5230
         End If
         Write("INITiate:CONTinuous ON")
 
-        Return Nothing
+        Return VNAErrors.NoError
     End Function
     ''' <summary>
     ''' Sweeps once, reads every S-parameter of the channel in one 32-bit binary block, and splits
@@ -864,7 +862,7 @@ RetryStep:
             Write("SENS:CORR:CSET:NAME '" & fileName & "'")
 
         End While
-        Return Nothing
+        Return VNAErrors.NoError
 
     End Function
     Public Sub AbortECalibration()
