@@ -54,22 +54,22 @@ Public Class N5230
     ''' returns CalibrationNotFound.
     ''' </summary>
     Public Function LoadCalibration(calibrationName As String) As VNAErrors Implements IAgilentVNA.LoadCalibration
-        Dim cal() As String
+        Dim traceCatalog() As String
         Dim cals() As String
 
         ' Trailing dots are dropped before comparing, so "MyCal." and "MyCal" both match a set
         ' named MyCal.
         calibrationName = calibrationName.TrimEnd(".")
-        cal = ReadTraceCatalog()
+        traceCatalog = ReadTraceCatalog()
 
         ' No trace is selected - clicking the calibration button in this instance only
         ' requires calibration, not setting up a trace and selecting it on screen
-        If cal.Contains("NO CATALOG") Then
+        If traceCatalog.Contains("NO CATALOG") Then
             ' Placeholder S11 trace in window 1, added through AddTrace and then made current with
             ' SelectTrace, so the activation command below has a measurement to act on.
-            Dim u As New Trace("S11", "CalibrationTrace", "Hz", "dB", "deg", DisplayFormat.LogMag, "S11", "", True, 1, 1, BalancedMode.BalancedBalanced)
-            AddTrace(u)
-            SelectTrace(u)
+            Dim placeholderTrace As New Trace("S11", "CalibrationTrace", "Hz", "dB", "deg", DisplayFormat.LogMag, "S11", "", True, 1, 1, BalancedMode.BalancedBalanced)
+            AddTrace(placeholderTrace)
+            SelectTrace(placeholderTrace)
         End If
         ' Quote characters are removed and the reply is split on commas, so each name can be
         ' compared exactly. A reply of "CalA","CalB" becomes {CalA, CalB}; a name that itself
@@ -148,13 +148,13 @@ Public Class N5230
         Return VNAErrors.NoError
     End Function
     Public Function DeleteSingleTrace(singleTrace As Trace) As VNAErrors
-        Dim cal() As String
-        cal = ReadTraceCatalog()
+        Dim traceCatalog() As String
+        traceCatalog = ReadTraceCatalog()
 
-        For i = 0 To cal.Length - 1
+        For i = 0 To traceCatalog.Length - 1
             ' Catalog entries have the form "name,parameter"; only the whole name field matches, so
             ' a name such as S11 is not found in an entry like "CH1_S11_1,S11".
-            If cal(i).StartsWith(singleTrace.MeasurementName & ",") Then
+            If traceCatalog(i).StartsWith(singleTrace.MeasurementName & ",") Then
                 Write("CALC:PAR:DEL '" & singleTrace.MeasurementName & "'")
                 Return VNAErrors.NoError
             End If
@@ -173,11 +173,11 @@ Public Class N5230
         ' Chr(34) is the double quote, so measurement names in this method are sent double-quoted,
         ' while SelectTrace and the transform commands use single quotes.
         Dim quotes As String = Chr(34)
-        Dim cal() As String = ReadTraceCatalog()
+        Dim traceCatalog() As String = ReadTraceCatalog()
         Dim catalogPosition, window As Integer
 
-        For i As Integer = 0 To cal.Length - 1
-            If cal.Contains(singleTrace.MeasurementName) Then
+        For i As Integer = 0 To traceCatalog.Length - 1
+            If traceCatalog.Contains(singleTrace.MeasurementName) Then
                 Exit For
             End If
         Next
@@ -263,14 +263,14 @@ Public Class N5230
 
         Clear()
         ' The catalog is read again so the position of the newly defined measurement can be found.
-        cal = ReadTraceCatalog()
+        traceCatalog = ReadTraceCatalog()
         catalogPosition = 0
 
         ' catalogPosition is 1-based. For entries {"CH1_S11_1,S11", "MyTrace,S21"} and the name
-        ' MyTrace, the loop exits at 2. If nothing matches, VB leaves the counter at cal.Length +
+        ' MyTrace, the loop exits at 2. If nothing matches, VB leaves the counter at traceCatalog.Length +
         ' 1. Appending the comma means the name must end right where the parameter field begins.
-        For catalogPosition = 1 To cal.Length
-            If cal(catalogPosition - 1).Contains(singleTrace.MeasurementName & ",") Then
+        For catalogPosition = 1 To traceCatalog.Length
+            If traceCatalog(catalogPosition - 1).Contains(singleTrace.MeasurementName & ",") Then
                 Exit For
             End If
         Next
@@ -297,24 +297,24 @@ Public Class N5230
 
             Dim nop As Integer = NumberOfPoints
             Dim span As Double = QueryDouble("SENS:FREQ:SPAN?")
-            ' Despite its name, this value is a time, (points - 1) / span in seconds. With 201
+            ' This value is a time, (points - 1) / span in seconds. With 201
             ' points over a 1e9 Hz span it is 200/1e9 = 2e-7 s, so a requested start of -5e-7 s is
             ' clamped to -2e-7 s.
-            Dim ambiguityFreq As Double = (nop - 1) / span
+            Dim ambiguityTime As Double = (nop - 1) / span
             Dim transformStart As Double = singleTrace.DefineTransform.StartTime
             Dim transformStop As Double = singleTrace.DefineTransform.StopTime
 
             ' Clamp the transform times to within the ambiguity range
-            If transformStart < -ambiguityFreq Then
-                transformStart = -ambiguityFreq
-            ElseIf transformStart > ambiguityFreq Then
-                transformStart = ambiguityFreq
+            If transformStart < -ambiguityTime Then
+                transformStart = -ambiguityTime
+            ElseIf transformStart > ambiguityTime Then
+                transformStart = ambiguityTime
             End If
 
-            If transformStop < -ambiguityFreq Then
-                transformStop = -ambiguityFreq
-            ElseIf transformStop > ambiguityFreq Then
-                transformStop = ambiguityFreq
+            If transformStop < -ambiguityTime Then
+                transformStop = -ambiguityTime
+            ElseIf transformStop > ambiguityTime Then
+                transformStop = ambiguityTime
             End If
 
             ' min and max time increments
@@ -426,7 +426,7 @@ Public Class N5230
             Exit Sub
         End If
 
-        Dim j As Byte
+        Dim initialStatus As Byte
         Dim status As Byte = 0
 
         ' Averaging is restarted so the result averages only the sweeps triggered here.
@@ -445,7 +445,7 @@ Public Class N5230
         Write("TRIG:SOUR IMM")
         ' This read happens before the loop. Under SCPI, reading an event register clears it, so
         ' bits left over from earlier activity do not end the first poll.
-        j = QueryString("STAT:OPER:DEV?")
+        initialStatus = QueryString("STAT:OPER:DEV?")
 
         For i = 1 To numberOfSweeps
             Dim sweepDone As Boolean = False
@@ -629,40 +629,40 @@ Public Class N5230
             Return VNAErrors.MeasurementNameNotFoundOnVNA
         End If
 
-        Dim pString As String = ""
-        Dim pString1 As String = ""
+        Dim parameterList As String = ""
+        Dim waveformNameList As String = ""
 
         ' Every ordered pair is built in row-major order: ports {1,2} give S1_1,S1_2,S2_1,S2_2,
         ' and each takes the data blocks of its parameter's place in the catalog.
         For i As Integer = 0 To portList.Length - 1
             For j As Integer = 0 To portList.Length - 1
-                pString = pString & "S" & portList(i) & portList(j) & ","
-                pString1 = pString1 & "S" & portList(i) & "_" & portList(j) & ","
+                parameterList = parameterList & "S" & portList(i) & portList(j) & ","
+                waveformNameList = waveformNameList & "S" & portList(i) & "_" & portList(j) & ","
             Next
         Next
 
-        pString = pString.TrimEnd(",")
-        pString1 = pString1.TrimEnd(",")
+        parameterList = parameterList.TrimEnd(",")
+        waveformNameList = waveformNameList.TrimEnd(",")
 
-        Dim mArray() As String = pString1.Split(",")
-        Dim pArray() As String = pString.Split(",")
+        Dim waveformNames() As String = waveformNameList.Split(",")
+        Dim parameterNames() As String = parameterList.Split(",")
 
         ' Copy real and imaginary data and build up waveforms in collection
-        For indexj As Integer = 1 To mArray.Length
+        For indexj As Integer = 1 To waveformNames.Length
 
             Dim real(nop - 1) As Double
             Dim imag(nop - 1) As Double
             ' The layout assumed is one leading block of nop values, then a real block and an
             ' imaginary block for each parameter of the catalog. With nop = 201, the first parameter
             ' reads real from 201 and imag from 402, and the second from 603 and 804.
-            Dim block As Integer = System.Array.IndexOf(traceList, pArray(indexj - 1))
+            Dim block As Integer = System.Array.IndexOf(traceList, parameterNames(indexj - 1))
             If block < 0 Then Return VNAErrors.MeasurementNameNotFoundOnVNA
             System.Array.Copy(readArray, nop * (block * 2 + 1), real, 0, nop)
             System.Array.Copy(readArray, nop * (block * 2 + 2), imag, 0, nop)
             ' Converted to GHz: 1e9..3e9 Hz with 201 points gives start 1.0 and step 0.01.
             Dim deltaF As Double = (StopFrequency - StartFrequency) / (nop - 1)
             sParameters.Add(New Waveform(New XData("GHz", StartFrequency / 1.0E+09, deltaF / 1.0E+09), _
-        New YData(mArray(indexj - 1), "Real", real, "Imag", imag)))
+        New YData(waveformNames(indexj - 1), "Real", real, "Imag", imag)))
         Next
 
         Return VNAErrors.NoError
@@ -710,7 +710,7 @@ Public Class N5230
         Dim userContinue As Boolean = False
         Dim firstHalfPortArray(3) As String
         Dim calibrationSteps As Object
-        Dim extensionCalArray As Integer()
+        Dim orientations As Integer()
 
         ' Ensure well formed cal file name
         fileName = fileName.TrimEnd(".")
@@ -780,7 +780,7 @@ Public Class N5230
             Write("SENS:CORR:COLL:GUID:CKIT:PORT4 '" & calibrationName(1) & " ECal'")
 
             ' Rev T. firmware problem does not support thru between 1,2,3,4 properly so this must be selected
-            extensionCalArray = {0, 0, 0, 0}
+            orientations = {0, 0, 0, 0}
 
             ' The thru pairs 1-2, 1-3 and 1-4 are sent whatever portsToCalibrate contains.
             Write("SENS:CORR:COLL:GUID:THRU:PORTS 1,2,1,3,1,4")
@@ -796,12 +796,12 @@ Public Class N5230
 ' check; there is no retry limit.
 RetryStep:
                 ' Get the needed step instruction
-                Dim message2thought As String = ""
-                message2thought = QueryString("sens:corr:coll:guid:desc? " & i)
+                Dim stepDescription As String = ""
+                stepDescription = QueryString("sens:corr:coll:guid:desc? " & i)
                 Dim isOK As MsgBoxResult
                 ' A modal OK/Cancel box; its title reads, for example, "E Calibration Step 2 of
                 ' 4".
-                isOK = MsgBox(message2thought, MsgBoxStyle.OkCancel, "E Calibration Step " & i & " of " & calibrationSteps)
+                isOK = MsgBox(stepDescription, MsgBoxStyle.OkCancel, "E Calibration Step " & i & " of " & calibrationSteps)
 
                 If isOK = vbCancel Then
                     ' Cancel returns at once without sending the guided-calibration abort;
@@ -816,9 +816,9 @@ RetryStep:
                     ' turn, so any step count runs through once) must report a nonzero orientation
                     ' before the step is measured. A zero reply restarts the step from its prompt,
                     ' and a thrown exception does the same after a 100 ms pause.
-                    extensionCalArray(0) = QueryString("SENS:CORR:CKIT:ECAL:ORI? " & portsToCalibrate(0))
-                    extensionCalArray(i Mod portsToCalibrate.Length) = QueryString("SENS:CORR:CKIT:ECAL:ORI? " & portsToCalibrate(i Mod portsToCalibrate.Length))
-                    If (extensionCalArray(0) = 0) Or (extensionCalArray(i Mod portsToCalibrate.Length) = 0) Then
+                    orientations(0) = QueryString("SENS:CORR:CKIT:ECAL:ORI? " & portsToCalibrate(0))
+                    orientations(i Mod portsToCalibrate.Length) = QueryString("SENS:CORR:CKIT:ECAL:ORI? " & portsToCalibrate(i Mod portsToCalibrate.Length))
+                    If (orientations(0) = 0) Or (orientations(i Mod portsToCalibrate.Length) = 0) Then
                         GoTo RetryStep
                     End If
 
@@ -848,9 +848,9 @@ RetryStep:
             ' by reading the GUID catalog and deleting the GUID at the same index as the matched
             ' name. This assumes both catalogs list sets in the same order.
             Write("SENS:CORR:COLL:GUID:SAVE 1")
-            Dim extensionCals() As String = QueryString("SENS:CORR:CSET:CAT? NAME").Replace("""", "").Trim.Split(","c)
-            For i = 0 To extensionCals.Length - 1
-                If extensionCals(i) = fileName Then
+            Dim calSetNames() As String = QueryString("SENS:CORR:CSET:CAT? NAME").Replace("""", "").Trim.Split(","c)
+            For i = 0 To calSetNames.Length - 1
+                If calSetNames(i) = fileName Then
                     Write("SENS:CORR:CSET:CAT? GUID")
                     Dim tempArray2() As String = ReadString.Split(","c)
                     Write("SENS:CORR:CSET:DEL '" & tempArray2(i) & "'")
