@@ -669,8 +669,7 @@ Public Class N5230
     End Function
     Public Function ReadFileCatalog(ByVal VNADirectory As String) As String()
         ' The reply is split on commas as received, with no quote removal or trimming.
-        Dim cal() As String = QueryString("MMEM:CAT? '" & VNADirectory & "'").Split(","c)
-        Return cal
+        Return QueryString("MMEM:CAT? '" & VNADirectory & "'").Split(","c)
     End Function
     Public Function ReadTraceCatalog() As String()
 
@@ -961,20 +960,16 @@ RetryStep:
     End Property
     Public ReadOnly Property SelectedTraceXData() As Double()
         Get
-            Dim xdata() As Double
             ' This getter does not set FORM:DATA itself, so the R4 read relies on an earlier
             ' REAL,32 setting, such as the one GetTraceData or GetSParameters leaves in place.
-            xdata = QueryBinary("CALC:X?", IEEEBinaryType.BinaryType_R4)
-            Return xdata
+            Return QueryBinary("CALC:X?", IEEEBinaryType.BinaryType_R4)
         End Get
     End Property
     Public ReadOnly Property SelectedTraceYData() As Double()
         Get
-            Dim ydata() As Double
             ' Reads formatted FDATA for channel 1's selected measurement, rather than the SDATA
             ' that GetTraceData uses.
-            ydata = QueryBinary("CALC1:DATA? FDATA", IEEEBinaryType.BinaryType_R4)
-            Return ydata
+            Return QueryBinary("CALC1:DATA? FDATA", IEEEBinaryType.BinaryType_R4)
         End Get
     End Property
     Public Property IFBandwidth() As Integer Implements IAgilentVNA.IFBandwidth
