@@ -170,9 +170,9 @@ Public Class N5230
     ''' </summary>
     Public Function AddTrace(ByVal singleTrace As Trace) As VNAErrors Implements IAgilentVNA.AddTrace
 
-        ' Chr(34) is the double quote, so measurement names in this method are sent double-quoted,
+        ' quotes holds the double quote, so measurement names in this method are sent double-quoted,
         ' while SelectTrace and the transform commands use single quotes.
-        Dim quotes As String = Chr(34)
+        Dim quotes As String = ControlChars.Quote
         Dim traceCatalog() As String = ReadTraceCatalog()
         Dim catalogPosition, window As Integer
 
