@@ -408,13 +408,13 @@ Public Class N522X
 
         ' The catalog reply has its double quotes removed and is trimmed and split on commas, so a
         ' reply of "CalA,CalB" becomes {CalA, CalB}. The match is exact and case-sensitive.
-        Dim CalibrationCatalog As String() = QueryString("SENS:CORR:CSET:CAT? NAME").Replace(Chr(34), "").Trim.Split(",")
+        Dim CalibrationCatalog As String() = QueryString("SENS:CORR:CSET:CAT? NAME").Replace(ControlChars.Quote, "").Trim.Split(",")
 
         'Search for calibration to be loaded on VNA
         For i = 0 To CalibrationCatalog.Length - 1
             If CalibrationCatalog(i) = calibrationName Then
                 ' Activates the named set with a second argument of 1.
-                Write("SENS:CORR:CSET:ACT " & Chr(34) & calibrationName & Chr(34) & ",1")
+                Write("SENS:CORR:CSET:ACT " & ControlChars.Quote & calibrationName & ControlChars.Quote & ",1")
                 Return VNAErrors.NoError
             End If
         Next
@@ -679,10 +679,10 @@ Public Class N522X
         Dim catalog As String()
 
         'Trim ' character from response for edge case-(no traces defined)
-        catalog = QueryString("CALC:PAR:CAT?").Trim().Trim(Chr(34)).Trim("'").Split(","c)
+        catalog = QueryString("CALC:PAR:CAT?").Trim().Trim(ControlChars.Quote).Trim("'").Split(","c)
 
         For n As Integer = 0 To catalog.Length - 1
-            If catalog(n).Trim(Chr(34)) = singleTrace.MeasurementName Then
+            If catalog(n).Trim(ControlChars.Quote) = singleTrace.MeasurementName Then
                 Write("CALC:PAR:SEL '" + singleTrace.MeasurementName + "'")
                 Return VNAErrors.NoError
             End If
@@ -1070,9 +1070,9 @@ Public Class N522X
         ' Keeps only the first line of the extended catalog reply, strips double quotes and splits
         ' on commas. It then joins neighbouring pairs, so "Tr1,S11,Tr2,S21" gives {"Tr1,S11",
         ' "Tr2,S21"}. A reply containing NO CATALOG returns the single item NO CATALOG.
-        VNATraceCatalogString = QueryString("CALC:PAR:CAT:EXT?").Trim(Chr(34)).Split(Chr(10))
+        VNATraceCatalogString = QueryString("CALC:PAR:CAT:EXT?").Trim(ControlChars.Quote).Split(ControlChars.Lf)
 
-        Dim tempArray As String() = VNATraceCatalogString(0).Trim(Chr(34)).Split(",")
+        Dim tempArray As String() = VNATraceCatalogString(0).Trim(ControlChars.Quote).Split(",")
         Dim tempArrayCatalog(CInt(Math.Round((tempArray.Length / 2))) - 1) As String
         Dim j As Integer = 0
 
@@ -1116,7 +1116,7 @@ Public Class N522X
             ' The module information query must give at least ten comma-separated fields,
             ' otherwise ECalErrorECalNotConnected is returned. The port count is the number of
             ' space-separated words after the colon in the third field.
-            Dim eCalGuidOutput = QueryString("SENS:CORR:COLL:CKIT:INF? ECAL1").Trim(Chr(34)).Split(",")
+            Dim eCalGuidOutput = QueryString("SENS:CORR:COLL:CKIT:INF? ECAL1").Trim(ControlChars.Quote).Split(",")
             Dim eCalPortArray As String() = New String(3) {}
             Dim eCalPortNums As Integer
             Dim eCalOutputName As String()
@@ -1223,7 +1223,7 @@ RepeatStep:
             ' After saving, an existing set with the same name is found by its position in the
             ' name catalog. The GUID at that same position in the GUID catalog is deleted before
             ' the new set is renamed.
-            Dim calibrationCatalog As String() = QueryString("SENS:CORR:CSET:CAT? NAME").Replace(Chr(34), "").Trim().Split(",")
+            Dim calibrationCatalog As String() = QueryString("SENS:CORR:CSET:CAT? NAME").Replace(ControlChars.Quote, "").Trim().Split(",")
 
             For i = 0 To calibrationCatalog.Length - 1
                 If calibrationCatalog(i) = fileName Then
