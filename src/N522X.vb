@@ -488,11 +488,11 @@ Public Class N522X
         ' Check that we have a measurement name
         Dim m As Integer
         Dim vnaWin As Integer
-        Dim strApostrophe As String
+        Dim quote As String
         Dim VNATraceCatalog As String()
         ' Holds a double-quote character, used to wrap measurement names in the SCPI commands
         ' below.
-        strApostrophe = """"
+        quote = """"
 
         ' Check measurement names that are already on the VNA
         VNATraceCatalog = ReadTraceCatalog()
@@ -513,8 +513,8 @@ Public Class N522X
 
         ' Define the trace on the VNA
         If Regex.IsMatch(singleTrace.Parameter, "^[sS]{1}[1-9]{2}$|^[sS]{1}[1-9]{1}_[1-9]{1}$|^[sS]{1}1[0-6]{1}_[1-9]{1}$|^[sS]{1}[1-9]{1}_1[1-6]$|^[sS]{1}1[0-6]{1}_1[0-6]{1}$") Then
-            Write("CALC:PAR:DEF:EXT " & strApostrophe & singleTrace.MeasurementName & strApostrophe & "," & singleTrace.Parameter)
-            Write("CALC:PAR:SEL " & strApostrophe & singleTrace.MeasurementName & strApostrophe)
+            Write("CALC:PAR:DEF:EXT " & quote & singleTrace.MeasurementName & quote & "," & singleTrace.Parameter)
+            Write("CALC:PAR:SEL " & quote & singleTrace.MeasurementName & quote)
         Else
             ' A balanced parameter is defined in two steps: a measurement is first created on the
             ' plain DummyTrace parameter, then balanced measurement is turned on for it and the
@@ -526,8 +526,8 @@ Public Class N522X
                     ' balanced-balanced device.
                     If Regex.IsMatch(singleTrace.Parameter, "^[sS][cCdD]{2}[12]{2}$") Then
                         If Regex.IsMatch(singleTrace.DummyTrace, "^[sS]{1}[1-9]{2}$|^[sS]{1}[1-9]{1}_[1-9]{1}$|^[sS]{1}1[0-6]{1}_[1-9]{1}$|^[sS]{1}[1-9]{1}_1[1-6]$|^[sS]{1}1[0-6]{1}_1[0-6]{1}$") Then
-                            Write("CALC:PAR:DEF:EXT " & strApostrophe & singleTrace.MeasurementName & strApostrophe & "," & singleTrace.DummyTrace)
-                            Write("CALC:PAR:SEL " & strApostrophe & singleTrace.MeasurementName & strApostrophe)
+                            Write("CALC:PAR:DEF:EXT " & quote & singleTrace.MeasurementName & quote & "," & singleTrace.DummyTrace)
+                            Write("CALC:PAR:SEL " & quote & singleTrace.MeasurementName & quote)
                             Write("CALC:FSIM:BAL:PAR:STATe ON")
                             Write("CALC:FSIM:BAL:PAR:BBAL:DEF " & singleTrace.Parameter)
                         Else
@@ -541,8 +541,8 @@ Public Class N522X
                     ' for the single-ended-balanced device.
                     If Regex.IsMatch(singleTrace.Parameter, "^[sS]{3}11$|^[sS]{2}[cCdD]{1}12$|^[sS]{1}[dDcC]{1}[Ss]{1}21$|^[sS]{1}[cCdD]{2}22$") Then
                         If Regex.IsMatch(singleTrace.DummyTrace, "^[sS]{1}[1-9]{2}$|^[sS]{1}[1-9]{1}_[1-9]{1}$|^[sS]{1}1[0-6]{1}_[1-9]{1}$|^[sS]{1}[1-9]{1}_1[1-6]$|^[sS]{1}1[0-6]{1}_1[0-6]{1}$") Then
-                            Write("CALC:PAR:DEF:EXT " & strApostrophe & singleTrace.MeasurementName & strApostrophe & "," & singleTrace.DummyTrace)
-                            Write("CALC:PAR:SEL " & strApostrophe & singleTrace.MeasurementName & strApostrophe)
+                            Write("CALC:PAR:DEF:EXT " & quote & singleTrace.MeasurementName & quote & "," & singleTrace.DummyTrace)
+                            Write("CALC:PAR:SEL " & quote & singleTrace.MeasurementName & quote)
                             Write("CALC:FSIM:BAL:PAR:STATe ON")
                             Write("CALC:FSIM:BAL:PAR:SBAL:DEF " & singleTrace.Parameter)
                         Else
@@ -556,8 +556,8 @@ Public Class N522X
                     ' single-ended ports and one balanced port.
                     If Regex.IsMatch(singleTrace.Parameter, "^[sS]{3}[12]{2}$|^[Ss]{2}[dDcC]{1}[12]{1}3$|^[Ss]{1}[dDcC]{1}[sS]{1}3[12]{1}$|^[Ss]{1}[cCdD]{2}33$") Then
                         If Regex.IsMatch(singleTrace.DummyTrace, "^[sS]{1}[1-9]{2}$|^[sS]{1}[1-9]{1}_[1-9]{1}$|^[sS]{1}1[0-6]{1}_[1-9]{1}$|^[sS]{1}[1-9]{1}_1[1-6]$|^[sS]{1}1[0-6]{1}_1[0-6]{1}$") Then
-                            Write("CALC:PAR:DEF:EXT " & strApostrophe & singleTrace.MeasurementName & strApostrophe & "," & singleTrace.DummyTrace)
-                            Write("CALC:PAR:SEL " & strApostrophe & singleTrace.MeasurementName & strApostrophe)
+                            Write("CALC:PAR:DEF:EXT " & quote & singleTrace.MeasurementName & quote & "," & singleTrace.DummyTrace)
+                            Write("CALC:PAR:SEL " & quote & singleTrace.MeasurementName & quote)
                             Write("CALC:FSIM:BAL:PAR:STATe ON")
                             Write("CALC:FSIM:BAL:PAR:SSB:DEF " & singleTrace.Parameter)
                         Else
@@ -590,7 +590,7 @@ Public Class N522X
             If CInt(QueryString("DISP:WIND" & vnaWin & ":STAT?")) = 0 Then
                 Write("DISP:WIND" & vnaWin & ":STAT ON")
             End If
-            Write("DISP:WIND" & vnaWin & ":TRAC" & m & ":FEED " & strApostrophe & singleTrace.MeasurementName & strApostrophe)
+            Write("DISP:WIND" & vnaWin & ":TRAC" & m & ":FEED " & quote & singleTrace.MeasurementName & quote)
         End If
 
         ' Sets the format on the selected measurement, which is the one just defined.
@@ -601,24 +601,24 @@ Public Class N522X
 
             ' Find frequency span of trace
             Dim vnaPoints As Integer = NumberOfPoints
-            ' spanHz is the widest time range the sweep allows, (points − 1) / span in seconds.
+            ' ambiguityTime is the widest time range the sweep allows, (points − 1) / span in seconds.
             ' For example, 201 points over a 1 GHz span give 200 / 1e9 = 200 ns, so start and stop
             ' times are clamped to ±200 ns.
             Dim span As Double = QueryDouble("SENS:FREQ:SPAN?")
-            Dim spanHz As Double = (vnaPoints - 1) / span
+            Dim ambiguityTime As Double = (vnaPoints - 1) / span
             Dim traceStart As Double = singleTrace.DefineTransform.StartTime
             Dim traceStop As Double = singleTrace.DefineTransform.StopTime
 
-            ' Make sure we are within +/- spanHz in time
-            If traceStart < -spanHz Then
-                traceStart = -spanHz
-            ElseIf traceStart > spanHz Then
-                traceStart = spanHz
+            ' Make sure we are within +/- ambiguityTime in time
+            If traceStart < -ambiguityTime Then
+                traceStart = -ambiguityTime
+            ElseIf traceStart > ambiguityTime Then
+                traceStart = ambiguityTime
             End If
-            If traceStop < -spanHz Then
-                traceStop = -spanHz
-            ElseIf traceStop > spanHz Then
-                traceStop = spanHz
+            If traceStop < -ambiguityTime Then
+                traceStop = -ambiguityTime
+            ElseIf traceStop > ambiguityTime Then
+                traceStop = ambiguityTime
             End If
 
             ' Selects the measurement again before the transform commands, because they act on
@@ -657,7 +657,7 @@ Public Class N522X
             End Select
         ElseIf singleTrace.Equation <> "" Then
             Write("CALC:PAR:SEL '" & singleTrace.MeasurementName & "'")
-            Write("CALC:EQU:TEXT " & strApostrophe & singleTrace.Equation & strApostrophe)
+            Write("CALC:EQU:TEXT " & quote & singleTrace.Equation & quote)
             ' When the instrument reports the equation invalid, the equation is turned off and the
             ' error is returned, but the measurement stays defined.
             If CBool(QueryString("CALC:EQU:VAL?")) = True Then
@@ -763,13 +763,13 @@ Public Class N522X
     ''' reports NO CATALOG.
     ''' </summary>
     Public Sub TriggerSweep(numberOfSweeps As Integer) Implements IAgilentVNA.TriggerSweep
-        Dim traceName As String()
+        Dim traceCatalog As String()
         Dim monitorSweeps As Integer = 0
         Dim OSRB As Byte = 0
 
         ' If no trace present on screen leave subroutine
-        traceName = ReadTraceCatalog()
-        If traceName.Contains("NO CATALOG") Then Exit Sub
+        traceCatalog = ReadTraceCatalog()
+        If traceCatalog.Contains("NO CATALOG") Then Exit Sub
 
         ' If averaging is enabled, clear averages which will also trigger the next sweep
         Write("SENS:AVER:CLE")
@@ -787,16 +787,16 @@ Public Class N522X
         OSRB = CByte(QueryString("STAT:OPER:DEV?"))
 
         For i = 1 To numberOfSweeps
-            Dim OSRB_reset_flag As Boolean = False
+            Dim sweepDone As Boolean = False
             ' Each pass starts one single sweep, then polls the device operation register every 20
             ' ms. It waits for bit 4 (16) to be set, whatever other bits are set with it, and no
             ' time limit is applied.
             Write("SENS:SWE:MODE SING")
-            While OSRB_reset_flag = False
+            While sweepDone = False
                 System.Threading.Thread.Sleep(20)
                 'Wait for IFBW to clear before measurement complete
                 OSRB = CByte(QueryString("STAT:OPER:DEV?"))
-                If (OSRB And 16) = 16 Then OSRB_reset_flag = True
+                If (OSRB And 16) = 16 Then sweepDone = True
             End While
         Next
     End Sub
@@ -916,9 +916,9 @@ Public Class N522X
         End If
 
         ' Create and populate x-axis and y-axis values
-        Dim singlePoint As Integer = rawData.Length \ 2
+        Dim pointCount As Integer = rawData.Length \ 2
 
-        Dim frequencyNumber() As Double = New Double(singlePoint - 1) {}
+        Dim realData() As Double = New Double(pointCount - 1) {}
         Dim imagData() As Double = New Double(0) {}
         Dim complexData As Boolean = True
 
@@ -926,22 +926,22 @@ Public Class N522X
         If rawData(1) = 0.0 AndAlso rawData(rawData.Length - 1) = 0.0 Then
             complexData = False
         Else
-            imagData = New Double(singlePoint - 1) {}
+            imagData = New Double(pointCount - 1) {}
         End If
 
         ' Values come in real, imaginary pairs: index 2k is the real part of point k and index
         ' 2k+1 its imaginary part.
-        For i As Integer = 1 To frequencyNumber.Length
-            frequencyNumber(i - 1) = rawData((i * 2) - 2)
+        For i As Integer = 1 To realData.Length
+            realData(i - 1) = rawData((i * 2) - 2)
             If complexData Then imagData(i - 1) = rawData((i * 2) - 1)
         Next
 
         If complexData = True Then
             ' The series is named from saveName, a space and the measurement name, and uses the
             ' trace's x and y unit strings.
-            singleWaveform = New Waveform(New XData(singleTrace.xUnits, startFreq, freqStep), New YData(saveName & " " & singleTrace.MeasurementName, singleTrace.yPrimaryUnits, frequencyNumber, singleTrace.ySecondaryUnits, imagData))
+            singleWaveform = New Waveform(New XData(singleTrace.xUnits, startFreq, freqStep), New YData(saveName & " " & singleTrace.MeasurementName, singleTrace.yPrimaryUnits, realData, singleTrace.ySecondaryUnits, imagData))
         Else
-            singleWaveform = New Waveform(New XData(singleTrace.xUnits, startFreq, freqStep), New YData(saveName & " " & singleTrace.MeasurementName, singleTrace.yPrimaryUnits, frequencyNumber))
+            singleWaveform = New Waveform(New XData(singleTrace.xUnits, startFreq, freqStep), New YData(saveName & " " & singleTrace.MeasurementName, singleTrace.yPrimaryUnits, realData))
         End If
 
         Write("INITiate:CONTinuous ON")
@@ -981,18 +981,18 @@ Public Class N522X
 
         'Check whether error correction is on (there is S-params to grab)
         Dim bool_CorrectionON = CBool(QueryString("CALC:MEAS:CORR:STATe?"))
-        Dim tempStringTraceName As String
+        Dim command As String
 
         If bool_CorrectionON Then
         Else
             Write("CalC:Par:Del:All")
             For i As Integer = 1 To 4
                 For j As Integer = 1 To 4
-                    tempStringTraceName = "CALC:PAR:DEF" + " 'S_" + i.ToString + j.ToString + "', " + "S" + i.ToString + j.ToString
-                    Write(tempStringTraceName)
-                    Dim tempWindowNumber As Integer = (i * 4) + j - 4
-                    tempStringTraceName = "DISPlay:WINDow1:TRACe" + tempWindowNumber.ToString + ":FEED" + " 'S_" + i.ToString + j.ToString + "'"
-                    Write(tempStringTraceName)
+                    command = "CALC:PAR:DEF" + " 'S_" + i.ToString + j.ToString + "', " + "S" + i.ToString + j.ToString
+                    Write(command)
+                    Dim traceNumber As Integer = (i * 4) + j - 4
+                    command = "DISPlay:WINDow1:TRACe" + traceNumber.ToString + ":FEED" + " 'S_" + i.ToString + j.ToString + "'"
+                    Write(command)
                 Next
             Next
 
@@ -1020,18 +1020,18 @@ Public Class N522X
 
         If (rawData Is Nothing) Then Return VNAErrors.MeasurementNameNotFoundOnVNA
 
-        Dim portNumberString = ""
+        Dim parameterList = ""
         Dim traceString = ""
         ' Names are built as S<row>_<column> for every pair in portList, in row-major order, so
         ' {1,2} gives S1_1, S1_2, S2_1, S2_2.
         For i As Integer = 0 To portList.Length - 1
             For j As Integer = 0 To portList.Length - 1
-                portNumberString = portNumberString + "S" + portList(i).ToString + portList(j).ToString + ","
+                parameterList = parameterList + "S" + portList(i).ToString + portList(j).ToString + ","
                 traceString = traceString + "S" + portList(i).ToString + "_" + portList(j).ToString + ","
             Next
         Next
 
-        portNumberString = portNumberString.TrimEnd(",")
+        parameterList = parameterList.TrimEnd(",")
         traceString = traceString.TrimEnd(",")
 
         Dim individualFreqTraceName() As String = traceString.Split(",")
@@ -1116,7 +1116,7 @@ Public Class N522X
             ' The module information query must give at least ten comma-separated fields,
             ' otherwise ECalErrorECalNotConnected is returned. The port count is the number of
             ' space-separated words after the colon in the third field.
-            Dim eCalGuidOutput = QueryString("SENS:CORR:COLL:CKIT:INF? ECAL1").Trim(ControlChars.Quote).Split(",")
+            Dim eCalInfo = QueryString("SENS:CORR:COLL:CKIT:INF? ECAL1").Trim(ControlChars.Quote).Split(",")
             Dim eCalPortArray As String() = New String(3) {}
             Dim eCalPortNums As Integer
             Dim eCalOutputName As String()
@@ -1124,15 +1124,15 @@ Public Class N522X
 
             'Check that length of output from ECAL1 query exceeds min # of module parameters(10)
             ' ********************************************
-            If (eCalGuidOutput.Length >= 10) Then
+            If (eCalInfo.Length >= 10) Then
 
                 'Trim out the subdevice string and check the number of ports; depends on string format
-                eCalPortNums = eCalGuidOutput(2).Trim().Split(":")(1).Trim().Split(" ").Length
+                eCalPortNums = eCalInfo(2).Trim().Split(":")(1).Trim().Split(" ").Length
 
                 For k As Integer = 0 To eCalPortNums - 1
                     ' Each port's connector text is the part after the colon in the fields that
                     ' follow, starting at index 3.
-                    eCalOutputSubDevice = eCalGuidOutput(k + 3).Split(":")
+                    eCalOutputSubDevice = eCalInfo(k + 3).Split(":")
                     eCalPortArray(k) = eCalOutputSubDevice(1)
                 Next
 
@@ -1147,7 +1147,7 @@ Public Class N522X
             End If
 
             'Get the name of the ECal Module (has to match the name of the cal kit desired) and store it and the resulting CKIT string
-            eCalOutputName = eCalGuidOutput(0).Split(":")
+            eCalOutputName = eCalInfo(0).Split(":")
             eCalOutputName(1) = eCalOutputName(1).Trim()
 
             ' Setup ECalibration
