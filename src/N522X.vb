@@ -718,7 +718,6 @@ Public Class N522X
     ''' </summary>
     Public Function get_ID(ByRef ID_info As String()) As String
         ' Returns the manufacturer, model, serial number, and firmware revision of the VNA 
-        Dim VNAIDinfo As String()
         Dim VNA_information As String
 
 
@@ -729,8 +728,7 @@ Public Class N522X
 
 
         ' Place the sub-strings of VNA information into the respective variables in the VNA_information string                                            
-        VNAIDinfo = VNA_information.Split(",")
-        ID_info = VNAIDinfo
+        ID_info = VNA_information.Split(",")
 
         Return VNA_information
     End Function
@@ -1054,14 +1052,8 @@ Public Class N522X
     End Function
 
     Public Function ReadFileCatalog(VNADirectory As String) As String()
-        Dim fileCatalog As String
-        Dim fileCatalog_array As String()
-
         ' Returns the MMEM:CAT? reply split on commas, with no quote stripping or trimming.
-        fileCatalog = QueryString("MMEM:CAT? '" & VNADirectory & "'")
-        fileCatalog_array = fileCatalog.Split(","c)
-
-        Return fileCatalog_array
+        Return QueryString("MMEM:CAT? '" & VNADirectory & "'").Split(","c)
     End Function
 
     Public Function ReadTraceCatalog() As String()
