@@ -92,7 +92,7 @@ Public Class ZNA
     ''' </summary>
     Public Function LoadCalibration(calibrationName As String) As VNAErrors Implements IAgilentVNA.LoadCalibration
         'Remove potential invalid character at end of string
-        calibrationName = calibrationName.TrimEnd(CType(".", Char))
+        calibrationName = calibrationName.TrimEnd("."c)
         'Read in trace catalog from VNA
         Dim cal_names() As String = ReadTraceCatalog()
         ' When ReadTraceCatalog reports NO CATALOG, a placeholder S11 trace named CalibrationTrace
@@ -466,7 +466,7 @@ Public Class ZNA
         ' The reply is trimmed of spaces and outer quote characters and split on commas. Names and
         ' parameters alternate in it, and each field is compared after its own double quotes are
         ' stripped, so a name equal to any field, a parameter field included, counts as found.
-        Dim traces() As String = QueryString("CALC:PAR:CAT?").Trim.Trim(Chr(&H22)).Trim(Chr(&H27)).Split(CChar(","))
+        Dim traces() As String = QueryString("CALC:PAR:CAT?").Trim.Trim(Chr(&H22)).Trim(Chr(&H27)).Split(","c)
         For t As Integer = 0 To traces.Length - 1
             If traces(t).Trim(Chr(&H22)) = singleTrace.MeasurementName Then
                 ' Trace name is found select it to make focus of generic reading
@@ -497,7 +497,7 @@ Public Class ZNA
         Write("*IDN?")
         System.Threading.Thread.Sleep(3000)
         Dim info As String = ReadString()
-        ID_info = info.Split(CChar(","))
+        ID_info = info.Split(","c)
         Return info
     End Function
 
@@ -693,7 +693,7 @@ Public Class ZNA
         wfCalculation.delayms(10) : rData = QueryString("SENSe:BWIDth?")
         ' Both sides go through CInt, so a bandwidth the instrument rounds to another value
         ' returns IFBWSettingError.
-        If Not (CInt(rData) = CInt(IFBW)) Then Return VNA_SettingError.IFBWSettingError
+        If Not (CInt(rData) = IFBW) Then Return VNA_SettingError.IFBWSettingError
 
         ' Check Mapping  of Port 1 and Port 3
         Dim desiredPort13Mapping As String = "1,3"
@@ -811,7 +811,7 @@ exit_row:
             ' ASCII replies are split on commas, and each field is parsed with Double.TryParse
             ' under the current culture; the first field that fails returns
             ' AsciiToDoubleConversionFailed.
-            Dim tempData() As String = QueryString("CALCulate:Data:Trace? '" & singleTrace.MeasurementName & "', SDATa").Split(CType(",", Char))
+            Dim tempData() As String = QueryString("CALCulate:Data:Trace? '" & singleTrace.MeasurementName & "', SDATa").Split(","c)
             ReDim fData(tempData.Length - 1)
             For w As Integer = 0 To tempData.Length - 1
                 If Not Double.TryParse(tempData(w), fData(w)) Then Write("INITiate:CONTinuous ON") : Return VNAErrors.AsciiToDoubleConversionFailed
@@ -973,7 +973,7 @@ exit_row:
         ' The directory is wrapped in single quotes, and the raw reply is split on commas with no
         ' trimming or quote removal.
         Dim calibrationCatalog As String = QueryString("MMEM:CAT? '" & VNADirectory & "'")
-        Return calibrationCatalog.Split(CChar(","))
+        Return calibrationCatalog.Split(","c)
     End Function
 
     ''' <summary>
@@ -982,11 +982,11 @@ exit_row:
     ''' <returns></returns>
     Public Function ReadTraceCatalog() As String()
         ' Get the CATOLOG of the CHANNELS
-        Dim cList() As String = QueryString("CALC:PAR:CAT:EXT?").Trim(Chr(&H22)).Split(CType(vbLf, Char))
+        Dim cList() As String = QueryString("CALC:PAR:CAT:EXT?").Trim(Chr(&H22)).Split(ControlChars.Lf)
         ' Only the first line of the reply is used. It is split on commas and adjacent fields are
         ' paired, so "Trc1,S11,Trc2,S21" becomes {"Trc1,S11", "Trc2,S21"}, the entry form other
         ' methods search with Contains.
-        Dim calList() As String = cList(0).Trim(Chr(&H22)).Split(CType(",", Char))
+        Dim calList() As String = cList(0).Trim(Chr(&H22)).Split(","c)
         Dim calName(CInt(calList.Length / 2) - 1) As String
         Dim groupIndex As Integer = 0
 
@@ -1012,7 +1012,7 @@ exit_row:
     ''' <returns></returns>
     Public Function RunECalibration(folderPath As String, fileName As String, portsToCalibrate() As Integer) As VNAErrors
         'Remove potential invalid character at end of string
-        fileName = fileName.TrimEnd(CType(".", Char))
+        fileName = fileName.TrimEnd("."c)
 
         ' After trailing dots are removed, the name must start with a word character and be at
         ' most 255 characters long; only the start is tested, so later characters are not
@@ -1027,7 +1027,7 @@ exit_row:
         Do Until eCal_Completed <> 0
             Write("CALC:PAR:SEL 'CH1_S11_1'")
             'Obtain just the Ecal IDs form of the ports, not the String like "C2000013 ECal1:P1's
-            Dim sUserPortName() As String = QueryString("SENS:CORR:COLL:CKIT:INF? ECAL1").Trim(Chr(&H22)).Split(CType(",", Char))
+            Dim sUserPortName() As String = QueryString("SENS:CORR:COLL:CKIT:INF? ECAL1").Trim(Chr(&H22)).Split(","c)
 
             ' =============== Checking for Port1~4 have the ECAL Module or Not
             '                 And check the VNA Tested Ports of the connected ECAL Module
@@ -1038,13 +1038,13 @@ exit_row:
             ' Obtain the VNA Port ID from the Find the Connected ECal 
             If sUserPortName.Length >= 10 Then
                 ' Obtain  The Listed VNA PORT ID
-                Dim ports As Integer = sUserPortName(2).Trim.Split(CType(":", Char))(1).Trim.Split(CType(" ", Char)).Length
+                Dim ports As Integer = sUserPortName(2).Trim.Split(":"c)(1).Trim.Split(" "c).Length
                 ' The ECal information reply must have at least 10 comma fields, or
                 ' ECalErrorECalNotConnected is returned. Field 2, after its colon, is a
                 ' space-separated list whose length gives the module's port count. Fields 3 onward
                 ' give each module port's identifier after its colon.
                 For ik As Integer = 0 To ports - 1
-                    Dim idents() As String = sUserPortName(ik + 3).Split(CType(":", Char))
+                    Dim idents() As String = sUserPortName(ik + 3).Split(":"c)
                     sNumECalModule(ik) = idents(1)
                 Next
 
@@ -1062,7 +1062,7 @@ exit_row:
             End If
 
             ' Setting up the E-Cal Cal_Kit
-            sECal = sUserPortName(0).Split(CType(":", Char))
+            sECal = sUserPortName(0).Split(":"c)
             ' Field 0, after its colon and trimmed, is the kit name; every VNA port is assigned
             ' "<name> ECal" as its calibration kit.
             sECal(1) = sECal(1).Trim
@@ -1161,7 +1161,7 @@ Connect_Again:
             Write("SENS:CORR:COLL:GUID:SAVE 1")
 
             ' Try loading the specified calibration name
-            Dim attemptedCalName() As String = QueryString("SENS:CORR:CSET:CAT? NAME").Replace("""", "").Trim.Split(CChar(","))
+            Dim attemptedCalName() As String = QueryString("SENS:CORR:CSET:CAT? NAME").Replace("""", "").Trim.Split(","c)
             ' If a calibration set already carries fileName, the GUID catalog is read and the
             ' entry at the same index is deleted before the new set takes the name. This relies on
             ' the GUID and NAME catalogs listing sets in the same order.
@@ -1194,7 +1194,7 @@ Connect_Again:
         calCats = QueryString("SENS:CORR:CSET:CAT? Name")
         ' Unlike LoadCalibration, the reply is split on commas without removing quotes or spaces,
         ' so any quotes or spaces stay in the returned names.
-        Return calCats.Split(CType(",", Char))
+        Return calCats.Split(","c)
     End Function
 
 #End Region
