@@ -228,9 +228,9 @@ Public Class ZNA
     ''' <param name="singleTrace">Measurement to add</param>
     Public Function AddTrace(singleTrace As Trace) As VNAErrors Implements IAgilentVNA.AddTrace
         Dim strName As String
-        ' strName holds the double-quote character (Chr(&H22)) that wraps measurement names in the
+        ' strName holds the double-quote character that wraps measurement names in the
         ' CALC:PAR and DISP commands below.
-        strName = Chr(&H22)
+        strName = ControlChars.Quote
 
         Dim trace_names() As String = ReadTraceCatalog()
         For b As Integer = 0 To trace_names.Length - 1
@@ -466,9 +466,9 @@ Public Class ZNA
         ' The reply is trimmed of spaces and outer quote characters and split on commas. Names and
         ' parameters alternate in it, and each field is compared after its own double quotes are
         ' stripped, so a name equal to any field, a parameter field included, counts as found.
-        Dim traces() As String = QueryString("CALC:PAR:CAT?").Trim.Trim(Chr(&H22)).Trim(Chr(&H27)).Split(","c)
+        Dim traces() As String = QueryString("CALC:PAR:CAT?").Trim.Trim(ControlChars.Quote).Trim("'"c).Split(","c)
         For t As Integer = 0 To traces.Length - 1
-            If traces(t).Trim(Chr(&H22)) = singleTrace.MeasurementName Then
+            If traces(t).Trim(ControlChars.Quote) = singleTrace.MeasurementName Then
                 ' Trace name is found select it to make focus of generic reading
                 Write("CALC:PAR:SEL '" & singleTrace.MeasurementName & "'")
                 ' The first matching field selects the trace and ends the search.
@@ -982,11 +982,11 @@ exit_row:
     ''' <returns></returns>
     Public Function ReadTraceCatalog() As String()
         ' Get the CATOLOG of the CHANNELS
-        Dim cList() As String = QueryString("CALC:PAR:CAT:EXT?").Trim(Chr(&H22)).Split(ControlChars.Lf)
+        Dim cList() As String = QueryString("CALC:PAR:CAT:EXT?").Trim(ControlChars.Quote).Split(ControlChars.Lf)
         ' Only the first line of the reply is used. It is split on commas and adjacent fields are
         ' paired, so "Trc1,S11,Trc2,S21" becomes {"Trc1,S11", "Trc2,S21"}, the entry form other
         ' methods search with Contains.
-        Dim calList() As String = cList(0).Trim(Chr(&H22)).Split(","c)
+        Dim calList() As String = cList(0).Trim(ControlChars.Quote).Split(","c)
         Dim calName(CInt(calList.Length / 2) - 1) As String
         Dim groupIndex As Integer = 0
 
@@ -1027,7 +1027,7 @@ exit_row:
         Do Until eCal_Completed <> 0
             Write("CALC:PAR:SEL 'CH1_S11_1'")
             'Obtain just the Ecal IDs form of the ports, not the String like "C2000013 ECal1:P1's
-            Dim sUserPortName() As String = QueryString("SENS:CORR:COLL:CKIT:INF? ECAL1").Trim(Chr(&H22)).Split(","c)
+            Dim sUserPortName() As String = QueryString("SENS:CORR:COLL:CKIT:INF? ECAL1").Trim(ControlChars.Quote).Split(","c)
 
             ' =============== Checking for Port1~4 have the ECAL Module or Not
             '                 And check the VNA Tested Ports of the connected ECAL Module
