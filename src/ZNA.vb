@@ -352,7 +352,7 @@ Public Class ZNA
             SelectedTraceDisplayFormat = singleTrace.DisplayFormat
 
             ' Check if this is a Global transform on
-            If singleTrace.DefineTransform.Stimulus <> -1 Then
+            If singleTrace.DefineTransform.Stimulus <> StimulusType.None Then
                 ' A Stimulus of -1 means no transform; any other value turns the time-domain
                 ' transform on. The time limit is (points - 1) / span: 201 points over a 10 GHz
                 ' span give 200 / 1e10 = 20 ns, and both start and stop times are clamped into -20
@@ -403,9 +403,9 @@ Public Class ZNA
                 Write("CALC:TRAN:TIME:STIM STEP") ' Puts DUT in STEP Mode
                 ' The marker unit follows DistanceUnit: 1 for feet, 2 for inch, anything else metres.
                 Select Case singleTrace.DefineTransform.DistanceUnit
-                    Case 1
+                    Case MeasurementUnit.Feet
                         Write("CALC:TRAN:TIME:MARK:UNIT FEET")
-                    Case 2
+                    Case MeasurementUnit.Inches
                         Write("CALC:TRAN:TIME:MARK:UNIT INCH")
                     Case Else
                         Write("CALC:TRAN:TIME:MARK:UNIT METR")
@@ -805,7 +805,7 @@ exit_row:
         Dim retValue As VNAErrors = SelectTrace(singleTrace)
         ' Any non-zero SelectTrace result, such as MeasurementNameNotFoundOnVNA, is returned
         ' unchanged before any data are read.
-        If retValue <> 0 Then Write("INITiate:CONTinuous ON") : Return retValue
+        If retValue <> VNAErrors.NoError Then Write("INITiate:CONTinuous ON") : Return retValue
         Dim fData() As Double = New Double() {}
         If transfer = TransferFormat.ASCII Then
             ' ASCII replies are split on commas, and each field is parsed with Double.TryParse
@@ -1022,9 +1022,9 @@ exit_row:
 
         Dim eCal_Completed As Boolean = False
 
-        ' Boolean True converts to -1, so once eCal_Completed is set below, the Do Until test is
-        ' met and the body runs once. Every failure path returns from inside the loop.
-        Do Until eCal_Completed <> 0
+        ' Once eCal_Completed is set below, the Do Until test is met and the body runs once.
+        ' Every failure path returns from inside the loop.
+        Do Until eCal_Completed
             Write("CALC:PAR:SEL 'CH1_S11_1'")
             'Obtain just the Ecal IDs form of the ports, not the String like "C2000013 ECal1:P1's
             Dim sUserPortName() As String = QueryString("SENS:CORR:COLL:CKIT:INF? ECAL1").Trim(ControlChars.Quote).Split(","c)
