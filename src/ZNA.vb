@@ -418,8 +418,7 @@ Public Class ZNA
                 ' InvalidEquationString while the trace stays defined.
                 Write("CALC:PAR:SEL '" & singleTrace.MeasurementName & "'")
                 Write("CALC:EQU:TEXT " & strName & singleTrace.Equation & strName)
-                Dim status As Boolean = CBool(QueryString("CALC:EQU:VAL?"))
-                If status Then
+                If CBool(QueryString("CALC:EQU:VAL?")) Then
                     Write("CALC:EQU:STAT 1")
                 Else
                     Write("CALC:EQU:STAT 0")
@@ -643,7 +642,7 @@ Public Class ZNA
         'Wait for current sweep to complete
         Write("INITiate:CONTinuous OFF")
         Write("INITiate:IMMediate")
-        Dim str_opc As String = QueryString("*OPC?")
+        QueryString("*OPC?")
         System.Threading.Thread.Sleep(1000)
         Write("INITiate:CONTinuous ON")
         Return VNAErrors.NoError
@@ -798,7 +797,7 @@ exit_row:
         ' it to finish, so the data read below come from a completed sweep. Continuous sweeping is
         ' restarted at the end, and before the early returns below.
         Write("INITiate:IMMediate")
-        Dim str_opc As String = QueryString("*OPC?")
+        QueryString("*OPC?")
         System.Threading.Thread.Sleep(1000)
 
         'Select the trace for query
@@ -867,7 +866,6 @@ exit_row:
     End Function
 
     Public Function GetSParameters(portList() As Integer, ByRef sParameters As WaveformCollection, Optional transfer As TransferFormat = TransferFormat.Real32) As VNAErrors Implements IAgilentVNA.GetSParameters
-        Dim readBinaryType As IEEEBinaryType = IEEEBinaryType.BinaryType_R4
         ' sParameters must already exist, since it is cleared before anything is read; on an early
         ' return it stays empty.
         sParameters.Clear()
@@ -889,7 +887,7 @@ exit_row:
         Write("INITiate:CONTinuous OFF")
         ' The same single-sweep wait as in GetTraceData is used.
         Write("INITiate:IMMediate")
-        Dim str_opc As String = QueryString("*OPC?")
+        QueryString("*OPC?")
         System.Threading.Thread.Sleep(1000)
 
         Dim Wdata() As Double = New Double() {}
@@ -972,8 +970,7 @@ exit_row:
     Public Function ReadFileCatalog(VNADirectory As String) As String()
         ' The directory is wrapped in single quotes, and the raw reply is split on commas with no
         ' trimming or quote removal.
-        Dim calibrationCatalog As String = QueryString("MMEM:CAT? '" & VNADirectory & "'")
-        Return calibrationCatalog.Split(","c)
+        Return QueryString("MMEM:CAT? '" & VNADirectory & "'").Split(","c)
     End Function
 
     ''' <summary>
@@ -1190,11 +1187,9 @@ Connect_Again:
     End Sub
 
     Public Function ReadCalibrationCatalog() As String()
-        Dim calCats As String
-        calCats = QueryString("SENS:CORR:CSET:CAT? Name")
         ' Unlike LoadCalibration, the reply is split on commas without removing quotes or spaces,
         ' so any quotes or spaces stay in the returned names.
-        Return calCats.Split(","c)
+        Return QueryString("SENS:CORR:CSET:CAT? Name").Split(","c)
     End Function
 
 #End Region
@@ -1220,10 +1215,9 @@ Connect_Again:
         Get
             ' NOTE:  WE will need to change this if the 
             ' instrument id string is changed/lengthened
-            Dim idString() As String = VNAIdentification.Split(","c)
             ' Returns the fourth comma field of the *IDN? reply; a reply with fewer than four
             ' fields throws IndexOutOfRangeException.
-            Return idString(3)
+            Return VNAIdentification.Split(","c)(3)
         End Get
     End Property
 
@@ -1527,8 +1521,7 @@ Connect_Again:
 
     ' Public Methods - ILNSweep Package
     Public Overrides Function QueryList(command As String, Optional separator As String = ",") As Double() Implements IAgilentVNA.QueryList
-        Dim x() As Double = MyBase.QueryList(command, separator)
-        Return x
+        Return MyBase.QueryList(command, separator)
     End Function
 
     Public WriteOnly Property EnableDisplay As Boolean
