@@ -902,20 +902,20 @@ exit_row:
         ' MeasurementNameNotFoundOnVNA.
         If Wdata Is Nothing Then Return VNAErrors.MeasurementNameNotFoundOnVNA
 
-        Dim BergName As String = ""
-        Dim BergNameRaw As String = ""
+        Dim catalogNames As String = ""
+        Dim waveformNames As String = ""
         ' Names are built row by row over portList, so {1,2} yields S1_1, S1_2, S2_1, S2_2. Each
         ' name takes the block of its parameter at that parameter's place in the catalog.
         For row As Integer = 0 To portList.Length - 1
             For col As Integer = 0 To portList.Length - 1
-                BergName = BergName & "S" & portList(row) & portList(col) & ","
-                BergNameRaw = BergNameRaw & "S" & portList(row) & "_" & portList(col) & ","
+                catalogNames = catalogNames & "S" & portList(row) & portList(col) & ","
+                waveformNames = waveformNames & "S" & portList(row) & "_" & portList(col) & ","
             Next
         Next
-        BergName = BergName.TrimEnd(","c)
-        BergNameRaw = BergNameRaw.TrimEnd(","c)
-        Dim SParamList() As String = BergNameRaw.Split(","c)
-        Dim BergNameList() As String = BergName.Split(","c)
+        catalogNames = catalogNames.TrimEnd(","c)
+        waveformNames = waveformNames.TrimEnd(","c)
+        Dim SParamList() As String = waveformNames.Split(","c)
+        Dim catalogNameList() As String = catalogNames.Split(","c)
 
         For n As Integer = 1 To SParamList.Length
 
@@ -929,21 +929,21 @@ exit_row:
             '  vIMD = {j1, j2, j3 ....}
 
             ' Get the starting Elem and ending Elem to parse
-            Dim block As Integer = Array.IndexOf(arrayOfSParameters, BergNameList(n - 1))
+            Dim block As Integer = Array.IndexOf(arrayOfSParameters, catalogNameList(n - 1))
             If block < 0 Then Return VNAErrors.MeasurementNameNotFoundOnVNA
             Dim sElem As Integer = block * 2 * XdataPoints
             ' Each parameter occupies 2N consecutive values, where N is the number of points. For
-            ' N = 3 and block 1: sElem = 6, eElem = 11 and NiSEelem = -3, so b = 6, 8, 10 give bb =
-            ' 0, 1, 2 and each pair at b is stored as point bb.
-            Dim NiSEelem As Integer = XdataPoints * block - sElem
+            ' N = 3 and block 1: sElem = 6, eElem = 11 and pointOffset = -3, so b = 6, 8, 10 give
+            ' point = 0, 1, 2 and each pair at b is stored as that point.
+            Dim pointOffset As Integer = XdataPoints * block - sElem
             Dim eElem As Integer = ((block + 1) * 2 * XdataPoints) - 1
 
             For b As Integer = sElem To eElem Step 2
-                Dim bb As Integer = CInt((b / 2)) + NiSEelem
+                Dim point As Integer = CInt((b / 2)) + pointOffset
 
                 ' Store the data to vD vIMD
-                Yr(bb) = Wdata(b)
-                Yi(bb) = Wdata(b + 1)
+                Yr(point) = Wdata(b)
+                Yi(point) = Wdata(b + 1)
             Next b
 
             ' Both frequencies are queried again for every parameter. The axis is in GHz, with
