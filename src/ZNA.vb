@@ -94,10 +94,10 @@ Public Class ZNA
         'Remove potential invalid character at end of string
         calibrationName = calibrationName.TrimEnd("."c)
         'Read in trace catalog from VNA
-        Dim cal_names() As String = ReadTraceCatalog()
+        Dim traceCatalog() As String = ReadTraceCatalog()
         ' When ReadTraceCatalog reports NO CATALOG, a placeholder S11 trace named CalibrationTrace
         ' is created and selected before any calibration set is activated.
-        If cal_names.Contains("NO CATALOG") Then
+        If traceCatalog.Contains("NO CATALOG") Then
             Dim calTrace As New Trace("S11", "CalibrationTrace", "Hz", "dB", "deg", DisplayFormat.LogMag, "S11", "", True, 1, 1, BalancedMode.BalancedBalanced)
             AddTrace(calTrace)
             SelectTrace(calTrace)
@@ -227,10 +227,10 @@ Public Class ZNA
     ''' </summary>
     ''' <param name="singleTrace">Measurement to add</param>
     Public Function AddTrace(singleTrace As Trace) As VNAErrors Implements IAgilentVNA.AddTrace
-        Dim strName As String
-        ' strName holds the double-quote character that wraps measurement names in the
+        Dim quote As String
+        ' quote holds the double-quote character that wraps measurement names in the
         ' CALC:PAR and DISP commands below.
-        strName = ControlChars.Quote
+        quote = ControlChars.Quote
 
         Dim trace_names() As String = ReadTraceCatalog()
         For b As Integer = 0 To trace_names.Length - 1
@@ -252,8 +252,8 @@ Public Class ZNA
                 ' Plain port syntax goes straight to CALC:PAR:DEF:EXT. The pattern accepts S plus
                 ' two digits 1-9, such as S21, and S<port>_<port> forms such as S3_4, S12_3 and
                 ' S14_16. The new trace is then selected so that later commands act on it.
-                Write("CALC:PAR:DEF:EXT " & strName & singleTrace.MeasurementName & strName & "," & singleTrace.Parameter)
-                Write("CALC:PAR:SEL " & strName & singleTrace.MeasurementName & strName)
+                Write("CALC:PAR:DEF:EXT " & quote & singleTrace.MeasurementName & quote & "," & singleTrace.Parameter)
+                Write("CALC:PAR:SEL " & quote & singleTrace.MeasurementName & quote)
             Else
                 ' Any other parameter is treated as a mixed-mode name and checked against the
                 ' topology in singleTrace.BalancedMode. Each branch defines the trace on the plain
@@ -268,8 +268,8 @@ Public Class ZNA
                          Then ' the parameter is a BalBal type
                             If System.Text.RegularExpressions.Regex.IsMatch(singleTrace.DummyTrace, "^[sS]{1}[1-9]{2}$|^[sS]{1}[1-9]{1}_[1-9]{1}$|^[sS]{1}1[0-6]{1}_[1-9]{1}$|^[sS]{1}[1-9]{1}_1[1-6]$|^[sS]{1}1[0-6]{1}_1[0-6]{1}$") _
                             Then ' Dummy trace must be something like S43
-                                Write("CALC:PAR:DEF:EXT " & strName & singleTrace.MeasurementName & strName & "," & singleTrace.DummyTrace)
-                                Write("CALC:PAR:SEL " & strName & singleTrace.MeasurementName & strName)
+                                Write("CALC:PAR:DEF:EXT " & quote & singleTrace.MeasurementName & quote & "," & singleTrace.DummyTrace)
+                                Write("CALC:PAR:SEL " & quote & singleTrace.MeasurementName & quote)
                                 Write("CALC:FSIM:BAL:PAR:STATe ON")
                                 Write("CALC:FSIM:BAL:PAR:BBAL:DEF " & singleTrace.Parameter)
                             Else
@@ -285,8 +285,8 @@ Public Class ZNA
                          Then ' the parameter is a SBAL type
                             If System.Text.RegularExpressions.Regex.IsMatch(singleTrace.DummyTrace, "^[sS]{1}[1-9]{2}$|^[sS]{1}[1-9]{1}_[1-9]{1}$|^[sS]{1}1[0-6]{1}_[1-9]{1}$|^[sS]{1}[1-9]{1}_1[1-6]$|^[sS]{1}1[0-6]{1}_1[0-6]{1}$") _
                             Then ' Dummy trace must be something like S43
-                                Write("CALC:PAR:DEF:EXT " & strName & singleTrace.MeasurementName & strName & "," & singleTrace.DummyTrace)
-                                Write("CALC:PAR:SEL " & strName & singleTrace.MeasurementName & strName)
+                                Write("CALC:PAR:DEF:EXT " & quote & singleTrace.MeasurementName & quote & "," & singleTrace.DummyTrace)
+                                Write("CALC:PAR:SEL " & quote & singleTrace.MeasurementName & quote)
                                 Write("CALC:FSIM:BAL:PAR:STATe ON")
                                 Write("CALC:FSIM:BAL:PAR:SBAL:DEF " & singleTrace.Parameter)
                             Else
@@ -303,8 +303,8 @@ Public Class ZNA
                          Then ' the parameter is a SSB type
                             If System.Text.RegularExpressions.Regex.IsMatch(singleTrace.DummyTrace, "^[sS]{1}[1-9]{2}$|^[sS]{1}[1-9]{1}_[1-9]{1}$|^[sS]{1}1[0-6]{1}_[1-9]{1}$|^[sS]{1}[1-9]{1}_1[1-6]$|^[sS]{1}1[0-6]{1}_1[0-6]{1}$") _
                             Then ' Dummy trace must be something like S43
-                                Write("CALC:PAR:DEF:EXT " & strName & singleTrace.MeasurementName & strName & "," & singleTrace.DummyTrace)
-                                Write("CALC:PAR:SEL " & strName & singleTrace.MeasurementName & strName)
+                                Write("CALC:PAR:DEF:EXT " & quote & singleTrace.MeasurementName & quote & "," & singleTrace.DummyTrace)
+                                Write("CALC:PAR:SEL " & quote & singleTrace.MeasurementName & quote)
                                 Write("CALC:FSIM:BAL:PAR:STATe ON")
                                 Write("CALC:FSIM:BAL:PAR:SSB:DEF " & singleTrace.Parameter)
                             Else
@@ -345,7 +345,7 @@ Public Class ZNA
                 If CInt(QueryString("DISP:WIND" & window & ":STAT?")) = 0 Then
                     Write("DISP:WIND" & window & ":STAT ON")
                 End If
-                Write("DISP:WIND" & window & ":TRAC" & trace_Number & ":FEED " & strName & singleTrace.MeasurementName & strName)
+                Write("DISP:WIND" & window & ":TRAC" & trace_Number & ":FEED " & quote & singleTrace.MeasurementName & quote)
             End If
 
             ' Display the desired trace display
@@ -417,7 +417,7 @@ Public Class ZNA
                 ' equation is enabled, and an invalid one is disabled and reported as
                 ' InvalidEquationString while the trace stays defined.
                 Write("CALC:PAR:SEL '" & singleTrace.MeasurementName & "'")
-                Write("CALC:EQU:TEXT " & strName & singleTrace.Equation & strName)
+                Write("CALC:EQU:TEXT " & quote & singleTrace.Equation & quote)
                 If CBool(QueryString("CALC:EQU:VAL?")) Then
                     Write("CALC:EQU:STAT 1")
                 Else
@@ -979,24 +979,24 @@ exit_row:
     ''' <returns></returns>
     Public Function ReadTraceCatalog() As String()
         ' Get the CATOLOG of the CHANNELS
-        Dim cList() As String = QueryString("CALC:PAR:CAT:EXT?").Trim(ControlChars.Quote).Split(ControlChars.Lf)
+        Dim replyLines() As String = QueryString("CALC:PAR:CAT:EXT?").Trim(ControlChars.Quote).Split(ControlChars.Lf)
         ' Only the first line of the reply is used. It is split on commas and adjacent fields are
         ' paired, so "Trc1,S11,Trc2,S21" becomes {"Trc1,S11", "Trc2,S21"}, the entry form other
         ' methods search with Contains.
-        Dim calList() As String = cList(0).Trim(ControlChars.Quote).Split(","c)
-        Dim calName(CInt(calList.Length / 2) - 1) As String
+        Dim fields() As String = replyLines(0).Trim(ControlChars.Quote).Split(","c)
+        Dim entries(CInt(fields.Length / 2) - 1) As String
         Dim groupIndex As Integer = 0
 
         ' An empty catalog comes back as the single entry NO CATALOG rather than an empty array;
         ' TriggerSweep tests for this entry.
-        If calList(0).Contains("NO CATALOG") Then
+        If fields(0).Contains("NO CATALOG") Then
             Return {"NO CATALOG"}
         Else
-            For trace_Number As Integer = 0 To calList.Length - 1 Step 2
-                calName(groupIndex) = calList((trace_Number)) & "," & calList((trace_Number) + 1)
+            For fieldIndex As Integer = 0 To fields.Length - 1 Step 2
+                entries(groupIndex) = fields((fieldIndex)) & "," & fields((fieldIndex) + 1)
                 groupIndex += 1
             Next
-            Return calName
+            Return entries
         End If
     End Function
 
