@@ -1094,12 +1094,12 @@ exit_row:
             Write("sens:corr:coll:guid:init")
 
             ' get the number of intreation
-            Dim tSteps As Object = CInt(QueryDouble("sens:corr:coll:guid:steps?"))
+            Dim tSteps As Integer = CInt(QueryDouble("sens:corr:coll:guid:steps?"))
             ' The guided calibration runs as many steps as the instrument reports after init; the
             ' thru pairs 1-2, 1-3 and 1-4 are set before init. Each step shows the instrument's
             ' own description in an OK/Cancel box, and Cancel returns ECalVNAPortNotConnected
             ' without saving.
-            For i = 1 To CInt(tSteps)
+            For i = 1 To tSteps
 ' A failed orientation check jumps back here, so the step's description is fetched and shown again
 ' before the retry.
 Connect_Again:
@@ -1165,7 +1165,7 @@ Connect_Again:
             For i = 0 To attemptedCalName.Length - 1
                 If attemptedCalName(i) = fileName Then
                     Write("SENS:CORR:CSET:CAT? GUID")
-                    Dim projName() As Object = ReadString.Split(","c)
+                    Dim projName() As String = ReadString.Split(","c)
                     Write("SENS:CORR:CSET:DEL '" & projName(i) & "'")
                     Exit For
                 End If
