@@ -1024,25 +1024,25 @@ exit_row:
         Do Until eCal_Completed
             Write("CALC:PAR:SEL 'CH1_S11_1'")
             'Obtain just the Ecal IDs form of the ports, not the String like "C2000013 ECal1:P1's
-            Dim sUserPortName() As String = QueryString("SENS:CORR:COLL:CKIT:INF? ECAL1").Trim(ControlChars.Quote).Split(","c)
+            Dim eCalInfo() As String = QueryString("SENS:CORR:COLL:CKIT:INF? ECAL1").Trim(ControlChars.Quote).Split(","c)
 
             ' =============== Checking for Port1~4 have the ECAL Module or Not
             '                 And check the VNA Tested Ports of the connected ECAL Module
             '                            == end of the checking ==             
-            Dim sNumECalModule(3) As String
-            Dim sECal() As String
+            Dim modulePortIds(3) As String
+            Dim kitNameFields() As String
 
             ' Obtain the VNA Port ID from the Find the Connected ECal 
-            If sUserPortName.Length >= 10 Then
+            If eCalInfo.Length >= 10 Then
                 ' Obtain  The Listed VNA PORT ID
-                Dim ports As Integer = sUserPortName(2).Trim.Split(":"c)(1).Trim.Split(" "c).Length
+                Dim ports As Integer = eCalInfo(2).Trim.Split(":"c)(1).Trim.Split(" "c).Length
                 ' The ECal information reply must have at least 10 comma fields, or
                 ' ECalErrorECalNotConnected is returned. Field 2, after its colon, is a
                 ' space-separated list whose length gives the module's port count. Fields 3 onward
                 ' give each module port's identifier after its colon.
                 For ik As Integer = 0 To ports - 1
-                    Dim idents() As String = sUserPortName(ik + 3).Split(":"c)
-                    sNumECalModule(ik) = idents(1)
+                    Dim idents() As String = eCalInfo(ik + 3).Split(":"c)
+                    modulePortIds(ik) = idents(1)
                 Next
 
                 ' Check the AUX & the MAN1 Module
@@ -1050,8 +1050,8 @@ exit_row:
                     ' A two-port module's identifiers are reused for VNA ports 3 and 4, so port 3
                     ' pairs with the module port used for port 1 and port 4 with the one used for
                     ' port 2.
-                    sNumECalModule(2) = sNumECalModule(0)
-                    sNumECalModule(3) = sNumECalModule(1)
+                    modulePortIds(2) = modulePortIds(0)
+                    modulePortIds(3) = modulePortIds(1)
                 End If
             Else
                 ' =============== End of checking ================= 
@@ -1059,30 +1059,30 @@ exit_row:
             End If
 
             ' Setting up the E-Cal Cal_Kit
-            sECal = sUserPortName(0).Split(":"c)
+            kitNameFields = eCalInfo(0).Split(":"c)
             ' Field 0, after its colon and trimmed, is the kit name; every VNA port is assigned
             ' "<name> ECal" as its calibration kit.
-            sECal(1) = sECal(1).Trim
+            kitNameFields(1) = kitNameFields(1).Trim
 
             ' Setting up the E-Cal Module Port connected with VNA's Port
             ' Port 1
-            Write("SENS:CORR:COLL:GUID:CONN:PORT1 '" & sNumECalModule(0) & "'")
+            Write("SENS:CORR:COLL:GUID:CONN:PORT1 '" & modulePortIds(0) & "'")
             ' Port 2
-            Write("SENS:CORR:COLL:GUID:CONN:PORT2 '" & sNumECalModule(1) & "'")
+            Write("SENS:CORR:COLL:GUID:CONN:PORT2 '" & modulePortIds(1) & "'")
             ' Port 3
-            Write("SENS:CORR:COLL:GUID:CONN:PORT3 '" & sNumECalModule(2) & "'")
+            Write("SENS:CORR:COLL:GUID:CONN:PORT3 '" & modulePortIds(2) & "'")
             ' Port 4
-            Write("SENS:CORR:COLL:GUID:CONN:PORT4 '" & sNumECalModule(3) & "'")
+            Write("SENS:CORR:COLL:GUID:CONN:PORT4 '" & modulePortIds(3) & "'")
 
             ' Setting the ECAL kit
             ' Port 1
-            Write("SENS:CORR:COLL:GUID:CKIT:PORT1 '" & sECal(1) & " ECal'")
+            Write("SENS:CORR:COLL:GUID:CKIT:PORT1 '" & kitNameFields(1) & " ECal'")
             ' Port 2
-            Write("SENS:CORR:COLL:GUID:CKIT:PORT2 '" & sECal(1) & " ECal'")
+            Write("SENS:CORR:COLL:GUID:CKIT:PORT2 '" & kitNameFields(1) & " ECal'")
             ' Port 3
-            Write("SENS:CORR:COLL:GUID:CKIT:PORT3 '" & sECal(1) & " ECal'")
+            Write("SENS:CORR:COLL:GUID:CKIT:PORT3 '" & kitNameFields(1) & " ECal'")
             ' Port 4
-            Write("SENS:CORR:COLL:GUID:CKIT:PORT4 '" & sECal(1) & " ECal'")
+            Write("SENS:CORR:COLL:GUID:CKIT:PORT4 '" & kitNameFields(1) & " ECal'")
 
             ' ecal_ori holds the orientation readings taken for each step.
             Dim ecal_ori(3) As Integer
@@ -1094,12 +1094,12 @@ exit_row:
             Write("sens:corr:coll:guid:init")
 
             ' get the number of intreation
-            Dim tSteps As Integer = CInt(QueryDouble("sens:corr:coll:guid:steps?"))
+            Dim stepCount As Integer = CInt(QueryDouble("sens:corr:coll:guid:steps?"))
             ' The guided calibration runs as many steps as the instrument reports after init; the
             ' thru pairs 1-2, 1-3 and 1-4 are set before init. Each step shows the instrument's
             ' own description in an OK/Cancel box, and Cancel returns ECalVNAPortNotConnected
             ' without saving.
-            For i = 1 To tSteps
+            For i = 1 To stepCount
 ' A failed orientation check jumps back here, so the step's description is fetched and shown again
 ' before the retry.
 Connect_Again:
@@ -1108,7 +1108,7 @@ Connect_Again:
                 question = QueryString("sens:corr:coll:guid:desc? " & i)
 
                 ' Display the message for the first step
-                Dim msgA As MsgBoxResult = MsgBox(question, MsgBoxStyle.OkCancel, "E Calibration Step " & i & " of " & tSteps)
+                Dim msgA As MsgBoxResult = MsgBox(question, MsgBoxStyle.OkCancel, "E Calibration Step " & i & " of " & stepCount)
                 If msgA = MsgBoxResult.Cancel Then
                     Return VNAErrors.ECalVNAPortNotConnected
                 End If
@@ -1135,7 +1135,7 @@ Connect_Again:
 
                 ' Is the E-Cal Module connected both of the meas port?
                 ' If Both Open or One Open One CLose then go to Input Msg and perform the accroding the MsgResult
-                Dim mNext As Byte = CByte(QueryString("*ESR?"))
+                Dim eventStatus As Byte = CByte(QueryString("*ESR?"))
 
                 ' The *ESR? read just before this clears the standard event register, so the poll
                 ' below sees only the operation-complete event from the *OPC sent after this
@@ -1144,10 +1144,10 @@ Connect_Again:
                 Write("SENS:CORR:COLL:GUID:ACQ STAN" & i & ", ASYN")
 
                 Write("*OPC")
-                mNext = 0
-                While mNext = 0
+                eventStatus = 0
+                While eventStatus = 0
                     System.Threading.Thread.Sleep(500)
-                    mNext = CByte(QueryString("*ESR?"))
+                    eventStatus = CByte(QueryString("*ESR?"))
                 End While
             Next i
 
@@ -1158,15 +1158,15 @@ Connect_Again:
             Write("SENS:CORR:COLL:GUID:SAVE 1")
 
             ' Try loading the specified calibration name
-            Dim attemptedCalName() As String = QueryString("SENS:CORR:CSET:CAT? NAME").Replace("""", "").Trim.Split(","c)
+            Dim calSetNames() As String = QueryString("SENS:CORR:CSET:CAT? NAME").Replace("""", "").Trim.Split(","c)
             ' If a calibration set already carries fileName, the GUID catalog is read and the
             ' entry at the same index is deleted before the new set takes the name. This relies on
             ' the GUID and NAME catalogs listing sets in the same order.
-            For i = 0 To attemptedCalName.Length - 1
-                If attemptedCalName(i) = fileName Then
+            For i = 0 To calSetNames.Length - 1
+                If calSetNames(i) = fileName Then
                     Write("SENS:CORR:CSET:CAT? GUID")
-                    Dim projName() As String = ReadString.Split(","c)
-                    Write("SENS:CORR:CSET:DEL '" & projName(i) & "'")
+                    Dim calSetGuids() As String = ReadString.Split(","c)
+                    Write("SENS:CORR:CSET:DEL '" & calSetGuids(i) & "'")
                     Exit For
                 End If
             Next
