@@ -545,7 +545,7 @@ Public Class ZNA
             numberOfSweeps = 1
         ElseIf numberOfSweeps > 2000000 Then
             numberOfSweeps = 2000000
-        End If 'End If (numberOfSweeps < 1)
+        End If
 
         ' Set the continuous initiation to OFF
         Write("INIT:CONT Off")
@@ -1466,7 +1466,7 @@ Connect_Again:
                 value = 1
             ElseIf value > 65536 Then
                 value = 65536
-            End If 'End If (value < 1)
+            End If
             Write("SENS:AVER:COUNT " & value)
         End Set
     End Property
