@@ -376,8 +376,8 @@ Public Class ZNA
 
                 ' The rise-time limits shrink as the span grows: for the same 10 GHz span they are
                 ' 0.45 / 1e10 = 45 ps and 1.48 / 1e10 = 148 ps.
-                Dim lowerLimitReflectTime As Double = 0.45 / rfEndSpan ' Taken from ZNA VNAs Programming Guide
-                Dim upperLimitReflectTime As Double = 1.48 / rfEndSpan ' Taken from ZNA VNAs Programming Guide
+                Dim minRiseTime As Double = 0.45 / rfEndSpan ' Taken from ZNA VNAs Programming Guide
+                Dim maxRiseTime As Double = 1.48 / rfEndSpan ' Taken from ZNA VNAs Programming Guide
 
                 ' The trace is selected by name in single quotes so that the transform commands
                 ' below apply to it.
@@ -390,14 +390,14 @@ Public Class ZNA
                 ' Parameter is the requested step rise time. A value of 0 leaves the
                 ' instrument's rise time unchanged; any other value is clamped into the limits
                 ' above, so 10 ps with a 10 GHz span is sent as 45 ps.
-                Dim transformStepSize As Double = singleTrace.DefineTransform.Parameter
-                If Not transformStepSize = 0 Then
-                    If transformStepSize < lowerLimitReflectTime Then
-                        transformStepSize = lowerLimitReflectTime
-                    ElseIf transformStepSize > upperLimitReflectTime Then
-                        transformStepSize = upperLimitReflectTime
+                Dim riseTime As Double = singleTrace.DefineTransform.Parameter
+                If Not riseTime = 0 Then
+                    If riseTime < minRiseTime Then
+                        riseTime = minRiseTime
+                    ElseIf riseTime > maxRiseTime Then
+                        riseTime = maxRiseTime
                     End If
-                    Write("CALC:TRAN:TIME:STEP:RTIM " & transformStepSize)
+                    Write("CALC:TRAN:TIME:STEP:RTIM " & riseTime)
                 End If
                 Write("CALC:TRAN:TIME:MARK:MODE AUTO") ' Puts ZNA in Stimulus Mode as per programming guide
                 Write("CALC:TRAN:TIME:STIM STEP") ' Puts DUT in STEP Mode
