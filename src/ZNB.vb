@@ -442,44 +442,43 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
         Me.SelectedTraceDisplayFormat = singleTrace.DisplayFormat
 
         'Set time or distance display
-        If singleTrace.DefineTransform.Stimulus <> -1 Then
+        If singleTrace.DefineTransform.Stimulus <> StimulusType.None Then
 
             ' Transform settings are applied only when DefineTransform.Stimulus is not -1; both
             ' values here are read live from the instrument.
             Dim numberOfPoints As Integer = Me.NumberOfPoints
-            ' spanHz receives the frequency span reply in Hz; samplingRate is then (points -
+            ' spanHz receives the frequency span reply in Hz; ambiguityTime is then (points -
             ' 1) / span, so 201 points over 2e9 Hz gives 1e-7.
             Dim spanHz As Double = Me.QueryDouble("SENS:FREQ:SPAN?")
-            'rate in MHz
-            Dim samplingRate As Double = (numberOfPoints - 1) / spanHz
+            Dim ambiguityTime As Double = (numberOfPoints - 1) / spanHz
 
             'Hard limit the poperty range
             Dim startTime As Double = singleTrace.DefineTransform.StartTime
-            ' Start and stop times are each clamped into the range from -samplingRate to
-            ' +samplingRate.
+            ' Start and stop times are each clamped into the range from -ambiguityTime to
+            ' +ambiguityTime.
             Dim stopTime As Double = singleTrace.DefineTransform.StopTime
 
-            ' With samplingRate 1e-7, a StartTime of -5e-7 is raised to -1e-7 and a StartTime of
+            ' With ambiguityTime 1e-7, a StartTime of -5e-7 is raised to -1e-7 and a StartTime of
             ' 3e-7 is lowered to 1e-7.
-            If startTime < -samplingRate Then
-                startTime = -samplingRate
-            ElseIf startTime > samplingRate Then
-                startTime = samplingRate
+            If startTime < -ambiguityTime Then
+                startTime = -ambiguityTime
+            ElseIf startTime > ambiguityTime Then
+                startTime = ambiguityTime
             End If
 
             ' Stop time uses the same clamp independently, so start and stop can end up equal when
             ' both lie outside the range on the same side.
-            If stopTime < -samplingRate Then
-                stopTime = -samplingRate
-            ElseIf stopTime > samplingRate Then
-                stopTime = samplingRate
+            If stopTime < -ambiguityTime Then
+                stopTime = -ambiguityTime
+            ElseIf stopTime > ambiguityTime Then
+                stopTime = ambiguityTime
             End If
 
             'Miminum sampling rate for display range is 450 MHz with 0 dB loss
-            Dim minRate As Double = 0.45 / spanHz
-            ' The stimulus bounds scale inversely with span: for a 2e9 Hz span, minRate is
-            ' 2.25e-10 and maxRate is 7.4e-10.
-            Dim maxRate As Double = 1.48 / spanHz
+            Dim minRiseTime As Double = 0.45 / spanHz
+            ' The stimulus bounds scale inversely with span: for a 2e9 Hz span, minRiseTime is
+            ' 2.25e-10 and maxRiseTime is 7.4e-10.
+            Dim maxRiseTime As Double = 1.48 / spanHz
 
             'Set the start and stop gate
             Me.Write("CALC:PAR:SEL '" & singleTrace.MeasurementName & "'")
@@ -493,13 +492,13 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
             'set stimulus
             Dim stimulus As Double = singleTrace.DefineTransform.Parameter
             ' A rise time (Parameter) of 0 skips the rise-time write; any other value is clamped
-            ' into minRate..maxRate, so 1e-9 with a 2e9 Hz span is sent as 7.4e-10.
+            ' into minRiseTime..maxRiseTime, so 1e-9 with a 2e9 Hz span is sent as 7.4e-10.
             If stimulus <> 0.0 Then
-                If stimulus < minRate Then
-                    stimulus = minRate
+                If stimulus < minRiseTime Then
+                    stimulus = minRiseTime
 
-                ElseIf stimulus > maxRate Then
-                    stimulus = maxRate
+                ElseIf stimulus > maxRiseTime Then
+                    stimulus = maxRiseTime
                 End If
 
                 ' The rise time is written only after it has been clamped.
@@ -515,9 +514,9 @@ Public Class ZNB : Inherits CybeRia.VISA : Implements CybeRia.IAgilentVNA
 
             ' A DistanceUnit of 1 selects feet, 2 selects inches, and every other value, including 0,
             ' selects metres.
-            If singleTrace.DefineTransform.DistanceUnit = 1 Then
+            If singleTrace.DefineTransform.DistanceUnit = MeasurementUnit.Feet Then
                 Me.Write("CALC:TRAN:TIME:MARK:UNIT FEET")
-            ElseIf singleTrace.DefineTransform.DistanceUnit = 2 Then
+            ElseIf singleTrace.DefineTransform.DistanceUnit = MeasurementUnit.Inches Then
                 Me.Write("CALC:TRAN:TIME:MARK:UNIT INCH")
             Else
                 Me.Write("CALC:TRAN:TIME:MARK:UNIT METR")
