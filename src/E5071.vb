@@ -374,7 +374,7 @@ Public Class E5071
             Dim defParameter As Double = singleTrace.DefineTransform.Parameter
 
             ' Select VNA measurement
-            Write("CALC:PAR:SEL " + Chr(39) + singleTrace.MeasurementName + Chr(39))
+            Write("CALC:PAR:SEL " + "'"c + singleTrace.MeasurementName + "'"c)
             ' Enable Transform
             Write("CALC:TRAN:TIME:STAT ON")
             ' Define Start Time
